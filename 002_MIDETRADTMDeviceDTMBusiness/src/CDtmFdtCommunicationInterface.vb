@@ -1,0 +1,13 @@
+Imports MIDETRA.DTM.FDT.Runtime
+
+''' <summary>
+''' Communication interface bound to the given runtime context; adds no behaviour.
+''' </summary>
+<System.Runtime.InteropServices.ComVisible(False)> _
+Public Class CDtmFdtCommunicationInterface
+    Inherits CRTFdtCommunicationInterface
+
+    Public Sub New(ByVal aRTContext As CRTContext)
+        MyBase.New(aRTContext)
+    End Sub
+End Class

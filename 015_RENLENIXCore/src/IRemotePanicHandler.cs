@@ -1,0 +1,7 @@
+using MIDETRA.DTM.Remoting;
+
+namespace RENLENIX.Core {
+    internal interface IRemotePanicHandler {
+        void ObjectDisconnected(CRemoteError aError);
+    }
+}

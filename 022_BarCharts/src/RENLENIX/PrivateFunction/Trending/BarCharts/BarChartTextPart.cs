@@ -1,0 +1,8 @@
+namespace RENLENIX.PrivateFunction.Trending.BarCharts;
+
+public enum BarChartTextPart
+{
+	Label,
+	Value,
+	Unit
+}

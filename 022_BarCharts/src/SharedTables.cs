@@ -1,0 +1,8 @@
+using System.Collections;
+
+internal class SharedTables
+{
+	internal static Hashtable PrimaryTable;
+
+	internal static Hashtable SecondaryTable;
+}

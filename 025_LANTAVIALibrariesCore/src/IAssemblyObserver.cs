@@ -1,0 +1,9 @@
+using System.Reflection;
+
+namespace LANTAVIA.Libraries.Core
+{
+    public interface IAssemblyObserver
+    {
+        void Observe(Assembly assembly);
+    }
+}

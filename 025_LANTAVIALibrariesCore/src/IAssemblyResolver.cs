@@ -1,0 +1,9 @@
+using System.Reflection;
+
+namespace LANTAVIA.Libraries.Core
+{
+    public interface IAssemblyResolver
+    {
+        Assembly Resolve(string fullname);
+    }
+}

@@ -1,0 +1,9 @@
+using System.Reflection;
+
+namespace LANTAVIA.Libraries.Core
+{
+    public interface IAssemblyTypeResolver
+    {
+        Assembly Resolve(string typeName);
+    }
+}

@@ -1,0 +1,9 @@
+using System;
+
+namespace LANTAVIA.Libraries.Core
+{
+    public interface IHistoryLinkOriginator : IHistoryOriginator, ICloneable
+    {
+        IHistoryOriginator Link { get; set; }
+    }
+}

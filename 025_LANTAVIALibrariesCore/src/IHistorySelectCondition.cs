@@ -1,0 +1,7 @@
+namespace LANTAVIA.Libraries.Core
+{
+    public interface IHistorySelectCondition
+    {
+        bool Match(CHistoryMemento memento);
+    }
+}

@@ -1,0 +1,7 @@
+namespace LANTAVIA.Libraries.Core
+{
+    public interface IHistoryState
+    {
+         bool IsEqual(IHistoryState state);
+    }
+}

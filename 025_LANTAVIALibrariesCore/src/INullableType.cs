@@ -1,0 +1,9 @@
+namespace LANTAVIA.Libraries.Core
+{
+    public interface INullableType
+    {
+        bool Construct();
+        void Destruct();
+        bool IsNull { get; }
+    }
+}

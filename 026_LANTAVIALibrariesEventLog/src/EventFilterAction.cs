@@ -1,0 +1,8 @@
+namespace LANTAVIA.Libraries.EventLog {
+  public enum EventFilterAction {
+    Ignore,
+    Report,
+    AddWith,
+    AddWithOut
+  };
+}

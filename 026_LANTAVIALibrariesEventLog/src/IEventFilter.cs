@@ -1,0 +1,6 @@
+namespace LANTAVIA.Libraries.EventLog {
+  public interface IEventFilter {
+    bool Active { set;  }
+    EventFilterAction Filter(CEventMessage eventMsg, ref CEventMessage[] additional);
+  }
+}

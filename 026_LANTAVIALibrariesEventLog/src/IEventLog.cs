@@ -1,0 +1,5 @@
+namespace LANTAVIA.Libraries.EventLog {
+  public interface IEventLog {
+    void Report(CEventMessage eventMsg);
+  }
+}

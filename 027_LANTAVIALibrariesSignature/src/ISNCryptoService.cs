@@ -1,0 +1,10 @@
+namespace LANTAVIA.Libraries.Signature
+{
+ /// <summary>
+ /// ISNCryptoService.
+ /// </summary>
+  public interface ISNCryptoService
+  {
+    System.Security.Cryptography.RSACryptoServiceProvider Provider { get;}
+  }
+}
