@@ -4,7 +4,7 @@ namespace TalneFen
     [System.Runtime.InteropServices.ClassInterfaceAttribute((short)0)]
     [System.Runtime.InteropServices.GuidAttribute("2C936531-4D67-4377-90C1-6F647D5B5F9D")]
     [System.Runtime.InteropServices.TypeLibTypeAttribute((short)2)]
-    public class TVCrosshairClass : ITVCrosshair, TVCrosshair
+    public partial class TVCrosshairClass : ITVCrosshair, TVCrosshair
     {
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.PreserveSig | System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         [System.Runtime.InteropServices.DispIdAttribute(3)]
@@ -33,7 +33,7 @@ namespace TalneFen
     [System.Runtime.InteropServices.ClassInterfaceAttribute((short)0)]
     [System.Runtime.InteropServices.TypeLibTypeAttribute((short)2)]
     [System.Runtime.InteropServices.GuidAttribute("37DFA78F-9414-414B-B7DA-C079075F85B0")]
-    public class TVCurveClass : ITVCurve, TVCurve
+    public partial class TVCurveClass : ITVCurve, TVCurve
     {
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.PreserveSig | System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         [System.Runtime.InteropServices.DispIdAttribute(5)]
@@ -65,7 +65,7 @@ namespace TalneFen
     [System.Runtime.InteropServices.GuidAttribute("BAA541D6-26DF-4327-96AB-19019A0F9201")]
     [System.Runtime.InteropServices.ClassInterfaceAttribute((short)0)]
     [System.Runtime.InteropServices.TypeLibTypeAttribute((short)2)]
-    public class TVDataClass : ITVData, TVData
+    public partial class TVDataClass : ITVData, TVData
     {
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.PreserveSig | System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         [System.Runtime.InteropServices.DispIdAttribute(1)]
@@ -152,7 +152,7 @@ namespace TalneFen
     [System.Runtime.InteropServices.TypeLibTypeAttribute((short)2)]
     [System.Runtime.InteropServices.ClassInterfaceAttribute((short)0)]
     [System.Runtime.InteropServices.GuidAttribute("CFF9F177-EECF-4C5A-933E-B83E68C086B0")]
-    public class TVPositionClass : ITVPosition, TVPosition
+    public partial class TVPositionClass : ITVPosition, TVPosition
     {
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.PreserveSig | System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         [System.Runtime.InteropServices.DispIdAttribute(1)]
@@ -167,7 +167,7 @@ namespace TalneFen
     [System.Runtime.InteropServices.TypeLibTypeAttribute((short)2)]
     [System.Runtime.InteropServices.ClassInterfaceAttribute((short)0)]
     [System.Runtime.InteropServices.GuidAttribute("CC4C8834-541B-42C5-976A-A2CDE23BAE10")]
-    public class TVRulerClass : ITVRuler, TVRuler
+    public partial class TVRulerClass : ITVRuler, TVRuler
     {
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.PreserveSig | System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         [System.Runtime.InteropServices.DispIdAttribute(1)]
@@ -198,7 +198,7 @@ namespace TalneFen
     [System.Runtime.InteropServices.GuidAttribute("D6871E0A-78C9-444C-ACDF-104199BD5962")]
     [System.Runtime.InteropServices.TypeLibTypeAttribute((short)2)]
     [System.Runtime.InteropServices.ClassInterfaceAttribute((short)0)]
-    public class TVXScaleClass : ITVXScale, TVXScale
+    public partial class TVXScaleClass : ITVXScale, TVXScale
     {
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.PreserveSig | System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         [System.Runtime.InteropServices.DispIdAttribute(11)]
@@ -223,7 +223,7 @@ namespace TalneFen
     [System.Runtime.InteropServices.TypeLibTypeAttribute((short)2)]
     [System.Runtime.InteropServices.ClassInterfaceAttribute((short)0)]
     [System.Runtime.InteropServices.GuidAttribute("331D7794-05BA-4B41-A516-B226CB2686F3")]
-    public class TVYScaleClass : ITVYScale, TVYScale
+    public partial class TVYScaleClass : ITVYScale, TVYScale
     {
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.PreserveSig | System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         [System.Runtime.InteropServices.DispIdAttribute(11)]

@@ -161,35 +161,30 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_ClickEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_ClickEventHandler();
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_CrosshairPosChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_CrosshairPosChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pCrosshair);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_CurveAuxChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_CurveAuxChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object Curve);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_CurveChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_CurveChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pCurve);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_CurveMovedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_CurveMovedEventHandler(
                     [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pCurve, 
@@ -202,7 +197,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_CurveRulerPosChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_CurveRulerPosChangedEventHandler(
                     [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pRuler, 
@@ -211,14 +205,12 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_DblClickEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_DblClickEventHandler();
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_KeyDownEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_KeyDownEventHandler(
                     ref short KeyCode, 
@@ -227,14 +219,12 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_KeyPressEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_KeyPressEventHandler(ref short KeyAscii);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_KeyUpEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_KeyUpEventHandler(
                     ref short KeyCode, 
@@ -243,7 +233,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_MouseDownEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_MouseDownEventHandler(
                     short Button, 
@@ -254,7 +243,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_MouseMoveEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_MouseMoveEventHandler(
                     short Button, 
@@ -265,7 +253,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_MouseUpEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_MouseUpEventHandler(
                     short Button, 
@@ -276,7 +263,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_PostDrawCurvesEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_PostDrawCurvesEventHandler(
                     [System.Runtime.InteropServices.ComAliasName("stdole.OLE_HANDLE")] int hDC, 
@@ -288,7 +274,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_PreDrawCurvesEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_PreDrawCurvesEventHandler(
                     [System.Runtime.InteropServices.ComAliasName("stdole.OLE_HANDLE")] int hDC, 
@@ -300,14 +285,12 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_RulerPosChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_RulerPosChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pRuler);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_XScActualRangeChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_XScActualRangeChangedEventHandler(
                     [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pXScale, 
@@ -317,7 +300,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_XScActualRangeChangingEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_XScActualRangeChangingEventHandler(
                     [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pXScale, 
@@ -327,21 +309,18 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_XScaleChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_XScaleChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pXScale);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_XScalePosChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_XScalePosChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pXScale);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_YScActualRangeChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_YScActualRangeChangedEventHandler(
                     [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pYScale, 
@@ -351,7 +330,6 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_YScActualRangeChangingEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_YScActualRangeChangingEventHandler(
                     [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pYScale, 
@@ -361,14 +339,12 @@ namespace TalneFen
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_YScaleChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_YScaleChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pYScale);
 
     /// <summary>
     /// Delegate _DDtmTrendViewer31Events_YScalePosChangedEventHandler 
     /// </summary>
-    [System.Runtime.InteropServices.TypeLibType(System.Runtime.InteropServices.TypeLibTypeFlags.FHidden)]
     [System.Runtime.InteropServices.ComVisible(false)]
     public delegate void _DDtmTrendViewer31Events_YScalePosChangedEventHandler([System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.IDispatch)] [System.Runtime.InteropServices.In] object pYScale);
 
