@@ -145,6 +145,22 @@ Public Class CTraceService
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' The upper-case name of the level. Several RTSeverity names share each value, so
+    ''' ToString could give any of them; the line always shows the level itself.
+    ''' </summary>
+    Private Shared Function SeverityName(ByVal aSeverity As ITracer.RTSeverity) As String
+        Select Case aSeverity
+            Case ITracer.RTSeverity.Debug : Return "DEBUG"
+            Case ITracer.RTSeverity.Information : Return "INFORMATION"
+            Case ITracer.RTSeverity.Warning : Return "WARNING"
+            Case ITracer.RTSeverity.Error : Return "ERROR"
+            Case ITracer.RTSeverity.Critical : Return "CRITICAL"
+            Case ITracer.RTSeverity.Deactivated : Return "DEACTIVATED"
+            Case Else : Return CInt(aSeverity).ToString
+        End Select
+    End Function
+
     Protected Overridable Sub WriteMessage(ByVal aMessage As String, ByVal aSeverity As ITracer.RTSeverity, ByVal aSource As String)
         If m_bDisposed Then
             Throw New ObjectDisposedException("TraceService")
@@ -155,7 +171,7 @@ Public Class CTraceService
         End If
 
         Dim sTimeString As String = Date.Now.ToString("yyyy\-MM\-dd HH\:mm\:ss\.fff")
-        Dim sSeverity As String = aSeverity.ToString.ToUpper
+        Dim sSeverity As String = SeverityName(aSeverity)
 
         SyncLock m_SyncObj
             Try
@@ -493,6 +509,11 @@ Public Class CTraceService
         TextFile
         EventLog
         MessageBox
+
+        ' Further names that callers write, each with the value of its meaning.
+        Display = SystemTrace
+        File = TextFile
+        Windows = EventLog
     End Enum
 
 #End Region

@@ -15,6 +15,31 @@ Public Interface ITracer
         Warning
         [Error]
         Critical
+
+        ' Further names that callers write. Each shares the value of its meaning, so the filter
+        ' and the event log IDs treat it as that level.
+        ''' <summary>
+        ''' Below every level: as a filter it lets every message pass, as a message severity it
+        ''' is written only under that filter.
+        ''' </summary>
+        Deactivated = -1
+        none = Deactivated
+        rtDebug = Debug
+        Debug_2_bit8 = Debug
+        Debug_4_bit6 = Debug
+        Trace = Debug
+        Detail = Debug
+        Info = Information
+        rtInfo = Information
+        Info_8_bit1 = Information
+        Hint = Information
+        Standard = Information
+        warnings = Warning
+        Warning_16_bit02 = Warning
+        Error_ = [Error]
+        errors = [Error]
+        Error_32_bit3 = [Error]
+        ErrorInProduct = [Error]
     End Enum
 
 #End Region

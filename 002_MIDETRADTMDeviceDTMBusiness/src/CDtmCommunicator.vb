@@ -139,7 +139,7 @@ Public Class CDtmCommunicator
     ''' Every transaction of the group is evaluated before the group status is mapped. Each
     ''' transaction's Command must be a CDtmCommand, or the CType call throws.
     ''' </summary>
-    Public Function EvaluateTransactionResults(ByVal aTransGroup As MIDETRA.DTM.FDT.Runtime.CRTTransactionGroup) As MIDETRA.DTM.Model.CommunicationModel.CCommandList.eTransResult Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUICommunicator.EvaluateTransactionResults
+    Public Function EvaluateTransactionResults(ByVal aTransGroup As MIDETRA.DTM.FDT.Runtime.CRTTransactionGroup) As MIDETRA.DTM.Model.CommunicationModel.CCommandList.eTransResult
         Dim lDtmCommand As CDtmCommand
         For Each Transaction As FDT.Runtime.CRTTransaction In m_Communicator.GetDataExchangeRequests(aTransGroup.GroupId)
             lDtmCommand = CType(Transaction.Command, Global.MIDETRA.DTM.DeviceDTM.Business.CDtmCommand)

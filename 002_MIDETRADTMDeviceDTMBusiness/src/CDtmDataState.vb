@@ -167,7 +167,7 @@ Public Class CDtmDataState
         End Get
     End Property
 
-    Public Property DataSetState() As MIDETRA.DTM.FDT.Runtime.CRTDtmDataState.RTDtmDataSetState Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUIDataState.DataSetState
+    Public Property DataSetState() As MIDETRA.DTM.FDT.Runtime.CRTDtmDataState.RTDtmDataSetState
         Get
             If Not m_DataState Is Nothing Then
                 Return m_DataState.DataSetState
@@ -232,7 +232,7 @@ Public Class CDtmDataState
     End Function
 
     ' data persist state
-    Public Property DataPersistState() As MIDETRA.DTM.FDT.Runtime.IRTPersist.RTDataPersistState Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUIDataState.DataPersistState
+    Public Property DataPersistState() As MIDETRA.DTM.FDT.Runtime.IRTPersist.RTDataPersistState
         Get
             If Not m_DataState Is Nothing Then
                 Return m_DataState.DataPersistState

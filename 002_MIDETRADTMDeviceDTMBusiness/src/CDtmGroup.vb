@@ -328,7 +328,7 @@ Friend Class CDtmGroupItem
        Private ReadOnly Property IGUINavigationNodeHasReadableParameters( _
            ByVal aUserLevel As Integer, _
            ByVal aNodeChildOption As NodeChildOption) _
-           As Boolean Implements IGUINavigationNode.HasReadableParameters
+           As Boolean Implements IGUINavigationNode.IsReadable
            Get
                Select Case aNodeChildOption
                    Case NodeChildOption.NoChilds
@@ -352,7 +352,7 @@ Friend Class CDtmGroupItem
        Private ReadOnly Property IGUINavigationNodeHasWriteableParameters( _
            ByVal aUserLevel As Integer, _
            ByVal aNodeChildOption As NodeChildOption) _
-           As Boolean Implements IGUINavigationNode.HasWriteableParameters
+           As Boolean Implements IGUINavigationNode.IsWriteable
            Get
                Select Case aNodeChildOption
                    Case NodeChildOption.NoChilds
@@ -375,7 +375,7 @@ Friend Class CDtmGroupItem
        Private ReadOnly Property IGUINavigationNodeHasPrintableParameters( _
            ByVal aUserLevel As Integer, _
            ByVal aNodeChildOption As NodeChildOption) _
-           As Boolean Implements IGUINavigationNode.HasPrintableParameters
+           As Boolean Implements IGUINavigationNode.IsPrintable
            Get
                ' NoChilds and RecursiveAllChilds both call IsPrintable with the user level only,
                ' so both give the same answer. AnyChild differs because it ignores this node and

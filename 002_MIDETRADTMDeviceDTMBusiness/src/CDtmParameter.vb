@@ -905,7 +905,7 @@ ExitPoint:
     End Get
   End Property
 
-  Default ReadOnly Property NodeValue(ByVal aNode As GUI.Interface.Remoting.IGUINavigationNode) As String Implements IGUIParameter.Value
+  Default ReadOnly Property NodeValue(ByVal aNode As GUI.Interface.Remoting.IGUINavigationNode) As String Implements IGUIParameter.PersistentValue
     Get
       Return aNode.GetParameterPersistentValue(Me.Name)
     End Get

@@ -16,6 +16,26 @@ Public Class CGUIMessages
     Public Enum Keys
         ErrEvaluateEntry = 0
         WarnKeyNotFound = 1
+
+        ' The names that the GUI controls and the parameter grid write. Each call site passes the
+        ' table as {0} and the key as {1}, and reports one of the two cases: a known key whose
+        ' value could not be used, or a key the table does not support.
+        InvalidConfigInTable = ErrEvaluateEntry
+        ConfWrongEntry = ErrEvaluateEntry
+        errWrongConfEntryInTable = ErrEvaluateEntry
+        DEFINED_VALUE_FOR_KEY__0__IS_NOT_SUPPORTED__1__ = ErrEvaluateEntry
+        IncorrectConfPattern = ErrEvaluateEntry
+        UnknownConfiguration = ErrEvaluateEntry
+        ApplicationAreaConfigEntryUnknown = ErrEvaluateEntry
+        TableHasUnknownValue = ErrEvaluateEntry
+        UnSupportedKeywordInTable = WarnKeyNotFound
+        ConfUnknownEntry = WarnKeyNotFound
+        errNoEntryInTable = WarnKeyNotFound
+        No_VALUE_DEFINED_FOR_KEY__0__DEFINED_IN_TABLE__1__ = WarnKeyNotFound
+        IncorrectEntry = WarnKeyNotFound
+        WrongConfiguration = WarnKeyNotFound
+        ApplicationAreaConfigEntryInvalid = WarnKeyNotFound
+        TableHasNoColumn = WarnKeyNotFound
     End Enum
 
     ''' <summary>

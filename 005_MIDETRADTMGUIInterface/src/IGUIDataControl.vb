@@ -14,6 +14,23 @@ Public Enum UpdateDataAction
 
     SetCommunication
 
+    ''' <summary>
+    ''' Check the data again, for example after a communication timeout.
+    ''' </summary>
+    RevalidateData
+
+    ' The names that the GUI controls and the external controls write, each with the value of
+    ' its meaning: load the data model's data into the control, apply the control's data to the
+    ' data model, tell the control that the communication changed.
+    [Update] = DataModel
+    ValueUpdate = DataModel
+    updateLoadData = DataModel
+    SetData = Apply
+    updateOfflineData = Apply
+    CommunicationReady = SetCommunication
+    UpdateLocks = SetCommunication
+    updateOnlineData = SetCommunication
+
 End Enum
 
 ''' <summary>

@@ -36,6 +36,9 @@ Public Enum DeviceDiagnosisStates
     Maintenance
     Valid
     Inactive
+
+    ' The name that the GUI controls write.
+    FunctionCheck = FuncCheck
 End Enum
 
 
@@ -51,6 +54,7 @@ Public Enum ActionAreaButton
     Close
     Apply
     Ok
+    Simulate
 End Enum
 
 ''' <summary>
@@ -60,12 +64,42 @@ Public Enum NodeChildOption
     nodeOnly
     childsOnly
     nodeAndChilds
+
+    ' The names that the navigation nodes and the GUI controls write, each with the value of its
+    ' meaning: the node alone, its children without the node, the node with all descendants.
+    NoChilds = nodeOnly
+    NoneChilds = nodeOnly
+    MainNodeOnly = nodeOnly
+    Own = nodeOnly
+    AnyChild = childsOnly
+    DirectChilds = childsOnly
+    RecursiveAllChilds = nodeAndChilds
+    AllChilds = nodeAndChilds
+    MainAndAllSubNodes = nodeAndChilds
+    ''' <summary>
+    ''' The whole offline data set below the node.
+    ''' </summary>
+    Offline = nodeAndChilds
 End Enum
 
 Public Enum ParameterSource
     Initial
     Dataset
     Device
+    ''' <summary>
+    ''' No source known.
+    ''' </summary>
+    Undefined
+
+    ' The names that the parameter grid, the GUI controls and the data server write, each with
+    ' the value of its meaning.
+    COMPUTED_SOURCE = Initial
+    File = Dataset
+    HOST = Dataset
+    PROGRAMMED_SOURCE = Device
+    DeviceDTM = Device
+    Drive = Device
+    None = Undefined
 End Enum
 
 ''' <summary>
@@ -79,6 +113,42 @@ Public Enum ParameterState
     Invalide = 4
     Dynamic = 8
     Insecure = 16
+    ''' <summary>
+    ''' Another instance holds the data locked.
+    ''' </summary>
+    InstanceLocked = 32
+    ''' <summary>
+    ''' Checked against the device and found consistent.
+    ''' </summary>
+    Consistent = 64
+
+    ''' <summary>
+    ''' No state known.
+    ''' </summary>
+    Undefined = 0
+    NoStatus = Undefined
+
+    ' The names that the parameter grid, the GUI controls and the data server write, each with
+    ' the value of its meaning.
+    [DEFAULT] = UnChanged
+    Passive = UnChanged
+    initial = UnChanged
+    guiPsStateOk = UnChanged
+    Modified = Changed
+    CHANGED_MANUALLY = Changed
+    validModified = Changed
+    ModifiedButNotChecked = Changed
+    guiPsStateModified = Changed
+    Invalid = Invalide
+    INVALID_VALUE = Invalide
+    ConstraintViolated = Invalide
+    invalidModified = Invalide
+    Inconsistent = Invalide
+    guiPsStateInvalid = Invalide
+    VariantError = Invalide
+    CommunicationError = Invalide
+    DeviceError = Invalide
+    CHANGED_IN_CYCLIC_READING = Dynamic
 End Enum
 
 Public Enum ParameterStyle
@@ -89,6 +159,35 @@ Public Enum ParameterStyle
     Check
     Button
     ButtonExternControl
+    ''' <summary>
+    ''' A heading (separator) row: the label stands in the value column.
+    ''' </summary>
+    Heading
+    Hostname
+    SpinEdit
+    Structured
+    Time
+    [Readonly]
+
+    ' The names that the parameter grid and the data server write, each with the value of its
+    ' meaning.
+    NotSet = None
+    Edit = Text
+    Value = Text
+    Numerical = Text
+    ComboBox = List
+    COMBO = List
+    Enumerated = List
+    ValueList = List
+    Bitflags = BitList
+    BitEnumerated = BitList
+    RADIOBUTTON = Check
+    PB_BUTTON = Button
+    ButtonEdit = ButtonExternControl
+    ExternControl = ButtonExternControl
+    Control = ButtonExternControl
+    SEPARATOR = Heading
+    ValueStructure = Structured
 End Enum
 
 Public Enum TableNames
@@ -99,6 +198,23 @@ Public Enum TableNames
     DTM_GUI_APP_AREA
     DTM_GUI_ACT_AREA
     DTM_GUI_STATUSBAR
+
+    ' The GUI looks a table up, or names it in a message, by [Enum].GetName, so every name here
+    ' is a table name of its own and keeps a value of its own.
+    GUITable
+    IdentificationTable
+    ToolBarTable
+    NavigationTable
+    ApplicationAreaTable
+    ActionAreaTable
+    StatusBarTable
+    ConfigurationTable
+    GuiFDTMConfiguration
+    Pattern
+    CFG
+    ApplicationArea
+    NavigationArea
+    Params
 End Enum
 
 #End Region

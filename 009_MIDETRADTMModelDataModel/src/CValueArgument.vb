@@ -28,14 +28,14 @@ Public Class CValueArgument
 	''' <summary>
 	''' This only records the level for subclasses. No getter in this class reads it.
 	''' </summary>
-	Public Overridable Sub Attach(ByVal anUserLevel As Integer) Implements IFunctionArgument.Attach
+	Public Overridable Sub Attach(ByVal anUserLevel As Integer) Implements IFunctionNotify.Attach
 		m_nUserLevel = anUserLevel
 	End Sub
 
 	''' <summary>
 	''' This returns the zero value of ftEvent, so a subclass that ORs it in adds no event.
 	''' </summary>
-	Public Overridable Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent Implements IFunctionArgument.Detach
+	Public Overridable Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent Implements IFunctionNotify.Detach
 	End Function
 
 

@@ -176,7 +176,7 @@ namespace RENLENIX.PrivateFunction.Core
                     arg.ParameterFlags |= TParameterFlags.ERR;
                     arg.ErrorMessage = a_commarg.ResponseCodeText;
                 }
-                else if (a_commarg.CommunicationStatus != CommunicationStatus.NoError)
+                else if (a_commarg.CommunicationStatus != (int)CommunicationStatus.NoError)
                 {
                     arg.ParameterFlags |= TParameterFlags.ERR;
                     arg.ErrorMessage = string.Format("Communication Error [{0}]", a_commarg.CommunicationStatus.ToString());

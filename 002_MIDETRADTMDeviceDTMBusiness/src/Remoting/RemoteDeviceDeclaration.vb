@@ -369,31 +369,31 @@ Namespace Remoting
         End Sub
 
 #Region " Implements IFunctionArgumentEx "
-        Public ReadOnly Property Comment() As String Implements IFunctionArgumentEx.Comment, IFunctionArgument.Comment
+        Public ReadOnly Property Comment() As String Implements IFunctionArgumentEx.Comment
             Get
                 Return CStr(m_Args(CInt(Fields.Comment)))
             End Get
         End Property
 
-        Public ReadOnly Property CommunicationItem() As String Implements IFunctionArgumentEx.CommunicationItem, IFunctionArgument.CommunicationItem
+        Public ReadOnly Property CommunicationItem() As String Implements IFunctionArgumentEx.CommunicationItem
             Get
                 Return CStr(m_Args(CInt(Fields.CommunicationItem)))
             End Get
         End Property
 
-        Public ReadOnly Property DataSource() As TDataSource Implements IFunctionArgumentEx.DataSource, IFunctionArgument.DataSource
+        Public ReadOnly Property DataSource() As TDataSource Implements IFunctionArgumentEx.DataSource
             Get
                 Return CType(m_Args(CInt(Fields.DataSource)), TDataSource)
             End Get
         End Property
 
-        Public ReadOnly Property DefaultValue() As String Implements IFunctionArgumentEx.DefaultValue, IFunctionArgument.DefaultValue
+        Public ReadOnly Property DefaultValue() As String Implements IFunctionArgumentEx.DefaultValue
             Get
                 Return CStr(m_Args(CInt(Fields.DefaultValue)))
             End Get
         End Property
 
-        Public Property DirectoryFlags() As TDirectoryFlags Implements IFunctionArgumentEx.DirectoryFlags, IFunctionArgument.DirectoryFlags
+        Public Property DirectoryFlags() As TDirectoryFlags Implements IFunctionArgumentEx.DirectoryFlags
             Get
                 Return CType(m_Args(CInt(Fields.DirectoryFlags)), TDirectoryFlags)
             End Get
@@ -402,7 +402,7 @@ Namespace Remoting
             End Set
         End Property
 
-        Public Property DoubleValue() As Double Implements IFunctionArgumentEx.DoubleValue, IFunctionArgument.DoubleValue
+        Public Property DoubleValue() As Double Implements IFunctionArgumentEx.DoubleValue
             Get
                 ' When the stored type is String, the getter falls through and yields the default
                 ' 0 and not the stored number.
@@ -423,7 +423,7 @@ Namespace Remoting
             End Set
         End Property
 
-        Public Property ErrorMessage() As String Implements IFunctionArgumentEx.ErrorMessage, IFunctionArgument.ErrorMessage
+        Public Property ErrorMessage() As String Implements IFunctionArgumentEx.ErrorMessage
             Get
                 Return CStr(m_Args(CInt(Fields.ErrorMessage)))
             End Get
@@ -436,7 +436,7 @@ Namespace Remoting
             Return Nothing
         End Function
 
-        Public Property IconIndex() As Integer Implements IFunctionArgumentEx.IconIndex, IFunctionArgument.IconIndex
+        Public Property IconIndex() As Integer Implements IFunctionArgumentEx.IconIndex
             Get
                 Return CInt(m_Args(CInt(Fields.IconIndex)))
             End Get
@@ -445,13 +445,13 @@ Namespace Remoting
             End Set
         End Property
 
-        Public ReadOnly Property ID() As String Implements IFunctionArgumentEx.ID, IFunctionArgument.ID
+        Public ReadOnly Property ID() As String Implements IFunctionArgumentEx.ID
             Get
                 Return CStr(m_Args(CInt(Fields.ID)))
             End Get
         End Property
 
-        Public Property IntValue() As Integer Implements IFunctionArgumentEx.IntValue, IFunctionArgument.IntValue
+        Public Property IntValue() As Integer Implements IFunctionArgumentEx.IntValue
             Get
                 ' When the stored type is String, the getter yields the default 0.
                 If CType(m_Args(CInt(Fields.TypeCode)), TypeCode) <> TypeCode.String Then
@@ -466,12 +466,12 @@ Namespace Remoting
             End Set
         End Property
 
-        Public ReadOnly Property Name() As String Implements IFunctionArgumentEx.Name, IFunctionArgument.Name
+        Public ReadOnly Property Name() As String Implements IFunctionArgumentEx.Name
             Get
                 Return CStr(m_Args(CInt(Fields.Name)))
             End Get
         End Property
-        Public Property ParameterFlags() As TParameterFlags Implements IFunctionArgumentEx.ParameterFlags, IFunctionArgument.ParameterFlags
+        Public Property ParameterFlags() As TParameterFlags Implements IFunctionArgumentEx.ParameterFlags
             Get
                 Return CType(m_Args(CInt(Fields.ParameterFlags)), TParameterFlags)
             End Get
@@ -480,12 +480,12 @@ Namespace Remoting
             End Set
         End Property
 
-        Public ReadOnly Property Range() As String Implements IFunctionArgumentEx.Range, IFunctionArgument.Range
+        Public ReadOnly Property Range() As String Implements IFunctionArgumentEx.Range
             Get
                 Return CStr(m_Args(CInt(Fields.Range)))
             End Get
         End Property
-        Public Property SeparatorFlags() As TSeparatorFlags Implements IFunctionArgumentEx.SeparatorFlags, IFunctionArgument.SeparatorFlags
+        Public Property SeparatorFlags() As TSeparatorFlags Implements IFunctionArgumentEx.SeparatorFlags
             Get
                 Return CType(m_Args(CInt(Fields.SeparatorFlags)), TSeparatorFlags)
             End Get
@@ -494,13 +494,13 @@ Namespace Remoting
             End Set
         End Property
 
-        Public ReadOnly Property ShortName() As String Implements IFunctionArgumentEx.ShortName, IFunctionArgument.ShortName
+        Public ReadOnly Property ShortName() As String Implements IFunctionArgumentEx.ShortName
             Get
                 Return CStr(m_Args(CInt(Fields.ShortName)))
             End Get
         End Property
 
-        Public Property TreeItemFlags() As TTreeItemFlags Implements IFunctionArgumentEx.TreeItemFlags, IFunctionArgument.TreeItemFlags
+        Public Property TreeItemFlags() As TTreeItemFlags Implements IFunctionArgumentEx.TreeItemFlags
             Get
                 Return CType(m_Args(CInt(Fields.TreeItemFlags)), TTreeItemFlags)
             End Get
@@ -509,13 +509,13 @@ Namespace Remoting
             End Set
         End Property
 
-        Public ReadOnly Property Unit() As String Implements IFunctionArgumentEx.Unit, IFunctionArgument.Unit
+        Public ReadOnly Property Unit() As String Implements IFunctionArgumentEx.Unit
             Get
                 Return CStr(m_Args(CInt(Fields.Unit)))
             End Get
         End Property
 
-        Public Property Value() As String Implements IFunctionArgumentEx.Value, IFunctionArgument.Value
+        Public Property Value() As String Implements IFunctionArgumentEx.Value
             Get
                 Return CStr(m_Args(CInt(Fields.Value)))
             End Get

@@ -24,6 +24,19 @@ Namespace Remoting
         AllDataLoaded
         ValidModified ' Values changed localy, but cans be transfered to DTM
         InvalidModified 'Values changed localy, cannot be transfered to DTM, Parameter range overriden
+        ''' <summary>
+        ''' The data set no longer matches the device.
+        ''' </summary>
+        Is_outdated
+        ''' <summary>
+        ''' A checksum of the data set is available, or found invalid.
+        ''' </summary>
+        CRC_available
+        CRC_unvalid
+
+        ' The names that the data server writes, each with the value of its meaning.
+        Undefined = None
+        Is_uptodate = AllDataLoaded
 
     End Enum
 
@@ -38,6 +51,11 @@ Namespace Remoting
         ''' Persistent constant values
         ''' </summary>
         ReadOnly Property Name() As String
+
+        ''' <summary>
+        ''' The name together with the path of the parameter in the data model.
+        ''' </summary>
+        ReadOnly Property FullName() As String
 
         ''' <summary>
         ''' Current parameter value

@@ -50,6 +50,9 @@ Namespace Remoting
         ''' </summary>
         Sub SetDisturbed(ByVal abValue As Boolean)
 
+        Function OpenConnection() As Boolean
+        Sub CloseConnection()
+
     End Interface 'IGUICommunicator 
 
 End Namespace

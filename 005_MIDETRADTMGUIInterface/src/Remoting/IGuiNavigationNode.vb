@@ -55,6 +55,10 @@ Namespace Remoting
         Function UpdateNodeState() As ParameterState
 
         ReadOnly Property ToolTipText(ByVal aParameterName As String) As String
+        ''' <summary>
+        ''' The help id of the node's parameter of that name.
+        ''' </summary>
+        ReadOnly Property ParameterHelpContext(ByVal aParameterName As String) As String
 
         ''' <summary>
         ''' Optional defaults are compiled into the calling code. Changing "View" here does not

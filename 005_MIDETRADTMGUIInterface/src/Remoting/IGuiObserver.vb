@@ -17,6 +17,10 @@ Namespace Remoting
             ccDataModel = 1
             ccCommunication = 2
             ccComplete = 3
+            ''' <summary>
+            ''' A control property: global updates only, no GUI events.
+            ''' </summary>
+            CtxControlProperty = 4
         End Enum 'eControlingContext 
 
         ''' <summary>
@@ -69,6 +73,14 @@ Namespace Remoting
 
             ActionUpdateGUI
             DataModelUpdate
+
+            ' The names that the data server writes, each with the value of its meaning.
+            ShowGui = GuiUpdateAll
+            CommunicationStateChanged = SetCommunicationInProgressState
+            TransactionStateChanged = SetProcessProgress
+            ParameterStateChanged = SetDataSourceState
+            DataSetLoadedStateChanged = SetDataSourceState
+            DataArrived = DataModelUpdate
         End Enum 'GuiManEventType 
 
         ''' <summary>
