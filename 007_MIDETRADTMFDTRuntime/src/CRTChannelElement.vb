@@ -7,6 +7,9 @@ Public Class CRTChannelElement
   Public Enum eSignalType
     fcstInput
     fcstOutput
+    ' Other spellings of the same signal types.
+    Input = fcstInput
+    Output = fcstOutput
   End Enum
 
   <System.Runtime.InteropServices.ComVisible(False)> _
@@ -31,6 +34,18 @@ Public Enum eDataType
     fcdtBinary
     fcdtStructured
     fcdtDtmSpecific
+    ''' <summary>No known data type.</summary>
+    Unknown = -1
+    ' Device data types as the FDT channel types carry them (the bit length is kept apart).
+    [Boolean] = fcdtEnumerator
+    Int16 = fcdtInt
+    Int32 = fcdtInt
+    UInt16 = fcdtUnsigned
+    UInt32 = fcdtUnsigned
+    Float = fcdtFloat
+    TextCP437 = fcdtAscii
+    UnicodeLE = fcdtDtmSpecific
+    ByteString = fcdtBitString
   End Enum
 
   Private m_Tag As String

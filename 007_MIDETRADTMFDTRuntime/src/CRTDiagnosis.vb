@@ -155,7 +155,7 @@ Public Class CRTDiagnosis
 
             Dim paramList As IRTParameterList
             paramList = m_RTContext.DataModel.GetParameterList( _
-                "OFFLINE_COMPARE", Nothing)
+                "OFFLINE_COMPARE", DirectCast(Nothing, CRTFunctionCall))
 
             Return m_RTContext.DtmParameters.CompareXML(xmlCompare, _
                 m_RTContext, paramList, m_RTContext.DtmDeviceInfo)
@@ -270,7 +270,7 @@ Public Class CRTDiagnosis
                         ' serialized and then compared against paramList, which holds the
                         ' values just read into the dataset.
                         paramListOnlXml = m_RTContext.DataModel.GetParameterList(
-                            "ONLINE_COMPARE", Nothing)
+                            "ONLINE_COMPARE", DirectCast(Nothing, CRTFunctionCall))
                         xmlStrOfflineParams = m_RTContext.DtmParameters.CreateXML(m_RTContext, paramListOnlXml)
 
                         If (m_RTContext.DtmParameters.CompareXML(xmlStrOfflineParams, _

@@ -35,6 +35,15 @@ Public Class CRTDtmDataState
 		dssInvalidModified = 2      ''''' =2. An invalid data set modification has been finished
 		dssAllDataLoaded = 3        ''''' =3. Data are loaded on GoOnline and SetupDevice
 		dssZombie = 4               ''''' =4. Zombie state. Do not modifiy the data set after state has been set to zombie. No modification will be persisted after this state has been set. Zombie state meant for illegal DTMs.
+		Checksum_Available = 5      ' A checksum of the data set is available.
+		Checksum_Unvalid = 6        ' The data set's checksum does not match.
+		' Other spellings of the states above.
+		CleanState = dssDefault
+		DataSet_Empty = dssDefault
+		DownloadModified = dssValidModified
+		ValidateModified = dssInvalidModified
+		DataSet_Inconsistent = dssInvalidModified
+		DataSet_Consistent = dssAllDataLoaded
 	End Enum
 
 	''' <summary>

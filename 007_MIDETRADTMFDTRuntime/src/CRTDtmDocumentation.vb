@@ -90,11 +90,11 @@ Imports System.Runtime.InteropServices
                     XMLFrag = .GetInstanceXMLForm(aDocName, True, Nothing)
                     CRTDtmInformation.SupplyLanguageFormVariables(XMLFrag, RTContext)
                     CRTDtmInformation.SupplyPathFormVariables(XMLFrag, RTContext)
-                    .ReplaceXMLFormTag(XMLFrag, "DTMName", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmName), True)
-                    .ReplaceXMLFormTag(XMLFrag, "DTMVendor", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmVendor), True)
-                    .ReplaceXMLFormTag(XMLFrag, "DTMVersion", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmVersion), True)
-                    .ReplaceXMLFormTag(XMLFrag, "DTMDate", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmDate), True)
-                    .ReplaceXMLFormTag(XMLFrag, "DTMDescriptor", RTContext.DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmDescriptor), True)
+                    .ReplaceXMLFormTag(XMLFrag, "DTMName", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmName), True)
+                    .ReplaceXMLFormTag(XMLFrag, "DTMVendor", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmVendor), True)
+                    .ReplaceXMLFormTag(XMLFrag, "DTMVersion", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmVersion), True)
+                    .ReplaceXMLFormTag(XMLFrag, "DTMDate", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmDate), True)
+                    .ReplaceXMLFormTag(XMLFrag, "DTMDescriptor", RTContext.DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmDescriptor), True)
                     ' Device Info
                     DeviceInfo = RTContext.DtmDeviceInfo
                     .ReplaceXMLFormTag(XMLFrag, "ManufacturerId", DeviceInfo.ManufacturerId, True)

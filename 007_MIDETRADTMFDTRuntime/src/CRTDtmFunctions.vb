@@ -17,6 +17,13 @@ Imports System.Runtime.InteropServices
         fsfEnabled = &H4
         fsfHidden = &H8
         fsfSeparator = &H10
+        ''' <summary>The function needs a licence; it has no status attribute of its own.</summary>
+        Secured = &H20
+        ' Other spellings: Demo is the plain available (enabled) function, Hide hidden, and
+        ' RTInHibitedByApplication no flag at all (disabled).
+        Demo = fsfEnabled
+        Hide = fsfHidden
+        RTInHibitedByApplication = fsfNone
     End Enum
 
     <ComVisible(False)> Public Class CRTFunctionFilter

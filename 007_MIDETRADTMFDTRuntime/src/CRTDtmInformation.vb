@@ -47,13 +47,13 @@ Imports MIDETRA.DTM.FDT.Runtime.CRTConvStr
     Public Shared Sub SupplyDtmPropertyFormVariables(ByRef aXmlFrag As String, ByVal aRTContext As MIDETRA.DTM.FDT.Runtime.CRTContext)
         Dim DataModel As IRTDataModel = aRTContext.DataModel
         With aRTContext.XmlHelpers
-            .ReplaceXMLFormTag(aXmlFrag, "DTMName", CType(DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmName), String), True)
-            .ReplaceXMLFormTag(aXmlFrag, "DTMVendor", CType(DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmVendor), String), True)
-            .ReplaceXMLFormTag(aXmlFrag, "DTMVersion", CType(DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmVersion), String), True)
+            .ReplaceXMLFormTag(aXmlFrag, "DTMName", CType(DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmName), String), True)
+            .ReplaceXMLFormTag(aXmlFrag, "DTMVendor", CType(DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmVendor), String), True)
+            .ReplaceXMLFormTag(aXmlFrag, "DTMVersion", CType(DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmVersion), String), True)
             ' The date is passed as the raw data-model item, without the String conversion used
             ' for the other properties.
-            .ReplaceXMLFormTag(aXmlFrag, "DTMDate", DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmDate), True)
-            .ReplaceXMLFormTag(aXmlFrag, "DTMDescriptor", CType(DataModel.Item(IRTDataModel.RTDtmPropertyKey.DtmDescriptor), String), True)
+            .ReplaceXMLFormTag(aXmlFrag, "DTMDate", DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmDate), True)
+            .ReplaceXMLFormTag(aXmlFrag, "DTMDescriptor", CType(DataModel.DtmProperty(IRTDataModel.RTDtmPropertyKey.DtmDescriptor), String), True)
         End With ' .XMLHelpers
     End Sub ' SupplyDtmPropertyFormVariables
 

@@ -725,7 +725,7 @@ Public Class CRTDtmParameters
     Public Function CompareXML(ByVal xmlString As String, _
                                 ByVal RTContext As CRTContext, _
                                 ByVal aParameterList As IRTParameterList, _
-                                ByVal aDeviceInfo As CRTDtmInit) As Boolean
+                                Optional ByVal aDeviceInfo As CRTDtmInit = Nothing) As Boolean
 
         CompareXML = False
         Try

@@ -258,6 +258,15 @@ Imports FDT121 = Jigfdt.fdt100
         End Get
     End Property
 
+    ''' <summary>
+    ''' From this version on, device type attributes are written inline.
+    ''' </summary>
+    Public Shared ReadOnly Property FdtVersion203() As FdtVersion
+        Get
+            Return m_FdtVersion203
+        End Get
+    End Property
+
 #End Region
 
 #Region "Member Fields"
@@ -276,4 +285,5 @@ Imports FDT121 = Jigfdt.fdt100
     ' Privates
     Private Shared m_DefaultFdtVersion As New FdtVersion("1.2")
     Private Shared m_FdtVersion121 As New FdtVersion("1.2.1")
+    Private Shared m_FdtVersion203 As New FdtVersion("2.0.3")
 End Class

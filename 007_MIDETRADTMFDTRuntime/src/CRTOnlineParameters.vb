@@ -21,6 +21,12 @@ Public Class CRTOnlineParameters
         otsDownloading
         otsUploadValidating
         otsDownloadValidating
+        ' Other spellings of the same states.
+        Idle = otsNone
+        Uploading = otsUploading
+        Downloading = otsDownloading
+        Validating = otsUploadValidating
+        DevCheck = otsDownloadValidating
     End Enum
 
     Private m_OnlineTransactionState As RTOnlineTransactionState

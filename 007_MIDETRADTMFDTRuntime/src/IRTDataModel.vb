@@ -171,6 +171,13 @@ Public Interface IRTDataModel
     ''' Fixed at 100, apart from the standard keys, as the protocol specific key.
     ''' </summary>
     ProtocolSpecificData = 100
+    ' Other spellings of the same keys.
+    DeviceAddress = Address
+    DeviceTag = Tag
+    ApuKey = API
+    BMCP = BusMasterConfigurationPart
+    Communication = BusMasterConfigurationPart
+    FDT_DeviceStatus = FDTDeviceStatus
   End Enum
 
   ''' <summary>
@@ -184,5 +191,11 @@ Public Interface IRTDataModel
     DtmName
     DtmVendor
     DtmVersion
+    ' Other spellings of the same keys.
+    BuildDate = DtmDate
+    Description = DtmDescriptor
+    Name = DtmName
+    Vendor = DtmVendor
+    Version = DtmVersion
   End Enum
 End Interface

@@ -34,5 +34,9 @@ Public Interface IRTPersist
     ''' </summary>
     dpsPersistent
     dpsTransient
+    ' Other spellings of transient: the data changed and is not saved yet.
+    Modified = dpsTransient
+    Dirty = dpsTransient
+    DoneOKDirty = dpsTransient
   End Enum
 End Interface

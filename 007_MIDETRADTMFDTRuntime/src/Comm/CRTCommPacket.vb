@@ -51,6 +51,15 @@ Namespace Comm
             cstCommunicationError
             cstAbort
             cstServiceError
+            ' Other spellings of the same schema types.
+            ConnectRequest = cstConnectRequest
+            ConnectResponse = cstConnectResponse
+            DisconnectRequest = cstDisconnectRequest
+            DisconnectResponse = cstDisconnectResponse
+            DataExchangeRequest = cstDataExchangeRequest
+            DataExchangeResponse = cstDataExchangeResponse
+            CommErr = cstCommunicationError
+            Abort = cstAbort
         End Enum
         <ComVisible(False)> _
         Public Enum RTTriState
@@ -60,6 +69,10 @@ Namespace Comm
             ''' StateFalse is 0 and StateTrue is 1, so -1 marks "not set".
             ''' </summary>
             StateUndefined = -1
+            ' Other spellings of the same states.
+            B_false = StateFalse
+            B_true = StateTrue
+            Undefined = StateUndefined
         End Enum
         ''' ------------------------------------------------------------------------------------------------
         ''' <summary>

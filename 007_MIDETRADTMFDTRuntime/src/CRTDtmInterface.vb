@@ -1,0 +1,771 @@
+Imports System.Runtime.InteropServices
+Imports Jigfdt.Fdt100
+Imports MIDETRA.DTM.FDT.Channels
+Imports MIDETRA.DTM.Global.Tracing
+
+''' <summary>
+''' The FDT-facing DTM object: it implements the DTM interfaces the frame calls and hands each
+''' call to the runtime objects of its context (device information, functions, parameters,
+''' online transfer, diagnosis, single data access, channels, data state, communicator). Every
+''' call runs with the call queue locked, so calls queued meanwhile run after it. Derived classes
+''' supply the device's data model and functions and override the Protected IDtm_ members.
+''' </summary>
+<ComVisible(True)> _
+<ClassInterface(ClassInterfaceType.None)> _
+Public Class CRTDtmInterface
+    Inherits CRTInterfaceWrapper
+    Implements IDtm, IDtmParameter, IDtmOnlineParameter, IDtmDocumentation, IDtmChannel, _
+               IDtmDiagnosis, IDtmOnlineDiagnosis, IDtmSingleDeviceDataAccess, IDtmSingleInstanceDataAccess, _
+               IFdtCommunicationEvents, IDtmEvents
+
+#Region "Sub types"
+
+    ''' <summary>
+    ''' Events inside the DTM (DtmEvent). LanguageChanged is RTLCIDChanged.
+    ''' </summary>
+    <ComVisible(False)> _
+    Public Enum RTDtmEventType
+        ''' <summary>The FDT state changed; the parameter is the new state.</summary>
+        RTCoreEvent
+        RTLCIDChanged
+        LanguageChanged = RTLCIDChanged
+        FDTEventRequestAfterLoad
+        FDTEventRequestBeforeSave
+        CommunicationStateChanged
+        FdtDownloadStarted
+        FdtDownloadEnded
+        FdtUploadStarted
+        FdtUploadEnded
+        FdtLock
+        FdtUnlock
+        GuiAppropriateGuiLabelChanged
+        GuiUpdateAll
+        GuiValidateData
+        ReversableParamUpdateStart
+        ReversableParamUpdateEnd
+    End Enum
+
+    ''' <summary>
+    ''' The FDT state of the DTM, in the order it goes through them. Configured (after InitNew or
+    ''' load) is also ApplicationLoaded, DeviceConfigurationMode; offline with a channel is
+    ''' dfsCommunicationSet (DeviceOffline); dfsOnline is DeviceOnline (DeviceOnlineMode).
+    ''' </summary>
+    <ComVisible(False)> _
+    Public Enum RTDtmFdtState
+        dfsCreated = 0
+        dfsEnvironmentSet = 1
+        dfsConfigured = 2
+        Configured = dfsConfigured
+        ApplicationLoaded = dfsConfigured
+        DeviceConfigurationMode = dfsConfigured
+        dfsCommunicationSet = 3
+        DeviceOffline = dfsCommunicationSet
+        dfsGoingOnline = 4
+        DeviceOfflineToOnline = dfsGoingOnline
+        dfsOnline = 5
+        DeviceOnline = dfsOnline
+        DeviceOnlineMode = dfsOnline
+        dfsGoingOffline = 6
+        DeviceOnlineToOffline = dfsGoingOffline
+        dfsAborting = 7
+        Aborting = dfsAborting
+        dfsTerminated = 8
+        Terminated = dfsTerminated
+    End Enum
+
+    ''' <summary>Operations ProhibitKeyOperation may veto.</summary>
+    <ComVisible(False)> _
+    Public Enum RTKeyOperation
+        RTConfigure
+        RTDownload
+        RTOnline
+        RTInclude
+        RTCommission
+        LoadData
+        SaveData
+    End Enum
+
+#End Region
+
+    Private Const GENERIC_DATASET_ID As String = "{7A0F5BB4-3E61-4D0C-9F3B-2B51F6D7D0C1}"
+
+    Private Shared ReadOnly m_GenericDataSetFormat As New CRTDtmInit.RTDataSetFormat(GENERIC_DATASET_ID, "Runtime data set")
+    Private Shared ReadOnly m_SupportedGenericDataSetFormats As CRTDtmInit.RTDataSetFormat() = _
+        New CRTDtmInit.RTDataSetFormat() {New CRTDtmInit.RTDataSetFormat(GENERIC_DATASET_ID, "Runtime data set", "full")}
+
+    Private m_FdtState As RTDtmFdtState = RTDtmFdtState.dfsCreated
+    Private ReadOnly m_InQueue As CRTCallQueue
+    Private ReadOnly m_Diagnosis As CRTDiagnosis
+    Private ReadOnly m_SingleData As CRTDtmSingleData
+
+    Public Sub New(ByVal aRTContext As CRTContext)
+        MyBase.New(aRTContext)
+        aRTContext.DtmInterface = Me
+        m_InQueue = New CRTCallQueue(False)
+        m_Diagnosis = New CRTDiagnosis(aRTContext)
+        m_SingleData = New CRTDtmSingleData(aRTContext)
+    End Sub
+
+#Region "Runtime members"
+
+    ''' <summary>The data set format the runtime writes (shared by all DTMs of the runtime).</summary>
+    Public Shared ReadOnly Property GenericDataSetFormat() As CRTDtmInit.RTDataSetFormat
+        Get
+            Return m_GenericDataSetFormat
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property SupportedGenericDataSetFormats() As CRTDtmInit.RTDataSetFormat()
+        Get
+            Return m_SupportedGenericDataSetFormats
+        End Get
+    End Property
+
+    ''' <summary>The FDT version the DTM implements.</summary>
+    Public Overridable ReadOnly Property DtmFdtVersion() As CRTFdtVersionInfo.FdtVersion
+        Get
+            Return CRTFdtVersionInfo.FdtVersion121
+        End Get
+    End Property
+
+    Public ReadOnly Property FdtState() As RTDtmFdtState
+        Get
+            Return m_FdtState
+        End Get
+    End Property
+
+    ''' <summary>Sets the FDT state and raises RTCoreEvent for a change.</summary>
+    Protected Sub SetFdtState(ByVal aState As RTDtmFdtState)
+        If m_FdtState = aState Then Return
+        m_FdtState = aState
+        DtmEvent(RTDtmEventType.RTCoreEvent, aState)
+    End Sub
+
+    Public ReadOnly Property InQueue() As CRTCallQueue
+        Get
+            Return m_InQueue
+        End Get
+    End Property
+
+    ''' <summary>Events inside the DTM; derived classes react to them.</summary>
+    Public Overridable Sub DtmEvent(ByVal aEvent As RTDtmEventType, Optional ByVal aEventParameter As Object = Nothing)
+        Tracer.ReportMessage(String.Format("DtmEvent {0} ({1})", aEvent, aEventParameter), ITracer.RTSeverity.Debug)
+    End Sub
+
+    ''' <summary>True vetoes the operation; by default nothing is vetoed.</summary>
+    Public Overridable Function ProhibitKeyOperation(ByVal aOperationKey As RTKeyOperation) As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' The communicator's connection changed: the online states follow it.
+    ''' </summary>
+    Friend Sub OnCommStateChanged(ByVal aState As CRTCommunicator.RTCommunicatorCommState)
+        If m_FdtState < RTDtmFdtState.dfsCommunicationSet OrElse m_FdtState >= RTDtmFdtState.dfsAborting Then Return
+        Dim NewState As RTDtmFdtState
+        Select Case aState
+            Case CRTCommunicator.RTCommunicatorCommState.Connecting
+                NewState = RTDtmFdtState.dfsGoingOnline
+            Case CRTCommunicator.RTCommunicatorCommState.Connected
+                NewState = RTDtmFdtState.dfsOnline
+            Case CRTCommunicator.RTCommunicatorCommState.Disconnecting
+                NewState = RTDtmFdtState.dfsGoingOffline
+            Case Else
+                NewState = RTDtmFdtState.dfsCommunicationSet
+        End Select
+        If NewState <> m_FdtState Then
+            SetFdtState(NewState)
+            DtmEvent(RTDtmEventType.CommunicationStateChanged, aState)
+        End If
+    End Sub
+
+    Private Function EnterCall(ByVal aMethod As System.Reflection.MethodBase, ByVal ParamArray aArgs() As Object) As Boolean
+        Tracer.EnterMethod(aMethod, aArgs)
+        m_InQueue.LockQueue()
+        Return True
+    End Function
+
+    Private Sub LeaveCall(ByVal aResult As Object)
+        Try
+            m_InQueue.UnlockQueue()
+        Finally
+            Tracer.LeaveMethod(aResult)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "IDtm"
+
+    Protected Overridable Function IDtm_Environment(ByVal SystemTag As String, ByVal container As IFdtContainer) As Boolean
+        RTContext.SystemTag = SystemTag
+        RTContext.FDTContainer.FdtContainer = container
+        If m_FdtState < RTDtmFdtState.dfsEnvironmentSet Then SetFdtState(RTDtmFdtState.dfsEnvironmentSet)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Reads the device type (an fdt:DtmDeviceType document), initializes the registered persist
+    ''' objects and creates the data model.
+    ''' </summary>
+    Protected Overridable Function IDtm_InitNew(ByVal deviceType As String) As Boolean
+        Dim DtmInit As New CRTDtmInit
+        If Not DtmInit.ReadXML(deviceType, RTContext) Then Return False
+        RTContext.DtmDataState.InitNew(DtmInit)
+        If RTContext.DataModel IsNot Nothing Then RTContext.DataModel.CreateDataModel(RTContext.DtmDeviceInfo)
+        SetFdtState(RTDtmFdtState.dfsConfigured)
+        DtmEvent(RTDtmEventType.FDTEventRequestAfterLoad, Nothing)
+        Return True
+    End Function
+
+    Protected Overridable Function IDtm_Config(ByVal userInformation As String) As Boolean
+        Return RTContext.UserInformation.ReadXML(userInformation, RTContext)
+    End Function
+
+    Protected Overridable Function IDtm_SetLanguage(ByVal LanguageId As Integer) As Boolean
+        RTContext.CurrentLanguageId = LanguageId
+        DtmEvent(RTDtmEventType.RTLCIDChanged, LanguageId)
+        Return True
+    End Function
+
+    Protected Overridable Function IDtm_GetInformation(ByVal parameterPath As String) As String
+        Return New CRTDtmInformation().CreateXML(RTContext)
+    End Function
+
+    ''' <summary>The function list for the operation phase of the operationState document.</summary>
+    Protected Overridable Function IDtm_GetFunctions(ByVal OperationState As String) As String
+        If RTContext.FunctionMan Is Nothing Then Return String.Empty
+        Dim Phase As New CRTOperationPhase
+        If Not Phase.ReadXML(OperationState, RTContext) Then Return String.Empty
+        Return RTContext.FunctionMan.GetFunctionsXML(Phase.OperationPhase)
+    End Function
+
+    Protected Overridable Function IDtm_InvokeFunctionRequest(ByVal invokeId As String, ByVal functionCall As String) As Boolean
+        If RTContext.FunctionMan Is Nothing Then Return False
+        Dim FuncCall As New CRTFunctionCall
+        If Not FuncCall.ReadXML(functionCall, RTContext) Then Return False
+        Return RTContext.FunctionMan.InvokeFunctionRequest(invokeId, FuncCall)
+    End Function
+
+    Protected Overridable Function IDtm_SetCommunication(ByVal communication As IFdtCommunication) As Boolean
+        If m_FdtState < RTDtmFdtState.dfsConfigured OrElse m_FdtState >= RTDtmFdtState.dfsAborting Then
+            RTContext.LogErrorMessage(RTContext.GetRuntimeDictionaryMessage("operation_invalid_fdt_state"))
+            Return False
+        End If
+        RTContext.Communicator.FdtCommunication = communication
+        SetFdtState(If(communication Is Nothing, RTDtmFdtState.dfsConfigured, RTDtmFdtState.dfsCommunicationSet))
+        DtmEvent(RTDtmEventType.CommunicationStateChanged, RTContext.Communicator.CommState)
+        Return True
+    End Function
+
+    Protected Overridable Function IDtm_PrepareToReleaseCommunication() As Boolean
+        If RTContext.Communicator.IsConnected OrElse RTContext.Communicator.CommunicationIsBusy Then
+            RTContext.Communicator.AbortCommunication()
+        End If
+        Return True
+    End Function
+
+    Protected Overridable Function IDtm_ReleaseCommunication() As Boolean
+        RTContext.Communicator.FdtCommunication = Nothing
+        If m_FdtState >= RTDtmFdtState.dfsCommunicationSet AndAlso m_FdtState < RTDtmFdtState.dfsAborting Then
+            SetFdtState(RTDtmFdtState.dfsConfigured)
+            DtmEvent(RTDtmEventType.CommunicationStateChanged, RTContext.Communicator.CommState)
+        End If
+        Return True
+    End Function
+
+    Protected Overridable Function IDtm_PrepareToRelease() As Boolean
+        SetFdtState(RTDtmFdtState.dfsAborting)
+        Return True
+    End Function
+
+    Protected Overridable Function IDtm_PrepareToDelete() As Boolean
+        Return True
+    End Function
+
+    ''' <summary>Frees what the environment gave the DTM; the DTM is terminated afterwards.</summary>
+    Protected Overridable Sub ReleaseEnvironment()
+        RTContext.Communicator.FdtCommunication = Nothing
+        RTContext.FDTContainer.FdtContainer = Nothing
+        SetFdtState(RTDtmFdtState.dfsTerminated)
+    End Sub
+
+    Private Function Environment(ByVal systemTag As String, ByVal container As IFdtContainer) As Boolean Implements IDtm.Environment
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), systemTag)
+        Try
+            bRet = IDtm_Environment(systemTag, container)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function Config(ByVal userInformation As String) As Boolean Implements IDtm.Config
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), userInformation)
+        Try
+            bRet = IDtm_Config(userInformation)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function InitNew(ByVal deviceType As String) As Boolean Implements IDtm.InitNew
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), deviceType)
+        Try
+            bRet = IDtm_InitNew(deviceType)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function SetLanguage(ByVal languageId As Integer) As Boolean Implements IDtm.SetLanguage
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), languageId)
+        Try
+            bRet = IDtm_SetLanguage(languageId)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function GetInformation(ByVal parameterPath As String) As String Implements IDtm.GetInformation
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), parameterPath)
+        Try
+            sRet = IDtm_GetInformation(parameterPath)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+    Private Function GetFunctions(ByVal operationState As String) As String Implements IDtm.GetFunctions
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), operationState)
+        Try
+            sRet = IDtm_GetFunctions(operationState)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+    Private Function InvokeFunctionRequest(ByVal invokeId As String, ByVal functionCall As String) As Boolean Implements IDtm.InvokeFunctionRequest
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, functionCall)
+        Try
+            bRet = IDtm_InvokeFunctionRequest(invokeId, functionCall)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function SetCommunication(ByVal communication As IFdtCommunication) As Boolean Implements IDtm.SetCommunication
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            bRet = IDtm_SetCommunication(communication)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function PrepareToReleaseCommunication() As Boolean Implements IDtm.PrepareToReleaseCommunication
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            bRet = IDtm_PrepareToReleaseCommunication()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function ReleaseCommunication() As Boolean Implements IDtm.ReleaseCommunication
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            bRet = IDtm_ReleaseCommunication()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    ''' <summary>
+    ''' The frame releases the DTM: Aborting, then the environment is freed (Terminated).
+    ''' </summary>
+    Private Function PrepareToRelease() As Boolean Implements IDtm.PrepareToRelease
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            bRet = IDtm_PrepareToRelease()
+            If bRet Then ReleaseEnvironment()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function PrepareToDelete() As Boolean Implements IDtm.PrepareToDelete
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            bRet = IDtm_PrepareToDelete()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+#End Region
+
+#Region "IDtmParameter, IDtmOnlineParameter, IDtmDocumentation, IDtmChannel"
+
+    Private Function GetParameters(ByVal parameterPath As String) As String Implements IDtmParameter.GetParameters
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), parameterPath)
+        Try
+            If RTContext.DataModel IsNot Nothing Then
+                sRet = RTContext.DtmParameters.CreateXML(RTContext, RTContext.DataModel.GetParameterList(parameterPath))
+            End If
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+    Private Function SetParameters(ByVal parameterPath As String, ByVal xmlDocument As String) As Boolean Implements IDtmParameter.SetParameters
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), parameterPath, xmlDocument)
+        Try
+            If RTContext.DataModel IsNot Nothing Then
+                bRet = RTContext.DtmParameters.ReadXML(xmlDocument, RTContext, RTContext.DataModel.GetParameterList(parameterPath))
+            End If
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function Upload(ByVal invokeId As String, ByVal parameterPath As String) As Boolean Implements IDtmOnlineParameter.Upload
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, parameterPath)
+        Try
+            If RTContext.DataModel IsNot Nothing Then bRet = RTContext.DataModel.TriggerUpDownload(invokeId, parameterPath, False)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function Download(ByVal invokeId As String, ByVal parameterPath As String) As Boolean Implements IDtmOnlineParameter.Download
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, parameterPath)
+        Try
+            If RTContext.DataModel IsNot Nothing AndAlso Not ProhibitKeyOperation(RTKeyOperation.RTDownload) Then
+                bRet = RTContext.DataModel.TriggerUpDownload(invokeId, parameterPath, True)
+            End If
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function CancelAction(ByVal invokeId As String) As Boolean Implements IDtmOnlineParameter.CancelAction
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId)
+        Try
+            If RTContext.DataModel IsNot Nothing Then bRet = RTContext.DataModel.CancelUpDownload(invokeId)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function GetDocumentation(ByVal functionCall As String) As String Implements IDtmDocumentation.GetDocumentation
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), functionCall)
+        Try
+            Dim FuncCall As New CRTFunctionCall
+            If RTContext.FunctionMan IsNot Nothing AndAlso FuncCall.ReadXML(functionCall, RTContext) Then
+                sRet = RTContext.FunctionMan.GetDocumentationXML(FuncCall)
+            End If
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+    ''' <summary>The data model's channels, each as an IFdtChannel keyed by its id.</summary>
+    Private Function GetChannels() As IFdtChannelCollection Implements IDtmChannel.GetChannels
+        Dim Channels As New CRTFdtChannelCollection
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            Dim ChannelList As IRTChannelList = Nothing
+            If RTContext.DataModel IsNot Nothing Then ChannelList = RTContext.DataModel.GetChannelList()
+            If ChannelList IsNot Nothing Then
+                Dim Channel As IRTChannel = ChannelList.First()
+                While Channel IsNot Nothing
+                    Channels.AddChannel(New CRTDtmChannelInterface(RTContext, Channel, Tracer), Channel.ChannelId)
+                    Channel = ChannelList.NextOf(Channel)
+                End While
+            End If
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(Channels.Count)
+        End Try
+        Return Channels
+    End Function
+
+#End Region
+
+#Region "IDtmDiagnosis, IDtmOnlineDiagnosis"
+
+    Private Function InitCompare(ByVal systemTag As String) As Boolean Implements IDtmDiagnosis.InitCompare
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), systemTag)
+        Try
+            bRet = m_Diagnosis.InitCompare(systemTag)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function Compare() As Boolean Implements IDtmDiagnosis.Compare
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            bRet = m_Diagnosis.Compare()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function ReleaseCompare() As Boolean Implements IDtmDiagnosis.ReleaseCompare
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            bRet = m_Diagnosis.ReleaseCompare()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function OnlineCompare() As String Implements IDtmOnlineDiagnosis.OnlineCompare
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            sRet = m_Diagnosis.OnlineCompare()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+    Private Function GetDeviceStatus() As String Implements IDtmOnlineDiagnosis.GetDeviceStatus
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            sRet = m_Diagnosis.ReadDeviceStatus()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+#End Region
+
+#Region "IDtmSingleDeviceDataAccess, IDtmSingleInstanceDataAccess"
+
+    Private Function ItemListRequest(ByVal invokeId As String) As Boolean Implements IDtmSingleDeviceDataAccess.ItemListRequest
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId)
+        Try
+            m_SingleData.DeviceItemListRequest(invokeId)
+            Return True
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+            Return False
+        Finally
+            LeaveCall(Nothing)
+        End Try
+    End Function
+
+    Private Function ReadRequest(ByVal invokeId As String, ByVal itemSelectionList As String) As Boolean Implements IDtmSingleDeviceDataAccess.ReadRequest
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, itemSelectionList)
+        Try
+            m_SingleData.DeviceReadRequest(invokeId, itemSelectionList)
+            Return True
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+            Return False
+        Finally
+            LeaveCall(Nothing)
+        End Try
+    End Function
+
+    Private Function WriteRequest(ByVal invokeId As String, ByVal itemList As String) As Boolean Implements IDtmSingleDeviceDataAccess.WriteRequest
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, itemList)
+        Try
+            m_SingleData.DeviceWriteRequest(invokeId, itemList)
+            Return True
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+            Return False
+        Finally
+            LeaveCall(Nothing)
+        End Try
+    End Function
+
+    Private Function CancelRequest(ByVal invokeId As String) As Boolean Implements IDtmSingleDeviceDataAccess.CancelRequest
+        Dim bRet As Boolean = False
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId)
+        Try
+            bRet = m_SingleData.DeviceCancelRequest(invokeId)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(bRet)
+        End Try
+        Return bRet
+    End Function
+
+    Private Function GetItemList() As String Implements IDtmSingleInstanceDataAccess.GetItemList
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        Try
+            sRet = m_SingleData.CreateInstanceItemList()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+    Private Function Read(ByVal itemSelectionList As String) As String Implements IDtmSingleInstanceDataAccess.Read
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), itemSelectionList)
+        Try
+            sRet = m_SingleData.ReadInstanceData(itemSelectionList)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+    Private Function Write(ByVal itemList As String) As String Implements IDtmSingleInstanceDataAccess.Write
+        Dim sRet As String = String.Empty
+        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), itemList)
+        Try
+            sRet = m_SingleData.WriteInstanceData(itemList)
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(sRet)
+        End Try
+        Return sRet
+    End Function
+
+#End Region
+
+#Region "IFdtCommunicationEvents, IDtmEvents"
+
+    Private Sub OnConnectResponse(ByVal invokeId As String, ByVal response As String) Implements IFdtCommunicationEvents.OnConnectResponse
+        RTContext.Communicator.OnConnectResponse(invokeId, response)
+    End Sub
+
+    Private Sub OnDisconnectResponse(ByVal invokeId As String, ByVal response As String) Implements IFdtCommunicationEvents.OnDisconnectResponse
+        RTContext.Communicator.OnDisconnectResponse(invokeId, response)
+    End Sub
+
+    Private Sub OnTransactionResponse(ByVal invokeId As String, ByVal response As String) Implements IFdtCommunicationEvents.OnTransactionResponse
+        RTContext.Communicator.OnTransactionResponse(invokeId, response)
+    End Sub
+
+    Private Sub OnAbort(ByVal communicationReference As String) Implements IFdtCommunicationEvents.OnAbort
+        RTContext.Communicator.OnAbort(communicationReference)
+    End Sub
+
+    Private Function OnLockDataSet(ByVal systemTag As String, ByVal userName As String) As Boolean Implements IDtmEvents.OnLockDataSet
+        RTContext.DtmDataState.OnLockDataSet(systemTag, userName)
+        Return True
+    End Function
+
+    Private Function OnUnlockDataSet(ByVal systemTag As String, ByVal userName As String) As Boolean Implements IDtmEvents.OnUnlockDataSet
+        Return RTContext.DtmDataState.OnUnlockDataSet(systemTag, userName)
+    End Function
+
+    Private Function OnParameterChanged(ByVal systemTag As String, ByVal parameterPath As String) As Boolean Implements IDtmEvents.OnParameterChanged
+        RTContext.DtmDataState.OnParameterChanged(systemTag, parameterPath)
+        Return True
+    End Function
+
+    Private Function OnChildParameterChanged(ByVal systemTag As String) As Boolean Implements IDtmEvents.OnChildParameterChanged
+        RTContext.DtmDataState.OnChildParameterChanged(systemTag)
+        Return True
+    End Function
+
+#End Region
+
+End Class
