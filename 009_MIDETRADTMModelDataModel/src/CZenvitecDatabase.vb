@@ -2,7 +2,7 @@ Option Explicit
 
 Imports LANTAVIA.Libraries.VirtDatabase
 Imports LANTAVIA.Libraries.EventLog
-Imports SAMSON.TurboDataSet
+Imports IXRIRIO.TurboDataSet
 
 Imports MIDETRA.DTM.FW.Versions
 

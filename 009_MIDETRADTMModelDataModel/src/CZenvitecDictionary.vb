@@ -4,7 +4,7 @@ Imports LANTAVIA.Libraries.VirtDatabase
 Imports LANTAVIA.Libraries.Core
 Imports LANTAVIA.Libraries.ProcessModel
 Imports LANTAVIA.Libraries.EventLog
-Imports SAMSON.TurboDataSet
+Imports IXRIRIO.TurboDataSet
 
 Imports MIDETRA.DTM.FW.Versions
 Imports System.Collections.Generic

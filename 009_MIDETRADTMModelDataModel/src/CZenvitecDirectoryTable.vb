@@ -4,7 +4,7 @@ Option Explicit
 Imports LANTAVIA.Libraries.VirtDatabase
 Imports LANTAVIA.Libraries.ProcessModel
 Imports LANTAVIA.Libraries.EventLog
-Imports SAMSON.TurboDataSet
+Imports IXRIRIO.TurboDataSet
 
 ''' <summary>
 ''' Typed access to the view, state and pre/post read, edit and write rule columns of a

@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports LANTAVIA.Libraries.EventLog
 Imports LANTAVIA.Libraries.VirtDatabase
-Imports SAMSON
+Imports IXRIRIO
 
 ''' <summary>
 ''' Tree table: parent and child links between items plus per-row access columns, opened under

@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports LANTAVIA.Libraries.EventLog
 Imports LANTAVIA.Libraries.Core
-Imports SAMSON
+Imports IXRIRIO
 
 ''' <summary>
 ''' Base for tables whose actual name depends on the device version; the type name is resolved

@@ -4,7 +4,7 @@ Option Explicit On
 Imports LANTAVIA.Libraries
 Imports LANTAVIA.Libraries.EventLog
 Imports LANTAVIA.Libraries.VirtDatabase
-Imports SAMSON
+Imports IXRIRIO
 
 ''' <summary>
 ''' Version table: each row ties a device version, manufacturer, device type and subdevice type to

@@ -4,7 +4,6 @@ using System.Collections;
 using LANTAVIA.Libraries.Core;
 using LANTAVIA.Libraries.ProcessModel;
 using LANTAVIA.Libraries.VirtDatabase;
-using LANTAVIA.Libraries.Events;
 
 using MIDETRA.DTM.DeviceDTM.Business;
 using MIDETRA.DTM.FDT.Runtime;

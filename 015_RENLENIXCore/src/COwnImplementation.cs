@@ -16,7 +16,6 @@ using LANTAVIA.Libraries.Signature;
 using LANTAVIA.Libraries.EventLog;
 using MIDETRA.DTM.DeviceDTM.Business;
 using MIDETRA.DTM.Model;
-using LANTAVIA.Libraries.PersistentData;
 
 namespace RENLENIX.Core
 {

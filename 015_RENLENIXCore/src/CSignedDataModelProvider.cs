@@ -1,7 +1,6 @@
 using System;
 
 using LANTAVIA.Libraries.Core;
-using LANTAVIA.Libraries.SysDiag;
 using LANTAVIA.Libraries.Signature;
 
 using MIDETRA.DTM.Model.DataModel;

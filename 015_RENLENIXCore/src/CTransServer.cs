@@ -6,7 +6,6 @@ using System.Reflection;
 using LANTAVIA.Libraries.Core;
 using LANTAVIA.Libraries.Signature;
 using LANTAVIA.Libraries.ProcessModel;
-using LANTAVIA.Libraries.Events;
 
 using MIDETRA.DTM.DeviceDTM.Business;
 using MIDETRA.DTM.FDT.Runtime;

@@ -5,7 +5,6 @@ using System.Diagnostics;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using MIDETRA.DTM.PrivateFunctions;
-using LANTAVIA.Devices.DTM.DataModel;
 using LANTAVIA.Libraries.EventLog;
 
 namespace RENLENIX.PrivateFunction.Core

@@ -1,6 +1,5 @@
 using System;
 using System.Xml.Serialization;
-using LANTAVIA.Core.PrimitiveTypes;
 using LANTAVIA.Libraries.Core;
 using LANTAVIA.Libraries.ProcessModel;
 

@@ -1,6 +1,5 @@
 using System.Collections;
 
-using LANTAVIA.Core.PrimitiveTypes;
 using LANTAVIA.Libraries.Core;
 using LANTAVIA.Libraries.ProcessModel;
 

@@ -24,7 +24,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 		private static CVariantValue TriggerExchange( CMirror mirror, IOperationArgument[] functionArgs, IProcessOperationTag[] setTags, IProcessOperationTag[] getTags )
 		{
 			int wait = 0;
-			functionArgs[0].Value.GetValue( out wait );
+			functionArgs[0].Value.GetValue( ref wait );
 			mirror.TriggerExchange( wait );
 			return CVariantValue.Empty;
 		}
@@ -32,7 +32,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 		private static CVariantValue SetTransValidate( CMirror mirror, IOperationArgument[] functionArgs, IProcessOperationTag[] setTags, IProcessOperationTag[] getTags )
 		{
 			int validate = 0;
-			functionArgs[0].Value.GetValue( out validate );
+			functionArgs[0].Value.GetValue( ref validate );
 			mirror.m_ValidateTrans = (eValidateTrans)validate;
 			return CVariantValue.Empty;
 		}

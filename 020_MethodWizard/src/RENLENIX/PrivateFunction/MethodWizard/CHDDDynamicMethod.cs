@@ -7,7 +7,7 @@ using RENLENIX.PrivateFunction.Core;
 
 namespace RENLENIX.PrivateFunction.MethodWizard
 {
-  public class CHDDDynamicMethod : CDynamicAssembly
+  public class CHDDDynamicMethod : LANTAVIA.Libraries.Core.CDynamicAssembly
   {
     public CHDDDynamicMethod ()
     {

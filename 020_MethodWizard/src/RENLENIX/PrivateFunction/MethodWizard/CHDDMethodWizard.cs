@@ -272,7 +272,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
                 m_Arguments[2].Value.GetValue( ref value);
                 ICommandTable commandTable = (ICommandTable)value;
                 m_Arguments[3].Value.GetValue( ref value);
-                CLanguageTable languageTable = (CLanguageTable)value;
+                RENLENIX.PrivateFunction.Core.CLanguageTable languageTable = (RENLENIX.PrivateFunction.Core.CLanguageTable)value;
                 if( dynMethod == null)
                     m_Method = CHDDMethod.Create( classPath, this, m_DialogProvider, commandTable, languageTable);
                 else
@@ -295,7 +295,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 
         public void Execute(  string className, string sourceName
                             , ICommandTable commandTable
-                            , CLanguageTable languageTable
+                            , RENLENIX.PrivateFunction.Core.CLanguageTable languageTable
                             , ICompilerOutput compilerOutput
                             , IOperationArgument[] argument)
         {
