@@ -9,8 +9,6 @@ Partial Public Class CSimpleParametersView
 
 #Region "Properties"
 
-    Private Property PreferredEditorHeight As Integer
-
 #End Region
 
 #Region "Methods concerning the control itself"

@@ -470,12 +470,12 @@ Partial Public Class CSimpleParametersView
         Public Bounds As Rectangle
     End Structure
 
-    Private Structure GridUserData
+    Private Class GridUserData
         Public ToolTipText As String
         Public ToolTipTextEx As Hashtable
         Public IsEditable As Boolean
         Public StatusIconToolTip As String
-    End Structure
+    End Class
 
     Private Structure LanguageTexts
         Public ParCntMnHelp As String

@@ -98,6 +98,8 @@ Partial Public Class CSimpleParametersView
         MyBase.New()
 
         InitializeComponent()
+        CBlankImages.Supply(Me.ImageList1, 1)
+        If Me.CButton2.Image Is Nothing Then Me.CButton2.Image = CBlankImages.Blank(Me.ImageList1.ImageSize)
 
         PostInitializeComponent(aOriginator, aNavigationNode, aUserLevel, aStatusImageList, aSourceImageList, aValueImageList, aConfigurationEntries)
     End Sub

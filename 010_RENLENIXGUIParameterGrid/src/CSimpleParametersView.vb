@@ -7,7 +7,6 @@ Imports MIDETRA.DTM.GUI.Interface.Remoting
 Imports C1.Win.C1FlexGrid
 Imports System.ComponentModel
 
-Imports MIDETRA.DTM.GUI.Interface.IGUIDataControl
 
 Imports MIDETRA.DTM.Global.Tracing
 Imports System.Drawing
@@ -306,7 +305,7 @@ Partial Public Class CSimpleParametersView
 
         'Assign the given images to enums
         'if image list can't be found, assign at least the COMPLETED icon to all states
-        For Each lState As ParameterState In [Enum].GetValues(GetType(ParameterState))
+        For Each lState As ParameterState In CEnumValues.GetValues(GetType(ParameterState))
             Dim StateIcon As Object = Nothing
             If (Not aStatusImageList Is Nothing) AndAlso aStatusImageList.Contains(lState) Then
                 StateIcon = aStatusImageList.Item(lState)
@@ -323,7 +322,7 @@ Partial Public Class CSimpleParametersView
         Next
         'Assign the given images to enums
         'if image list can't be found, assign at least the COMPLETED icon to all states
-        For Each lSource As ParameterSource In [Enum].GetValues(GetType(ParameterSource))
+        For Each lSource As ParameterSource In CEnumValues.GetValues(GetType(ParameterSource))
             Dim SourceIcon As Object = Nothing
             If (Not aSourceImageList Is Nothing) AndAlso aSourceImageList.Contains(lSource) Then
                 SourceIcon = aSourceImageList.Item(lSource)

@@ -42,6 +42,9 @@ Friend Class CComponents
 
         'This call is required by the Component Designer.
         InitializeComponent()
+        CBlankImages.Supply(Me.ImageListToolBar, 8)
+        CBlankImages.Supply(Me.ImageGUIControls, 28)
+        CBlankImages.Supply(Me.ImageListStatusBarSG11, 24)
 
     End Sub
 
@@ -155,15 +158,14 @@ Friend Class CComponents
     End Function
 
     ''' <summary>
-    ''' Builds a new table on each call, with one entry per value that Enum.GetValues returns. Keys
-    ''' are boxed ParameterState values, so a lookup with a plain Integer finds nothing. If two enum
-    ''' names shared a value, Add would throw ArgumentException on the duplicate.
+    ''' Builds a new table on each call, with one entry per distinct value of the enum. Keys
+    ''' are boxed ParameterState values, so a lookup with a plain Integer finds nothing.
     ''' </summary>
     Friend Function GetStatusImageList() As Hashtable
         Dim l_StatusImageList As Hashtable = New Hashtable
         Dim l_State As ParameterState
 
-        For Each l_State In [Enum].GetValues(GetType(ParameterState))
+        For Each l_State In CEnumValues.GetValues(GetType(ParameterState))
             l_StatusImageList.Add(l_State, GetStatusImage(l_State))
         Next
 
@@ -190,7 +192,7 @@ Friend Class CComponents
         Dim l_SourceImageList As Hashtable = New Hashtable
         Dim l_State As ParameterSource
 
-        For Each l_State In [Enum].GetValues(GetType(ParameterSource))
+        For Each l_State In CEnumValues.GetValues(GetType(ParameterSource))
             l_SourceImageList.Add(l_State, GetSourceImage(l_State))
         Next
 

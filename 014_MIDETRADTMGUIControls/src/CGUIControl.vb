@@ -2080,17 +2080,17 @@ Partial Public Class CGUIControl
     ''' The default is False. The base control then sets its areas up offline and never runs online
     ''' auto actions.
     ''' </summary>
-    Protected Overridable ReadOnly Property IsOnline() As Boolean
+    Protected Overridable ReadOnly Property IsOnline() As Boolean Implements IGUIControl.IsOnline
         Get
             Return False
         End Get
     End Property
-    Protected Overridable ReadOnly Property FunctionCall() As String ' call parameters from command line, for help.
+    Protected Overridable ReadOnly Property FunctionCall() As String Implements IGUIControl.FunctionCall ' call parameters from command line, for help.
         Get
             Return String.Empty
         End Get
     End Property
-    Protected Overridable ReadOnly Property FunctionId() As String ' Same ID exists also in the FDT dll context
+    Protected Overridable ReadOnly Property FunctionId() As String Implements IGUIControl.FunctionId ' Same ID exists also in the FDT dll context
         Get
             Return String.Empty
         End Get
@@ -2099,13 +2099,13 @@ Partial Public Class CGUIControl
     ''' The default is empty. Reads, writes, cancels and parameter action ids then all share the
     ''' empty id.
     ''' </summary>
-    Protected Overridable ReadOnly Property InvokeId() As String ' Instance of the GUI.
+    Protected Overridable ReadOnly Property InvokeId() As String Implements IGUIControl.InvokeId ' Instance of the GUI.
         Get
             Return String.Empty
         End Get
     End Property
 
-    Protected Overridable Property CloseRequestedByActionArea() As Boolean
+    Protected Overridable Property CloseRequestedByActionArea() As Boolean Implements IGUIControl.CloseRequestedByActionArea
         Get
         End Get
         Set(ByVal Value As Boolean)
@@ -2115,7 +2115,7 @@ Partial Public Class CGUIControl
     ''' Undefined is returned while no navigation root is known, which means before InitGUIControl
     ''' or after disposal.
     ''' </summary>
-    Protected Overridable ReadOnly Property GetGUIDataSetState() As ParameterState
+    Protected Overridable ReadOnly Property GetGUIDataSetState() As ParameterState Implements IGUIControl.GetGUIDataSetState
         Get
             If m_NavigationRootNode Is Nothing Then
                 Return ParameterState.Undefined

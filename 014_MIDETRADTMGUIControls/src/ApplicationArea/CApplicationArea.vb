@@ -18,7 +18,7 @@ Namespace ApplicationArea
 		Private Function Message(ByVal aMethod As System.Reflection.MethodBase, ByVal aMessage As String, Optional ByVal aTitle As String = Nothing, Optional ByVal aButtons As System.Windows.Forms.MessageBoxButtons = Nothing, Optional ByVal aIcon As System.Windows.Forms.MessageBoxIcon = System.Windows.Forms.MessageBoxIcon.Exclamation, Optional ByVal aDefButton As System.Windows.Forms.MessageBoxDefaultButton = Nothing, Optional ByVal aHelpFile As String = Nothing, Optional ByVal aHelpContext As String = Nothing) As System.Windows.Forms.DialogResult Implements IGUINotification.Message
 			Return m_GUIMirror.Environment.DisplayMessage(aMessage, aTitle, aButtons, aIcon, aDefButton, aHelpFile, aHelpContext)
 		End Function
-		Private Sub Trace(ByVal aMessage As String, ByVal aMethod As System.Reflection.MethodBase, Optional ByVal aSeverity As MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity = MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Warning) Implements IGUINotification.Trace
+		Private Sub Trace(ByVal aMessage As String, ByVal aMethod As System.Reflection.MethodBase, Optional ByVal aSeverity As MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity = MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Info) Implements IGUINotification.Trace
 			MyBase.Trace(aMessage, aMethod, aSeverity)
 		End Sub
 		Private Function GetDictionaryTexts(ByVal aDictionary As String, ByVal aKeys() As String) As String() Implements MIDETRA.DTM.GUI.Interface.IGUINotification.GetDictionaryTexts
@@ -144,7 +144,7 @@ Namespace ApplicationArea
 #End Region ' Property SplitterWidth
 
 #Region " Property CreateExternalControl "
-		Public Overloads Function CreateExternalControl(ByVal aIExternalControl As IGUIExternalControl) As IGUIDataControl
+		Public Overloads Function CreateExternalControl(ByVal aIExternalControl As IGUIExternalControl) As IGUIDataControl Implements IGUINotification.CreateExternalControl
 			Return MyBase.CreateExternalControl(aIExternalControl)
 		End Function
 #End Region ' Property CreateExternalControl

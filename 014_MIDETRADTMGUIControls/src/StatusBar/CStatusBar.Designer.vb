@@ -29,8 +29,8 @@ Partial Class CStatusBar
                                 aState.Icon.Dispose()
                                 aState.Icon = Nothing
                             End If
-                            If Not aState(CState.Icons.Icon2) Is Nothing Then
-                                aState(CState.Icons.Icon2).Dispose()
+                            If Not aState.Icon(CState.Icons.Icon2) Is Nothing Then
+                                aState.Icon(CState.Icons.Icon2).Dispose()
                                 aState.SetIcon(Nothing, CState.Icons.Icon2, aState.AnimatedIcon)
                             End If
                         Next

@@ -351,7 +351,7 @@ Public Class CStatusBar
 		Dim connectionState As CConnectionState
 		Dim aState As ConnectionStates
 
-		For Each aState In [Enum].GetValues(connectionStateEnum)
+		For Each aState In CEnumValues.GetValues(connectionStateEnum)
 			connectionState = New CConnectionState
 			aPanel.ConfiguredStates.Add(connectionState)
 			connectionState.State = aState
@@ -394,7 +394,7 @@ Public Class CStatusBar
 		Dim panelState As CCommunicationInProgressState
 		Dim state As CommunicationInProgressStates
 
-		For Each state In [Enum].GetValues(epnl)
+		For Each state In CEnumValues.GetValues(epnl)
 			' Initialize its child states
 			panelState = New CCommunicationInProgressState
 			aPanel.ConfiguredStates.Add(panelState)
@@ -438,7 +438,7 @@ Public Class CStatusBar
 		Dim state As DataSourceStates
 
         ' Initialize its child states
-        For Each state In [Enum].GetValues(edpn)
+        For Each state In CEnumValues.GetValues(edpn)
             panelState = New CDataSourceState()
             aPanel.ConfiguredStates.Add(panelState)
             panelState.State = state
@@ -487,7 +487,7 @@ Public Class CStatusBar
 		Dim state As InstanceDataSetStates
 
 		'-Initialize its child states
-		For Each state In [Enum].GetValues(eIdsp)
+		For Each state In CEnumValues.GetValues(eIdsp)
 			panelState = New CInstanceDataSetState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -523,7 +523,7 @@ Public Class CStatusBar
 		Dim state As ApplicationStatusStates
 
 		'-Initialize its child states
-		For Each state In [Enum].GetValues(eIdsp)
+		For Each state In CEnumValues.GetValues(eIdsp)
 			panelState = New CApplicationStatusState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -560,7 +560,7 @@ Public Class CStatusBar
 		Dim state As DirectModeStates
 
 		'-Initialize its child states
-		For Each state In [Enum].GetValues(eIdsp)
+		For Each state In CEnumValues.GetValues(eIdsp)
 			panelState = New CDirectModeState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -590,7 +590,7 @@ Public Class CStatusBar
 		Dim state As DeviceDiagnosisStates
 
 		'-Initialize its child states
-		For Each state In [Enum].GetValues(eDdp)
+		For Each state In CEnumValues.GetValues(eDdp)
 			panelState = New CDeviceDiagnosisState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -640,7 +640,7 @@ Public Class CStatusBar
 		Dim state As UserRoleStates
 
 		'-Initialize its child states
-		For Each state In [Enum].GetValues(eUrp)
+		For Each state In CEnumValues.GetValues(eUrp)
 			panelState = New CUserRoleState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state

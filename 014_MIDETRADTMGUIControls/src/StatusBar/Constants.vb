@@ -22,7 +22,7 @@ Namespace StatusBar
 
     Public Enum ProgressStates
         None = 0
-        ProgressActive
+        InProgress
     End Enum
 
 End Namespace

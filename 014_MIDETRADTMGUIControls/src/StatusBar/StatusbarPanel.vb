@@ -355,7 +355,7 @@ Namespace StatusBar
         ''' case Text, ToolTipText and Icon keep their defaults. TextVisible, MinWidth and
         ''' LongestText are not copied.
         ''' </summary>
-        Private Function ICloneable_Clone() As Object Implements System.ICloneable.Clone
+        Private Function DeepClone() As Object Implements System.ICloneable.Clone
             Dim myClone As New CPanel(m_PanelType)
             myClone.ConfiguredStates = CType(Me.ConfiguredStates.Clone, CStatesCollection)
             myClone.SetState(Me.State)

@@ -1083,7 +1083,7 @@ Partial Public Class CToolBar
                 Try
                     Dim identEventData As MIDETRA.DTM.GUI.Controls.IdentificationArea.CIdentEventData = DirectCast(aEventData, MIDETRA.DTM.GUI.Controls.IdentificationArea.CIdentEventData)
                     btnShowIdentArea = m_ToolBarButtons.Item(ToolBarButtons.ShowIdentArea.ToString)
-                    btnShowIdentArea.Pushed = identEventData.Visible
+                    btnShowIdentArea.Pushed = Not identEventData.Visible
                 Catch ex As ArgumentOutOfRangeException
                 End Try
 
@@ -1093,7 +1093,7 @@ Partial Public Class CToolBar
                     Dim areaEventData As MIDETRA.DTM.GUI.Controls.NavigationArea.CNavigationAreaEventData = DirectCast(aEventData, MIDETRA.DTM.GUI.Controls.NavigationArea.CNavigationAreaEventData)
                     Dim toolBarButton As CToolBarButton
                     toolBarButton = m_ToolBarButtons.Item(ToolBarButtons.ShowNavigationArea.ToString)
-                    toolBarButton.Pushed = Not areaEventData.Hidden
+                    toolBarButton.Pushed = areaEventData.Hidden
                 Catch ex As ArgumentOutOfRangeException
                 End Try
 
