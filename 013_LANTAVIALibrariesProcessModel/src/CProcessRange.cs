@@ -538,15 +538,15 @@ namespace LANTAVIA.Libraries.ProcessModel
 		    double val = 0;
 		    prcValue.GetConvertValue(ref val);
 		    double val1 = 0;
-		    GetMin(i).GetConvertValue(ref val1);
+		    GetMax(i).GetConvertValue(ref val1);
 		    double val1Proc = val - val1;
-		    GetMax(i + 1).GetConvertValue(ref val1);
+		    GetMin(i + 1).GetConvertValue(ref val1);
 		    double val2Proc = val1 - val;
 		    if (val1Proc > val2Proc)
 		    {
-			return GetMax(i + 1);
+			return GetMin(i + 1);
 		    }
-		    return GetMin(i);
+		    return GetMax(i);
 	        }
 	    }
 	    return prcValue;

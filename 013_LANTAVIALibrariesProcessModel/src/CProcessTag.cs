@@ -32,7 +32,8 @@ namespace LANTAVIA.Libraries.ProcessModel
             tsUndefined = 0,
             tsProcess = 1,
             tsInternal = 2,
-            tsGlobal = 3
+            tsGlobal = 3,
+            Local = tsProcess
         }
 
         //------------------------------------------------------------------
@@ -1217,6 +1218,11 @@ namespace LANTAVIA.Libraries.ProcessModel
         public bool SetValue(object objValue, bool notifyChange)
         {
            return SetValue(new CProcessValue(objValue), notifyChange);
+        }
+
+        public bool SetValue(CProcessValue prcValue)
+        {
+            return SetValue(prcValue, true);
         }
 
         public bool SetValue(CProcessTag tag)

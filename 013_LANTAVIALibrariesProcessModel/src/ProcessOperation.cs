@@ -14,7 +14,8 @@ namespace LANTAVIA.Libraries.ProcessModel
             poReady  = 0,
             poRun    = 1,
             poCancel = 2,
-            poRetry  = 3
+            poRetry  = 3,
+            Finishing = poReady
         }
       // public   Members
         public    CProcessOperation(IProcessOperationProvider provider) { m_Provider = provider; }

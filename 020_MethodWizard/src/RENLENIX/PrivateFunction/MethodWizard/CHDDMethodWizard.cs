@@ -12,7 +12,7 @@ using LANTAVIA.Libraries.EventLog;
 
 namespace RENLENIX.PrivateFunction.MethodWizard
 {
-    public class CHDDMethodWizard : CBlockOperation
+    public class CHDDMethodWizard : CProcessBlockOperation
     {
         private delegate CVariantValue CallFunctionDelegate(  CHDDMethodWizard wizard
                                                             , IOperationArgument[] functionArgs
