@@ -4,6 +4,11 @@ using System.Linq;
 using LANTAVIA.Libraries.EventLog;
 using Xunit;
 
+[CollectionDefinition("TraceLog", DisableParallelization = true)]
+public class TraceLogCollection { }
+
+// The trace log is one per process: no other test may write to it meanwhile.
+[Collection("TraceLog")]
 public class EventLogTests {
   static string[] Entries(string source) {
     var log = new System.Diagnostics.EventLog(source);

@@ -4,7 +4,6 @@ using System.ComponentModel;
 using System.Windows.Forms;
 using System.Data;
 
-using MIDETRA.DTM.Model.ProcessModel;
 using RENLENIX.PrivateFunction.Core;
 namespace RENLENIX.PrivateFunction.Trending.Core
 {
