@@ -131,7 +131,7 @@ Public MustInherit Class CBlock
 
          Dim lSemantic As CParameterSemantic = lparamTag.Semantic
          If Not lSemantic Is Nothing Then
-            If lSemantic.Item(astrDomain) = astrDomainValue Then
+            If lSemantic.DomainValue(astrDomain) = astrDomainValue Then
                Return lparamTag
             End If
          End If

@@ -160,6 +160,10 @@ Public Class CDependAction
         Return m_FuncDepend.IsExecutable(aReturnTypes)
     End Function
 
+    Public Function IsExecutable(ByVal aReturnType As TypeCode) As Boolean
+        Return IsExecutable(New TypeCode() {aReturnType})
+    End Function
+
     ''' <summary>
     ''' Returns Nothing when the result is missing or of another data type. abCalled is True only
     ''' when a value of aReturnType came back. If empty, returns CProcessValue.Empty with abCalled

@@ -663,26 +663,26 @@ Public Class CParameter
     End Get
   End Property
 
-  Public ReadOnly Property IsVisible() As Boolean
+  Public ReadOnly Property IsVisible() As Boolean Implements IGroupItemProperties.IsVisible
     Get
       Return m_ViewProperties.IsVisible()
     End Get
   End Property
 
-  Public ReadOnly Property IsLocked() As Boolean
+  Public ReadOnly Property IsLocked() As Boolean Implements IGroupItemProperties.IsLocked
     Get
       Return m_ViewProperties.IsLocked()
     End Get
   End Property
 
   ' see also: ShowRead_Depend() in Param_Depend
-  Public Overrides ReadOnly Property IsReadable() As Boolean
+  Public Overrides ReadOnly Property IsReadable() As Boolean Implements IGroupItemProperties.IsReadable
     Get
       Return IsEnabled(m_ViewProperties.Readable(), "R")
     End Get
   End Property
 
-  Public Overrides ReadOnly Property IsWriteable() As Boolean
+  Public Overrides ReadOnly Property IsWriteable() As Boolean Implements IGroupItemProperties.IsWriteable
     Get
       Return IsEnabled(m_ViewProperties.Writeable(), "W")
     End Get
@@ -738,7 +738,7 @@ Public Class CParameter
     m_ViewProperties.SetEnabled(astrProperty, abValue)
   End Sub
 
-  Public Property ArgProperties() As CArgProperties
+  Public Property ArgProperties() As CArgProperties Implements IGroupItemProperties.ArgProperties
     Get
       Return New CArgProperties() With {
         .Visible = IsVisible,
@@ -799,6 +799,12 @@ Public Class CParameter
         m_ParameterSource = value
       End If
     End Set
+  End Property
+
+  Private ReadOnly Property IGroupItemProperties_Name() As String Implements IGroupItemProperties.Name
+    Get
+      Return Name
+    End Get
   End Property
 
   Public Overridable ReadOnly Property DefaultValue() As String Implements IGroupItemProperties.DefaultValue

@@ -91,12 +91,12 @@ Public Class CSeparator
     ''' <summary>
     ''' astrType is not used. Lookup is by key alone.
     ''' </summary>
-    Public Overridable Function GetValueFromTypeKey(ByVal astrKey As String, ByVal astrType As String) As LANTAVIA.Libraries.ProcessModel.CProcessValue Implements LANTAVIA.Libraries.ProcessModel.IGroupItemProperties.GetValueFromTypeKey
+    Public Overridable Function GetValueFromTypeKey(ByVal astrKey As String, ByVal astrType As String) As LANTAVIA.Libraries.ProcessModel.CProcessValue Implements IGroupItemProperties.GetValueFromTypeKey
         Return GetPropertyValue(astrKey)
     End Function
 
     Private m_ViewProperties As New CParamProperties()
-    Public Overridable Overloads Function Clone(ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider) As CSeparator Implements LANTAVIA.Libraries.ProcessModel.IGroupItemProperties.Clone
+    Public Overridable Overloads Function Clone(ByVal aProvider As LANTAVIA.Libraries.Core.ICloneProvider) As CSeparator
         Return New CSeparator(Me, aProvider)
     End Function
 
@@ -126,4 +126,56 @@ Public Class CSeparator
             Return True
         End Get
     End Property
+
+    ''' <summary>
+    ''' A separator has no value: no default, no value list, no raw value, and nothing of it is
+    ''' persisted. Its short name is its label.
+    ''' </summary>
+    Public ReadOnly Property ShortName() As String Implements IGroupItemProperties.ShortName
+        Get
+            Return Label
+        End Get
+    End Property
+
+    Private m_nIconIndex As Integer = -1
+    Public Property IconIndex() As Integer Implements IGroupItemProperties.IconIndex
+        Get
+            Return m_nIconIndex
+        End Get
+        Set(ByVal Value As Integer)
+            m_nIconIndex = Value
+        End Set
+    End Property
+
+    Public ReadOnly Property DefaultValue() As String Implements IGroupItemProperties.DefaultValue
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    Public ReadOnly Property ValueList() As String Implements IGroupItemProperties.ValueList
+        Get
+            Return String.Empty
+        End Get
+    End Property
+
+    Private m_ParameterSource As ParameterSource = ParameterSource.Initial
+    Public Property ParameterSource() As ParameterSource Implements IGroupItemProperties.ParameterSource
+        Get
+            Return m_ParameterSource
+        End Get
+        Set(ByVal Value As ParameterSource)
+            m_ParameterSource = Value
+        End Set
+    End Property
+
+    Public ReadOnly Property IsNonPersistent() As Boolean Implements IGroupItemProperties.IsNonPersistent
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Function GetClassRawValue(ByVal astrValue As String) As LANTAVIA.Libraries.ProcessModel.CProcessValue Implements IGroupItemProperties.GetClassRawValue
+        Return LANTAVIA.Libraries.ProcessModel.CProcessValue.Empty
+    End Function
 End Class

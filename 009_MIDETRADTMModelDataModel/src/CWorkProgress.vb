@@ -22,7 +22,7 @@ Public Class CWorkProgress
 		m_Progress = anProgress
 	End Sub
 
-	Private Property IWorkProgress_Progress() As Integer Implements IWorkProgress.Progress
+	Protected Overridable Property IWorkProgress_Progress() As Integer Implements IWorkProgress.Progress
 		Get
 			Return m_Progress
 		End Get
@@ -37,7 +37,7 @@ Public Class CWorkProgress
 
 	Private m_Phase As Integer = IDLE
 
-	Private Property IWorkProgress_Phase() As Integer Implements IWorkProgress.Phase
+	Protected Overridable Property IWorkProgress_Phase() As Integer Implements IWorkProgress.Phase
 		Get
 			Return m_Phase
 		End Get

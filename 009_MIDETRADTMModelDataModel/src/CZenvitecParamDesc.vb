@@ -25,7 +25,7 @@ Public Class CZenvitecParamDesc
          If lnSemanticIndex = -1 Then
             Exit Sub
          End If
-         Me.m_SemanticDesc = New CZenvitecParamSemanticDesc(aSemanticTable.Select(lnSemanticIndex))
+         Me.m_SemanticDesc = New CZenvitecParamSemanticDesc(aSemanticTable.Select(New Integer() {lnSemanticIndex}))
       End If
    End Sub
 

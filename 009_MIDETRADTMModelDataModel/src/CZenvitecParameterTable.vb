@@ -41,7 +41,7 @@ Public Class CZenvitecParameterTable
 #Region "columns"
     Private Shared m_gColumnTypes As CZenvitecTable.TItem() = _
     {New CZenvitecTable.TItem(CZenvitecTable.NAME, TypeCode.String), _
-    New CZenvitecTable.TItem(CZenvitecTable.COMMENT, TypeCode.String), _
+    New CZenvitecTable.TItem(CZenvitecVerDependTable.COMMENT, TypeCode.String), _
     New CZenvitecTable.TItem([DEFAULT], TypeCode.String), _
     New CZenvitecTable.TItem(CZenvitecTable.RANGE, TypeCode.String), _
     New CZenvitecTable.TItem(UNIT, TypeCode.String), _
@@ -71,7 +71,7 @@ Public Class CZenvitecParameterTable
         MyBase.New()
     End Sub
 
-    Protected Sub New(ByVal aTable As SAMSON.TurboDataSet.CTurboDataTable)
+    Protected Sub New(ByVal aTable As IXRIRIO.TurboDataSet.CTurboDataTable)
         MyBase.New(aTable)
     End Sub
 
@@ -210,9 +210,9 @@ Public Class CZenvitecParameterTable
                     astrRangeItem(iItem) = astrRangeItem(iItem).Insert(n, ",")
                 Next
             Next
-            astrRangeItems(iRange) = Join(astrRangeItem, "..")
+            astrRangeItems(iRange) = Strings.Join(astrRangeItem, "..")
         Next
-        Return Join(astrRangeItems, ",")
+        Return Strings.Join(astrRangeItems, ",")
     End Function
 
 #End Region
