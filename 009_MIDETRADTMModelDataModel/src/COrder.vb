@@ -23,6 +23,10 @@ Public MustInherit Class COrder
     voNone
     voRead
     voWrite
+    ' The names the data server writes: no validation, and the read validation that runs
+    ' before the order executes, in one phase.
+    vtNone = voNone
+    vtBeforeExecute = voRead
   End Enum
 
   '*** Members ***

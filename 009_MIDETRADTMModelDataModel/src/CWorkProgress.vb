@@ -48,7 +48,7 @@ Public Class CWorkProgress
 
 	Private m_strKey As String = String.Empty
 
-	Private ReadOnly Property IWorkProgress_Key() As String Implements IWorkProgress.Key
+	Protected ReadOnly Property IWorkProgress_Key() As String Implements IWorkProgress.Key
 		Get
 			Return m_strKey
 		End Get
