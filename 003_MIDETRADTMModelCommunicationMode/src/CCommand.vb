@@ -6,10 +6,17 @@ Public MustInherit Class CCommand
         ctRead
         ctWrite
         ctReadWrite
+        Read = ctRead
+        Write = ctWrite
+        ReadData = ctRead
+        ePull = ctRead
     End Enum
     Public Enum eClass
         ccDevice
         ccPseudo
+        DCC = ccDevice
+        eCommand = ccDevice
+        eDeviceStatus = ccPseudo
     End Enum
     Public Enum eCmdParamFilter
         cmAll
@@ -601,6 +608,15 @@ Public MustInherit Class CCommand
     Public Overridable ReadOnly Property [Class]() As eClass
         Get
             Return eClass.ccDevice
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' True for a command of the device's communication database, False for a pseudo command.
+    ''' </summary>
+    Public ReadOnly Property IsSdcCommand() As Boolean
+        Get
+            Return [Class] = eClass.ccDevice
         End Get
     End Property
 

@@ -60,6 +60,20 @@ Public Class CCommandDataType
       [DATE]
       [STRING]
       RAW
+      eINT8 = INT1
+      eINT16 = INT2
+      eINT24 = INT3
+      eINT32 = INT4
+      eUINT8 = UINT1
+      eUINT16 = UINT2
+      eUINT32 = UINT4
+      eREAL = FLOAT
+      eSTRING = [STRING]
+      eBOOLEAN = BIT
+      eBITSTRING = RAW
+      eByteArrayUI8 = RAW
+      eDate = [DATE]
+      eTimeOfDay = [DATE]
    End Enum
 
    ''' <summary>
@@ -87,6 +101,10 @@ Public Class CCommandDataType
       seUTF8
       seUTF16
       sePACKEDASCII
+      ASCII = seASCII
+      PackedASCII = sePACKEDASCII
+      ISO5211 = sePACKEDASCII
+      UCS2 = seUTF16
    End Enum
 
    ''' <summary>

@@ -249,7 +249,7 @@ Namespace DataServer
             If ServerKeys.Length = 1 Then i = 0
 
             If anIndex >= 0 AndAlso anIndex < Count Then
-                Return New CCommandStatement(ServerKeys(i), Values(anIndex) _
+                Return New CCommandStatement(New String() {ServerKeys(i)}, New CProcessValue() {Values(anIndex)} _
                     , m_Statement, Me)
             End If
             Return Nothing

@@ -18,6 +18,8 @@ Public Class CCommunicationProgress
         cpRunning
         cpFailed
         cpSucceeded
+        Idle = cpRefused
+        Aborting = cpRefused
     End Enum
 
     Public Enum ePhase As Integer
@@ -26,6 +28,8 @@ Public Class CCommunicationProgress
         cpNormal = 1
         cpValidateFinished = 2
         cpFinished = 3
+        Validate = cpValidate
+        Down = cpNormal
     End Enum
 
     Private m_Phases As Integer = 0
