@@ -82,7 +82,7 @@ Public Class CommunicationModelTests
     ''' The folder of the DTM that ships the XMLData.
     ''' </summary>
     Private Shared Function DtmFolder() As String
-        Dim aDir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Dim aDir As New DirectoryInfo(Path.GetDirectoryName(GetType(CommunicationModelTests).Assembly.Location))
         While aDir IsNot Nothing
             Dim strCandidate As String = Path.Combine(aDir.FullName, "016_PrinovelGenericHART")
             If Directory.Exists(Path.Combine(strCandidate, "XMLData")) Then Return strCandidate
