@@ -26,7 +26,7 @@ namespace RENLENIX.PrivateFunction.Archive
 		protected const string SQL_INSERTTABLE = "INSERT INTO {0} ({1}) VALUES ({2})";
 		
 		public enum eErrorMessage { eErrCaption = 0, eErrTable, eErrTableOpen, eErrConnection, eErrHeader, eErrFile };
-		public enum eArchive  { eCVS = 0, eAccess = 1, eMySQL = 2, eOleDB = 3 };
+		public enum eArchive  { eCVS = 0, eAccess = 1, eMySQL = 2, eOleDB = 3, eXml = 4, eCsv = eCVS, eMDB = eAccess, eOLEDB = eOleDB, OleDB = eOleDB };
 		
 		private int m_ArchiveId = -1;
 		private CLanguageTable m_LanguageTable = null;
@@ -103,7 +103,7 @@ namespace RENLENIX.PrivateFunction.Archive
 			for (int i = 0; i < aStrHeaderList.Length; i++)
 			{
 				if (i > 0) strReturn += ",";
-				strReturn += "["+aStrHeaderList[i]+"]";
+				strReturn += QuoteName(aStrHeaderList[i]);
 			}
 			
 			return strReturn;
@@ -185,13 +185,19 @@ namespace RENLENIX.PrivateFunction.Archive
 				for (int i = 0; i < aStrHeader.Length; i++)
 				{
 					if (i > 0) strHeaderList += ",";
-					strHeaderList += " [" + aStrHeader[i] + "] " + aStrTypes[i];
+					strHeaderList += " " + QuoteName(aStrHeader[i]) + " " + aStrTypes[i];
 				}
 			}
 			
 			return string.Format(SQL_CREATETABLE, aStrTableName, strHeaderList);
 		}
 		
+		// a column name as identifier of the SQL dialect: [name] for Access and SQL Server
+		protected virtual string QuoteName(string aStrName)
+		{
+			return "[" + aStrName + "]";
+		}
+
 		// copy-Methods
 		protected bool CheckStringInArray(string aStrValue, string[] aStrArray)
 		{
@@ -742,7 +748,11 @@ namespace RENLENIX.PrivateFunction.Archive
 
 		public enum eFormat { eSeparator, eFileName, eAppend}
 		
-		public enum eSettingData { eId = 0, eOLEDBProvider, eServer, eDatabase, eTablename, eUsername, ePassword };
+		public enum eSettingData { eId = 0, eOLEDBProvider, eDatabase, eServer, eTablename, eUsername, ePassword };
+
+		// MySQL keeps its catalogue in information_schema
+		private const string SQL_MYSQL_TABLEEXISTS = "SELECT table_name FROM information_schema.tables WHERE table_schema = DATABASE()";
+		private const string SQL_MYSQL_GETCOLUMNS = "SELECT column_name FROM information_schema.columns WHERE table_schema = DATABASE() AND table_name = @table";
 
 		private string m_OLEDBProvider = string.Empty;
 		private string m_Server = string.Empty;
@@ -821,7 +831,7 @@ namespace RENLENIX.PrivateFunction.Archive
 			
 			try
 			{
-				MySqlCommand cmd = new MySqlCommand(SQL_TABLEEXISTS);
+				MySqlCommand cmd = new MySqlCommand(SQL_MYSQL_TABLEEXISTS);
 				cmd.Connection = aConnection;
 				aConnection.Open();
 
@@ -858,14 +868,13 @@ namespace RENLENIX.PrivateFunction.Archive
 			
 			try
 			{
-				string strSQL = string.Format(SQL_GETCOLUMNS, MySqlHelper.EscapeString(aStrTableName));
-				
-				MySqlCommand cmd = new MySqlCommand(strSQL);
+				MySqlCommand cmd = new MySqlCommand(SQL_MYSQL_GETCOLUMNS);
+				cmd.Parameters.AddWithValue("@table", aStrTableName);
 				cmd.Connection = aConnection;
 				aConnection.Open();
 
 				MySqlDataReader Rd = cmd.ExecuteReader();
-				
+				int iCount = 0;
 				if (Rd.HasRows)
 				{
 					while (Rd.Read())
@@ -875,9 +884,11 @@ namespace RENLENIX.PrivateFunction.Archive
 							bReturn = false;
 							break;
 						}
+						iCount++;
 					}
 				}
-				
+				if (iCount != aStrHeaderList.Length) bReturn = false; // a column of the header missing in the table
+
 			}
 			catch (Exception e)
             {
@@ -1040,6 +1051,12 @@ namespace RENLENIX.PrivateFunction.Archive
 		{
 			m_FieldTypes = a_strParameterList;
 			return true;
+		}
+
+		// a column name as MySQL identifier: `name`
+		protected override string QuoteName(string aStrName)
+		{
+			return "`" + aStrName.Replace("`", "``") + "`";
 		}
 	}
 }

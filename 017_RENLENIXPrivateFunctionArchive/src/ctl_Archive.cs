@@ -70,7 +70,10 @@ namespace RENLENIX.PrivateFunction.Archive
 		{
 			eRecStop = 0,
 			eRecBreak,
-			eRecStart
+			eRecStart,
+			Stopped = eRecStop,
+			Breaked = eRecBreak,
+			Recording = eRecStart
 		};
     //member variables for state of ctl_Archive
     private eRecordStates m_State							= eRecordStates.eRecStop;

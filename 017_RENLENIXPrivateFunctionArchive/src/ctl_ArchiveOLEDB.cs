@@ -144,16 +144,16 @@ namespace RENLENIX.PrivateFunction.Archive
 
 		public void SetSettings(string[] strValues)
 		{
-			this.tb_ConString.Text = strValues[(int)CDBSettingOLEDB.eSettingOLEDBData.ConnectionString];
-			this.tb_Source.Text    = strValues[(int)CDBSettingOLEDB.eSettingOLEDBData.Source];
+			this.tb_ConString.Text = strValues[(int)CDBSettingOLEDB.eSettingOLEDBData.eConString];
+			this.tb_Source.Text    = strValues[(int)CDBSettingOLEDB.eSettingOLEDBData.eSource];
 		}
         
 		public string[] GetSettings()
 		{
 			string[] items = new string[Enum.GetValues(typeof(CDBSettingOLEDB.eSettingOLEDBData)).Length];
 
-			items[(int)CDBSettingOLEDB.eSettingOLEDBData.ConnectionString] = this.tb_ConString.Text;
-			items[(int)CDBSettingOLEDB.eSettingOLEDBData.Source]           = this.tb_Source.Text;
+			items[(int)CDBSettingOLEDB.eSettingOLEDBData.eConString] = this.tb_ConString.Text;
+			items[(int)CDBSettingOLEDB.eSettingOLEDBData.eSource]           = this.tb_Source.Text;
 
 			return items;
 		}

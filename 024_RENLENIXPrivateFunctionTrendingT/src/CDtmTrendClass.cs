@@ -400,7 +400,7 @@ namespace RENLENIX.PrivateFunction.Trending.Trend
         {
             switch (nComboBox)
             {
-                case ctl_CycleTime.eComboBoxes.CycleTimes:
+                case ctl_CycleTime.eComboBoxes.eCycle:
                     m_Communication.SetTimerIntervall(nValue);
                     break;
             }

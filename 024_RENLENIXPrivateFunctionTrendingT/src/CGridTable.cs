@@ -12,16 +12,16 @@ namespace RENLENIX.PrivateFunction.Trending.Trend
 
         public enum eGrid
         {
-            eId,
-            eScaleID,
-            eCurveID,
-            eName,
-            eUnit,
-            eThick,
-            eBinary,
-            eAuxLines,
-            eColor,
-            eArchive
+            ID,
+            SCALE_ID,
+            CURVE_ID,
+            NAME,
+            UNIT,
+            THICK,
+            BINARY,
+            AUX_LINES,
+            COLOR,
+            ARCHIVE
         };
 
         private const string TABLENAME = "_GRIDDATA";

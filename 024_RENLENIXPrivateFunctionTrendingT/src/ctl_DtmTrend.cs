@@ -896,7 +896,7 @@ namespace RENLENIX.PrivateFunction.Trending.Trend
 					//ctl_CycleTime buttons
 					ctl_CycleTime.eButton toolbarButtonIndex = (ctl_CycleTime.eButton)(buttonNr - buttonPosMaxNr - 1);
 					this.ctl_ToolBar1.SetButtonVisible(toolbarButtonIndex, buttonVisible);
-					if (toolbarButtonIndex == ctl_CycleTime.eButton.UpdateTime)
+					if (toolbarButtonIndex == ctl_CycleTime.eButton.eCycleTime)
 					{
 						m_InternCyclicRefresh = buttonVisible;
 					}

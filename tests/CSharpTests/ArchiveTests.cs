@@ -1,0 +1,245 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Reflection;
+using System.Windows.Forms;
+
+using MySql.Data.MySqlClient;
+using RENLENIX.PrivateFunction.Archive;
+using RENLENIX.PrivateFunction.Core;
+using Xunit;
+
+namespace CSharpTests
+{
+    /// <summary>
+    /// The archive of the trend (017): its tool bar control records the curve values to a CSV file
+    /// or to a MySQL table (here MariaDB, started by .ci/run, reached through ARCHIVE_MYSQL_*),
+    /// with the settings of the shipped DTMArchiveModel.xml, as the trend (024) embeds it.
+    /// </summary>
+    public partial class PrivateFunctionTests
+    {
+        #region archive helpers
+        // timestamp, then value and state of one curve: name, unit and field type each
+        private static readonly string[] ArchiveColumns = {
+            ctl_Archive.strLangTimeStampKey, "", "VARCHAR(20)",
+            "PV", "bar", "FLOAT",
+            ctl_Archive.strLangStatusKey + " PV", "", "INT" };
+
+        /// <summary>
+        /// A copy of the shipped archive model in a folder of its own, its settings of Id 1 set as
+        /// the settings dialog sets them: the archive type and that type's values.
+        /// </summary>
+        private static string ArchiveAppPath(CArchive.eArchive aArchive, Action<string[]> aSetValues)
+        {
+            string appPath = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(Path.Combine(appPath, "XMLData"));
+            File.Copy(Path.Combine(ShippedAppPath(), "XMLData", "DTMArchiveModel.xml"), Path.Combine(appPath, "XMLData", "DTMArchiveModel.xml"));
+
+            CDatabase database = new CDatabase("DTMArchiveModel.xml", "1.0.0", appPath, null);
+            database.OpenDatabase();
+            CSettings settings = new CSettings(new CDataTable(database));
+            Assert.True(settings.LoadSettings(1));
+            settings.SetSettingParameter((int)CSettings.eSettingData.eDatabase, ((int)aArchive).ToString());
+            string[] values = settings.LoadDatabaseSettings((int)aArchive, 1);
+            aSetValues(values);
+            settings.SetArchiveCtrlDBParameters(values);
+            settings.SaveSettings(1);
+            database.CloseDatabase();
+            return appPath;
+        }
+
+        private static ctl_Archive StartArchive(string aAppPath, TestEnvironment aEnv, List<string> aErrors)
+        {
+            return StartArchive(aAppPath, aEnv, aErrors, ArchiveColumns);
+        }
+
+        private static ctl_Archive StartArchive(string aAppPath, TestEnvironment aEnv, List<string> aErrors, string[] aColumns)
+        {
+            ctl_Archive archive = new ctl_Archive();
+            archive.SendErrorMessage += delegate(string aMessage, string aCaption) { aErrors.Add(aMessage); };
+            archive.AutoArchiveButtonClick += delegate { };
+            archive.Initialize(aAppPath, false, aEnv);
+            archive.InitializeSettingGrid((string[])aColumns.Clone());
+            archive.InitializeSettings(1);
+            return archive;
+        }
+
+        /// <summary>
+        /// A click on the auto archive toggle button of the archive's tool bar.
+        /// </summary>
+        private static void ClickAutoArchive(ctl_Archive aArchive)
+        {
+            ToolBar toolBar = Find<ToolBar>(aArchive, "toolBar1");
+            ToolBarButton button = toolBar.Buttons[(int)ctl_Archive.eButtonsPosition.eAutoArchivePos];
+            button.Pushed = !button.Pushed;
+            typeof(ToolBar).GetMethod("OnButtonClick", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(toolBar, new object[] { new ToolBarButtonClickEventArgs(button) });
+        }
+
+        /// <summary>
+        /// A user who may not open private dialogs: the archive cannot offer its settings dialog.
+        /// </summary>
+        private class NoDialogEnvironment : TestEnvironment, MIDETRA.DTM.PrivateFunctions.IAppEnvironment
+        {
+            public NoDialogEnvironment(string aAppPath) : base(aAppPath) { }
+            public new bool PrivateDialogEnabled { get { return false; } }
+        }
+
+        /// <summary>
+        /// Settings of Id 1 for a new table on the MariaDB server that .ci/run starts.
+        /// </summary>
+        private static string MySqlArchiveAppPath(string aTable)
+        {
+            Assert.False(string.IsNullOrEmpty(Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_SERVER")),
+                "ARCHIVE_MYSQL_SERVER is not set: .ci/run starts the MariaDB server");
+            return ArchiveAppPath(CArchive.eArchive.eMySQL, delegate(string[] values)
+            {
+                values[(int)CDBSettingMySQL.eSettingMySQLData.eServer] = Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_SERVER");
+                values[(int)CDBSettingMySQL.eSettingMySQLData.eDatabase] = Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_DATABASE");
+                values[(int)CDBSettingMySQL.eSettingMySQLData.eTableName] = aTable;
+                values[(int)CDBSettingMySQL.eSettingMySQLData.eUserId] = Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_USER");
+                values[(int)CDBSettingMySQL.eSettingMySQLData.ePassword] = Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_PASSWORD");
+            });
+        }
+
+        /// <summary>
+        /// The rows of a table, their fields joined by |, after the names of its columns.
+        /// </summary>
+        private static List<string> ReadTable(string aTable)
+        {
+            List<string> lines = new List<string>();
+            using (MySqlConnection connection = new MySqlConnection(string.Format("Server={0}; Database={1}; User ID={2}; Password={3}",
+                Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_SERVER"), Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_DATABASE"),
+                Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_USER"), Environment.GetEnvironmentVariable("ARCHIVE_MYSQL_PASSWORD"))))
+            {
+                connection.Open();
+                using (MySqlDataReader reader = new MySqlCommand("SELECT * FROM " + aTable, connection).ExecuteReader())
+                {
+                    string[] names = new string[reader.FieldCount];
+                    for (int i = 0; i < names.Length; i++) names[i] = reader.GetName(i);
+                    lines.Add(string.Join("|", names));
+                    while (reader.Read())
+                    {
+                        object[] values = new object[reader.FieldCount];
+                        reader.GetValues(values);
+                        lines.Add(string.Join("|", Array.ConvertAll(values, v => Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture))));
+                    }
+                }
+            }
+            return lines;
+        }
+
+        private static bool Record(ctl_Archive aArchive, string aTime, string aValue, string aState)
+        {
+            return aArchive.SaveCurvePointsSet(new string[] { aTime, aValue, aState }, false);
+        }
+        #endregion
+
+        #region 017 archive
+        [Fact]
+        public void ArchiveRecordsValuesToACsvFileUnderItsHeader()
+        {
+            string csv = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N") + ".csv");
+            string appPath = ArchiveAppPath(CArchive.eArchive.eCVS, delegate(string[] values)
+            {
+                values[(int)CDBSettingCvs.eSettingCSVData.eArchivePath] = csv;
+                values[(int)CDBSettingCvs.eSettingCSVData.eUserDefinedFormats] = bool.TrueString;
+            });
+            TestEnvironment env = new TestEnvironment(appPath);
+            List<string> errors = new List<string>();
+            using (ctl_Archive archive = StartArchive(appPath, env, errors))
+            {
+                Assert.False(Record(archive, "2026-03-01 08:15:30", "42.5", "0"));
+                ClickAutoArchive(archive);
+                Assert.True(Record(archive, "2026-03-01 08:15:30", "42.5", "0"));
+                Assert.True(Record(archive, "2026-03-01 08:15:31", "43", "1"));
+            }
+            Assert.Equal(new string[] { "TimeStamp;PV;State PV", "01.03.2026 08:15:30;42,5;0", "01.03.2026 08:15:31;43;1" },
+                File.ReadAllLines(csv));
+            Assert.Empty(errors);
+            Assert.Empty(env.Messages);
+            File.Delete(csv);
+            Directory.Delete(appPath, true);
+        }
+
+        [Fact]
+        public void ArchiveRecordingStoppedAndResumedAppendsToItsFile()
+        {
+            string csv = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N") + ".csv");
+            string appPath = ArchiveAppPath(CArchive.eArchive.eCVS, delegate(string[] values)
+            {
+                values[(int)CDBSettingCvs.eSettingCSVData.eArchivePath] = csv;
+                values[(int)CDBSettingCvs.eSettingCSVData.eAppend] = bool.TrueString;
+            });
+            TestEnvironment env = new TestEnvironment(appPath);
+            List<string> errors = new List<string>();
+            using (ctl_Archive archive = StartArchive(appPath, env, errors))
+            {
+                ClickAutoArchive(archive);
+                Assert.True(Record(archive, DateTime.Now.ToString(), "1", "0"));
+                ClickAutoArchive(archive);
+                Assert.False(Record(archive, DateTime.Now.ToString(), "2", "0"));
+                ClickAutoArchive(archive);
+                Assert.True(Record(archive, DateTime.Now.ToString(), "3", "0"));
+            }
+            string[] lines = File.ReadAllLines(csv);
+            Assert.Equal(3, lines.Length);
+            Assert.Equal("TimeStamp;PV;State PV", lines[0]);
+            Assert.EndsWith(";1;0", lines[1]);
+            Assert.EndsWith(";3;0", lines[2]);
+            Assert.Empty(errors);
+            File.Delete(csv);
+            Directory.Delete(appPath, true);
+        }
+
+        [Fact]
+        public void ArchiveCreatesItsMySqlTableAndAppendsToItOnASecondStart()
+        {
+            string table = "trend_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string appPath = MySqlArchiveAppPath(table);
+            TestEnvironment env = new TestEnvironment(appPath);
+            List<string> errors = new List<string>();
+            using (ctl_Archive archive = StartArchive(appPath, env, errors))
+            {
+                ClickAutoArchive(archive);
+                Assert.True(Record(archive, "2026-03-01 08:15:30", "42.5", "0"));
+            }
+            using (ctl_Archive archive = StartArchive(appPath, env, errors))
+            {
+                ClickAutoArchive(archive);
+                Assert.True(Record(archive, "2026-03-01 08:15:31", "43", "1"));
+            }
+            Assert.Empty(errors);
+            Assert.Equal(new string[] { "TimeStamp|PV|State PV", "2026-03-01 08:15:30|42.5|0", "2026-03-01 08:15:31|43|1" },
+                ReadTable(table).ToArray());
+            Directory.Delete(appPath, true);
+        }
+
+        [Fact]
+        public void ArchiveRefusesAMySqlTableWithOtherColumns()
+        {
+            string table = "trend_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            string appPath = MySqlArchiveAppPath(table);
+            TestEnvironment env = new NoDialogEnvironment(appPath);
+            List<string> errors = new List<string>();
+            using (ctl_Archive archive = StartArchive(appPath, env, errors))
+            {
+                ClickAutoArchive(archive);
+                Assert.True(Record(archive, "2026-03-01 08:15:30", "42.5", "0"));
+            }
+            string[] twoCurves = new string[ArchiveColumns.Length + 6];
+            ArchiveColumns.CopyTo(twoCurves, 0);
+            new string[] { "SV", "°C", "FLOAT", ctl_Archive.strLangStatusKey + " SV", "", "INT" }.CopyTo(twoCurves, ArchiveColumns.Length);
+            using (ctl_Archive archive = StartArchive(appPath, env, errors, twoCurves))
+            {
+                ClickAutoArchive(archive);
+                Assert.False(Record(archive, "2026-03-01 08:15:31", "43", "1"));
+            }
+            Assert.Single(errors);
+            Assert.Single(env.Messages);
+            Assert.Equal(2, ReadTable(table).Count);
+            Directory.Delete(appPath, true);
+        }
+        #endregion
+    }
+}
