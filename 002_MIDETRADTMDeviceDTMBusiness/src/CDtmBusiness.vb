@@ -12,7 +12,7 @@ Imports MIDETRA.DTM.DeviceDTM.Business.Remoting
 <System.Runtime.InteropServices.ComVisible(False)> _
 Public MustInherit Class CDtmBusiness
     Inherits CDtmInterface
-    Implements FDT.IRTPersist
+    Implements FDT.Runtime.IRTPersist
 
     Private Const FRAME_LANGID_PROPERTY_NAME As String = "DtmBusiness.FrameLanguageId"
     Private Const DTM_LANGID_PROPERTY_NAME As String = "DtmBusiness.DTMLanguageId"
@@ -25,7 +25,7 @@ Public MustInherit Class CDtmBusiness
     Protected m_CurrentFrameLanguageId As Integer
     Protected m_CurrentDTMLanguageId As Integer
 
-    Public Sub New(ByVal aRtContext As FDT.CRTContext, ByVal aInstallationPath As String)
+    Public Sub New(ByVal aRtContext As FDT.Runtime.CRTContext, ByVal aInstallationPath As String)
         MyBase.New(aRtContext)
 
         Try
@@ -310,7 +310,7 @@ Public MustInherit Class CDtmBusiness
         End Try
         Return RetValue
     End Function
-    Public Overridable Sub InitNew(ByVal aDtmInit As FDT.CRTDtmInit) Implements FDT.IRTPersist.InitNew
+    Public Overridable Sub InitNew(ByVal aDtmInit As FDT.Runtime.CRTDtmInit) Implements FDT.Runtime.IRTPersist.InitNew
         ' Resetting the frame id to 0 makes the next frame call with any non-zero id take the
         ' full path through the base implementation. The DTM id starts from the context's
         ' current language.
@@ -318,13 +318,13 @@ Public MustInherit Class CDtmBusiness
         m_CurrentDTMLanguageId = Me.RTContext.CurrentLanguageId
     End Sub
 
-    Public Overridable Sub ReadFromPropBag(ByVal aPropBag As FDT.CRTPropertyBag) Implements FDT.IRTPersist.ReadFromPropBag
+    Public Overridable Sub ReadFromPropBag(ByVal aPropBag As FDT.Runtime.CRTPropertyBag) Implements FDT.Runtime.IRTPersist.ReadFromPropBag
         ' A project saved without these properties reads both ids as 0.
         m_CurrentFrameLanguageId = aPropBag.ReadProperty(FRAME_LANGID_PROPERTY_NAME, 0)
         m_CurrentDTMLanguageId = aPropBag.ReadProperty(DTM_LANGID_PROPERTY_NAME, 0)
     End Sub
 
-    Public Overridable Sub WriteToPropBag(ByVal aPropBag As FDT.CRTPropertyBag) Implements FDT.IRTPersist.WriteToPropBag
+    Public Overridable Sub WriteToPropBag(ByVal aPropBag As FDT.Runtime.CRTPropertyBag) Implements FDT.Runtime.IRTPersist.WriteToPropBag
         ' Both ids are written with default 0, matching the read defaults.
         aPropBag.WriteProperty(FRAME_LANGID_PROPERTY_NAME, m_CurrentFrameLanguageId, 0)
         aPropBag.WriteProperty(DTM_LANGID_PROPERTY_NAME, m_CurrentDTMLanguageId, 0)
@@ -357,20 +357,20 @@ Public MustInherit Class CDtmBusiness
     ''' Only the DTM language follows a LanguageChanged event. The frame id is left as it was,
     ''' and the base handler always runs last.
     ''' </summary>
-    Public Overrides Sub DtmEvent(ByVal aEvent As FDT.CRTDtmInterface.RTDtmEventType, Optional ByVal aEventParameter As Object = Nothing)
-        If aEvent = FDT.CRTDtmInterface.RTDtmEventType.CommunicationStateChanged Then
+    Public Overrides Sub DtmEvent(ByVal aEvent As FDT.Runtime.CRTDtmInterface.RTDtmEventType, Optional ByVal aEventParameter As Object = Nothing)
+        If aEvent = FDT.Runtime.CRTDtmInterface.RTDtmEventType.CommunicationStateChanged Then
             ' Wird benötigt, weil der Tracer auch Daten nach der eigentlichen Kommunikation bekommen kann
             Select Case Me.FdtState
-                Case FDT.CRTDtmInterface.RTDtmFdtState.DeviceOnline
+                Case FDT.Runtime.CRTDtmInterface.RTDtmFdtState.DeviceOnline
                     ' This runs on every switch to DeviceOnline, and its return value is
                     ' ignored.
                     InitBusiness()
-                Case FDT.CRTDtmInterface.RTDtmFdtState.DeviceOffline
+                Case FDT.Runtime.CRTDtmInterface.RTDtmFdtState.DeviceOffline
                     'Der Tracer muss erst über alle Traceanforderungen aktiv sein.
                     m_bCloseTracer = True
-                Case FDT.CRTDtmInterface.RTDtmFdtState.DeviceOnlineToOffline, FDT.CRTDtmInterface.RTDtmFdtState.DeviceOfflineToOnline
+                Case FDT.Runtime.CRTDtmInterface.RTDtmFdtState.DeviceOnlineToOffline, FDT.Runtime.CRTDtmInterface.RTDtmFdtState.DeviceOfflineToOnline
             End Select
-        ElseIf aEvent = FDT.CRTDtmInterface.RTDtmEventType.LanguageChanged Then
+        ElseIf aEvent = FDT.Runtime.CRTDtmInterface.RTDtmEventType.LanguageChanged Then
             'language id changed
             m_CurrentDTMLanguageId = Me.RTContext.CurrentLanguageId
         End If

@@ -152,7 +152,7 @@ Public Class CDtmDataModel
 
 
 #End Region
-    Public Sub CreateDataModel(ByVal aDtmInit As CRTDtmInit)
+    Public Sub CreateDataModel(ByVal aDtmInit As CRTDtmInit) Implements IRTDataModel.CreateDataModel
         Trace.WriteLine(String.Format("CreateDataModel called for device/subdevice {0}/{1} and version {2}.", aDtmInit.DeviceTypeId, aDtmInit.SubDeviceType, aDtmInit.DeviceVersion))
 
         ' If data model is instance data replace static data model

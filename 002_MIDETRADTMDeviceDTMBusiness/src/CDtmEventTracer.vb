@@ -26,22 +26,21 @@ Public Class CDtmEventTracer
         lEventLogLevel = aEventMsg.Level
 
         If Not m_Tracer Is Nothing Then
-            ' NONE_selected messages are never traced. Levels not listed below keep the
+            ' lgNone messages are never traced. Levels not listed below keep the
             ' Warning default.
-            If lEventLogLevel <> EventLog.EventLogLevel.NONE_selected Then
+            If lEventLogLevel <> EventLog.EventLogLevel.lgNone Then
                 Dim lTraceSeverity As Global.MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity
                 lTraceSeverity = Global.MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Warning_16_bit02
                 Select Case lEventLogLevel
-                    Case EventLog.EventLogLevel.Application_Engineering_Debug
+                    Case EventLog.EventLogLevel.lgDebug
                         lTraceSeverity = Global.MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Debug_2_bit8
-                    Case EventLog.EventLogLevel.DTM_forensic_interprete_or_Device_IO_Traffic, _
-                            EventLog.EventLogLevel.Device_IO_Properties
+                    Case EventLog.EventLogLevel.lgConsole
                         lTraceSeverity = Global.MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Debug_4_bit6
-                    Case EventLog.EventLogLevel.DTM_Forensic
+                    Case EventLog.EventLogLevel.lgInfo
                         lTraceSeverity = Global.MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Info_8_bit1
-                    Case EventLog.EventLogLevel.Warning
+                    Case EventLog.EventLogLevel.lgWarning
                         lTraceSeverity = Global.MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Warning_16_bit02
-                    Case EventLog.EventLogLevel.Customer_critical_Failure, EventLog.EventLogLevel.Error
+                    Case EventLog.EventLogLevel.lgCritical, EventLog.EventLogLevel.lgError
                         lTraceSeverity = Global.MIDETRA.DTM.Global.Tracing.ITracer.RTSeverity.Error_32_bit3
                 End Select
                 m_Tracer.TraceMessage(aEventMsg.Text, lTraceSeverity, TraceMessageSource)

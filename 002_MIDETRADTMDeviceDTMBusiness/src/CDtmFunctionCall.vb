@@ -22,7 +22,7 @@ Public Class CDtmFunctionCall
                 Dim lFunctionInfo As FDT.Runtime.CRTDtmFunctions.CRTFunctionInfo
                 lFunctionInfo = m_DtmFunctions.GetCachedFunctionInfo(m_FunctionCall.FunctionId)
                 If Not lFunctionInfo Is Nothing Then
-                    m_FunctionCall.ApplicationID = lFunctionInfo.ApplicationId()
+                    m_FunctionCall.ApplicationID = lFunctionInfo.ApplicationId
                 End If
             End If
         End If

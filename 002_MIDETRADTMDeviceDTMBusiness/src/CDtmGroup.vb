@@ -261,9 +261,21 @@ Friend Class CDtmGroupItem
            End Get
        End Property
 
-       Public Function GetNodeItems() As ArrayList
+       Public Function GetNodeItems() As ArrayList Implements IGUINavigationNode.GetNodeItems
            Return MyBase.ItemList
        End Function
+
+       ''' <summary>
+       ''' The tool tip of a parameter in this node: the comment of its group item. Empty for a
+       ''' name that is no parameter of the node.
+       ''' </summary>
+       Private ReadOnly Property IGUINavigationNodeToolTipText(ByVal aParameterName As String) As String Implements IGUINavigationNode.ToolTipText
+           Get
+               Dim lItem As CGroupItem = GetItemOfParameter(aParameterName)
+               If lItem Is Nothing Then Return String.Empty
+               Return GetPropertyString(lItem.Key, "Comment")
+           End Get
+       End Property
 
        '''''''' <summary>
        '''''''' Check whether the DTM node has any parameters to edit (of user level or less).
@@ -842,17 +854,17 @@ Public Class CDtmBlock
            Return m_RtContext.DisplayMessage(aMsgText, aTitle, aButtons, aIcon, aDefButton, aHelpFile, aHelpContext)
        End Function
 
-       Public Overrides Sub LogErrorMessage(ByVal aMsgText As String)
+       Public Overrides Sub LogErrorMessage(ByVal aMsgText As String) Implements IGUIAppEnvironment.LogErrorMessage
            m_RtContext.LogErrorMessage(aMsgText)
        End Sub
 
-       Public Overrides ReadOnly Property AppPath() As String
+       Public Overrides ReadOnly Property AppPath() As String Implements IGUIAppEnvironment.ApplicationPath
            Get
                Return m_RtContext.XmlHelpers.AppPath
            End Get
        End Property
 
-       Public Overrides Function GetConfigValue(ByVal aKey As String, ByVal aDefaultValue As Object) As Object
+       Public Overrides Function GetConfigValue(ByVal aKey As String, ByVal aDefaultValue As Object) As Object Implements IGUIAppEnvironment.GetConfigValue
            ' DirectCast throws if DtmInterface is not a CDtmBusiness.
            Return DirectCast(DirectCast(m_RtContext.DtmInterface, CDtmBusiness).DTMConfigFile.GetConfigValue(aKey, aDefaultValue), Object)
        End Function

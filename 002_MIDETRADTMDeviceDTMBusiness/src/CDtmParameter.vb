@@ -399,7 +399,7 @@ Public Class CDtmParameter : Inherits CParameter
   ''' <param name="aPropBag"></param>
   ''' <returns></returns>
   ''' <remarks></remarks>
-  Public Function ReadFromPropBag(ByVal astrBlockName As String, ByVal aPropBag As CRTPropertyBag) As Boolean Implements IRTParameter2.ReadFromPropBag
+  Public Function ReadFromPropBag(ByVal astrBlockName As String, ByVal aPropBag As CRTPropertyBag) As Boolean
     ' Non-persistent parameters are neither loaded nor saved, and both methods return False for
     ' them.
     If Me.IsNonPersistent() Then
@@ -432,7 +432,7 @@ Public Class CDtmParameter : Inherits CParameter
   ''' <param name="aPropBag"></param>
   ''' <returns></returns>
   ''' <remarks></remarks>
-  Public Function WriteToPropBag(ByVal astrBlockName As String, ByVal aHistory As IProcessHistory, ByVal aPropBag As CRTPropertyBag) As Boolean Implements IRTParameter2.WriteToPropBag
+  Public Function WriteToPropBag(ByVal astrBlockName As String, ByVal aHistory As IProcessHistory, ByVal aPropBag As CRTPropertyBag) As Boolean
     If Me.IsNonPersistent() Then
       Return False
     End If
@@ -466,7 +466,7 @@ Public Class CDtmParameter : Inherits CParameter
   Public Function Audit( _
                         ByVal aOriginator As IHistoryLinkOriginator, _
                         ByVal aHistory As IProcessHistory, _
-                        ByVal aAudit As ArrayList) As Boolean Implements IRTParameter2.Audit
+                        ByVal aAudit As ArrayList) As Boolean
     Try
       ' The old value is the history value seen by the originator, and the new value is the
       ' current base value. An entry is added only when the state is marked as changed.
@@ -477,7 +477,7 @@ Public Class CDtmParameter : Inherits CParameter
         CTraceLog.TraceWarningCC(EventLog, "Error parameter {0}: type is empty", Name)
       Else
         If MyBase.State.IsChanged Then
-          Dim trail As New CRTAuditTrail.CRTAuditTrailVariableEvent(FullName, CRTAuditTrail.RTAuditTrailEventTarget.Device)
+          Dim trail As New CRTAuditTrail.CRTAuditTrailVariableEvent(FullName, CRTAuditTrail.RTAuditTrailEventTarget.attgDevice)
 
           Dim vOrgValue As Object = Nothing
           'workaround! (CRTAudittrail muss auf Variant gehen können)
@@ -507,7 +507,7 @@ Public Class CDtmParameter : Inherits CParameter
     MyBase.SetEnabled("LOCKED", aLocked)
   End Sub
 
-  Public Shadows ReadOnly Property FullName() As String Implements IGUIParameter.FullName
+  Public Shadows ReadOnly Property FullName() As String Implements IGUIParameter.FullName, IRTParameter2.FullName
     Get
       ' Returns the plain name. Error messages and audit entries use it as the parameter's full
       ' name.
@@ -515,7 +515,7 @@ Public Class CDtmParameter : Inherits CParameter
     End Get
   End Property
 
-  Public Overrides ReadOnly Property Label() As String Implements IGUIParameter.Label
+  Public Overrides ReadOnly Property Label() As String Implements IGUIParameter.Label, IRTParameter2.Label
     Get
       Return MyBase.Label
     End Get
@@ -739,7 +739,7 @@ Public Class CDtmParameter : Inherits CParameter
         Dim lDOMItemError As System.Xml.XmlElement = lDOMHelper.AddElement("ItemError", aDOMNode)
         Dim lDOMCommError As System.Xml.XmlElement = lDOMHelper.AddElement("fdt:CommunicationError", lDOMItemError, fdtNsp)
         lDOMHelper.AddAttribute("communicationError", _
-                               CRTCommPacket.EncodeCommunicationError(CRTCommPacket.RTCommErrorCode.NotCommunicated), lDOMCommError)
+                               CRTCommPacket.EncodeCommunicationError(CRTCommPacket.RTCommErrorCode.cecUnknownError), lDOMCommError)
         lDOMHelper.AddAttribute("tag", m_DtmServerContext.RTContext.DataModel.DeviceData(IRTDataModel.RTDeviceDataKey.Tag), lDOMCommError)
         GoTo ExitPoint
       End If
@@ -828,7 +828,7 @@ ExitPoint:
   ''' DTM-Unterstützung:
   ''' Default Name im Format "Region.ParameterName"
   ''' </summary>
-  Public Overrides ReadOnly Property ShortName() As String
+  Public Overrides ReadOnly Property ShortName() As String Implements IGUIParameter.ShortName
     Get
       Return MyBase.ShortName
     End Get

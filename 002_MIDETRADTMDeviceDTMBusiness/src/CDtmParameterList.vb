@@ -36,14 +36,14 @@ Public Class CDtmParameterList
         ' condition. Any other path is passed to GetParameters unchanged.
         Select Case aParameterPath
             Case "OFFLINE_COMPARE"
-                pselCondition = m_DtmMirror.GetCompareCondition(CParameter.eCompare.OFFLINE_COMPARE)
+                pselCondition = m_DtmMirror.GetCompareCondition(CParameter.eCompare.cpOffline)
             Case "ONLINE_COMPARE"
-                pselCondition = m_DtmMirror.GetCompareCondition(CParameter.eCompare.ONLINE_COMPARE)
+                pselCondition = m_DtmMirror.GetCompareCondition(CParameter.eCompare.cpOnline)
                 ' Only the online compare selects from the group, starting at the empty group
                 ' name.
                 useGroup = True
             Case "DEVICE_STATUS"
-                pselCondition = CParameter.GetStateCondition("D")
+                pselCondition = CParameter.GetStateCondition("D", String.Empty)
             Case "SINGLE_INSTANCE_DATA"
                 pselCondition = CParameter.GetSemanticCondition()
             Case "SINGLE_DEVICE_DATA"
@@ -145,7 +145,7 @@ Public Class CDtmParameterList
         End Get
     End Property
 
-    Public ReadOnly Property ParameterNames() As String() Implements IRTParameterList.ParameterNames
+    Public ReadOnly Property ParameterNames() As String()
         Get
             ' An empty list yields a zero-length array, not Nothing.
             Dim strNames(m_ParametersArr.Count - 1) As String

@@ -263,7 +263,7 @@ Public Class CDtmServer
     End Function
 
     Private Function GetTransactionStateFromOrder(ByVal aOrder As COrder) As CRTOnlineParameters.RTOnlineTransactionState
-        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.None)
+        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.voNone)
         If aOrder.IsRead Then
             If bValidate Then
                 Return CRTOnlineParameters.RTOnlineTransactionState.Validating
@@ -280,7 +280,7 @@ Public Class CDtmServer
     ''' dialog appears only in automatic log-errors mode.
     ''' </summary>
     Private Sub ShowCommErrorMessage(ByVal aOrder As COrder)
-        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.None)
+        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.voNone)
         Dim id As String = String.Empty
         Dim strMsg As String
         If bValidate Then
@@ -421,7 +421,7 @@ Public Class CDtmServer
         ' Any write, and any ValidateAndDownload order, goes through DownloadRequest.
         ' Everything else goes through UploadRequest. Or does not short-circuit, so the cast
         ' to COrder is always evaluated.
-        Dim bValidate As Boolean = aCommandList.Order.IsWrite Or CType(aCommandList.Order, COrder).ValidateType = COrder.eValidateType.ValidateAndDownload
+        Dim bValidate As Boolean = aCommandList.Order.IsWrite Or CType(aCommandList.Order, COrder).ValidateType = COrder.eValidateType.voWrite
         Dim bValidateFirstPhase As Boolean = aCommandList.Phase = CCommunicationProgress.ePhase.Validate
 
         Dim transCmdList As IRTCommandList = New CDtmCommandList(aCommandList, CommunicationModule, DtmMirror, RtContext)
@@ -465,7 +465,7 @@ Public Class CDtmServer
     End Sub
 
     Private Sub CancelPendingOnlineParameters(ByVal aOrder As COrder)
-        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.None)
+        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.voNone)
         Dim bSucceeded As Boolean = aOrder.IsSucceeded
         Dim aProgress As CCommunicationProgress = CCommunicationProgress.TryCast(aOrder.Progress)
 
@@ -605,7 +605,7 @@ Public Class CDtmServer
 
     Private Sub CancelPendingTransGroup(ByVal aOrder As COrder)
         ' this is a transaction group
-        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.None)
+        Dim bValidate As Boolean = Not (aOrder.ValidateType = COrder.eValidateType.voNone)
         ' This variable holds Not IsSucceeded, so True here means the order failed. The
         ' condition below and the argument to GuiProcessFinished rely on that inversion.
         Dim bSucceeded As Boolean = Not aOrder.IsSucceeded
@@ -1102,7 +1102,7 @@ Public Class CDtmServer
 
         ' Passed as the validate flag of the request, so a validated command list starts with
         ' its validation phase.
-        Dim bValidate As Boolean = Not (aCommandList.Order.ValidateType = COrder.eValidateType.None)
+        Dim bValidate As Boolean = Not (aCommandList.Order.ValidateType = COrder.eValidateType.voNone)
 
         ' The order is marked submitted and waiting before the request. A refused request is
         ' completed as a communication error, and the function then returns False.
@@ -1142,7 +1142,7 @@ Public Class CDtmServer
     End Property
 
 
-    Public Function StartSubServer(ByVal astrFunction As String) As IGUIDataServer Implements IGUIDataServer.StartSubServer
+    Public Overloads Function StartSubServer(ByVal astrFunction As String) As IGUIDataServer Implements IGUIDataServer.StartSubServer
         ' An empty function, or one that is not online, runs on this server.
         If astrFunction = String.Empty Then Return Me
         Dim aFunctionCall As CDtmFunctionCall = New CDtmFunctionCall(RtContext, astrFunction)

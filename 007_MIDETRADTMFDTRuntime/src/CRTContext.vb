@@ -251,11 +251,10 @@ Public Class CRTContext
     End Function
 
     ''' <summary>
-    ''' Traces the message and, unless errors are not to be logged, hands it to the frame's error
-    ''' output.
+    ''' Unless errors are not to be logged, hands the message to the frame's error output. It
+    ''' traces nothing itself: the DTM's trace service forwards its warnings and errors here.
     ''' </summary>
     Public Sub LogErrorMessage(ByVal aMessage As String)
-        m_Tracer.ReportMessage(aMessage, ITracer.RTSeverity.Error)
         If m_FDTContainer IsNot Nothing AndAlso m_FDTContainer.LogErrorsMode <> CRTFdtContainerInterface.RTLogErrorsMode.lemOff Then
             m_FDTContainer.OnErrorMessage(m_SystemTag, aMessage)
         End If

@@ -121,7 +121,6 @@ Public Class CRTTransactionGroup
                     m_Transactions.Add(New CRTTransaction(Me, Command, Download))
                 End SyncLock
                 nAdded += 1
-                Command = Nothing
                 aCommandList.NextElement(Command, Download)
             End While
         End If

@@ -319,7 +319,7 @@ Namespace FDT.Comm_HART
         Name = aName
       End Sub
 
-      Public Sub FillIntoXMLFrag(ByRef aXmlFrag As String, aXMLHelpers As CRTXmlHelpers)
+      Public Sub FillIntoXMLFrag(ByRef aXmlFrag As String, aXMLHelpers As CRTXmlHelpers) Implements CRTXmlHelpers.IRTXmlNodeReader.FillIntoXMLFrag
         aXMLHelpers.ReplaceXMLFormTag(aXmlFrag, "index", Index, True)
         aXMLHelpers.ReplaceXMLFormTag(aXmlFrag, "name", Name, True)
       End Sub
@@ -358,7 +358,7 @@ Namespace FDT.Comm_HART
         RangeUnitVariableOrRangeUnitChannelId = aUnit
       End Sub
 
-      Public Sub FillIntoXMLFrag(ByRef aXmlFrag As String, aXMLHelpers As CRTXmlHelpers)
+      Public Sub FillIntoXMLFrag(ByRef aXmlFrag As String, aXMLHelpers As CRTXmlHelpers) Implements CRTXmlHelpers.IRTXmlNodeReader.FillIntoXMLFrag
         Dim iOffset As Integer
         Dim aLimits As String() = {"LowerRange", "UpperRange"}
         Dim aRangeVals As Object() = {LowerRangeNumberOrChannelId, UpperRangeNumberOrChannelId}

@@ -71,7 +71,7 @@ Public Class CProfibusProtocolFactory
         If aRTContext.DataModel Is Nothing Then
             CreateDataModelObject = New CProfibusDtmDataModel(aRTContext, Me)
         Else
-            CreateDataModelObject = New CProfibusDtmDataModel(aRTContext.DataModel)
+            CreateDataModelObject = New CProfibusDtmDataModel(CType(aRTContext.DataModel, CDtmDataModel))
             CreateDataModelObject.ProtocolFactory = Me
         End If
     End Function

@@ -32,7 +32,7 @@ Namespace Model.ChannelModel.Hart
       Return Nothing
     End Function
 
-    Public Shared Function Create(aEventLog As LANTAVIA.Libraries.EventLog.IEventLog) As CZenvitecChannelModule
+    Public Overloads Shared Function Create(aEventLog As LANTAVIA.Libraries.EventLog.IEventLog) As CZenvitecChannelModule
       Return New CHartChannelModule(aEventLog)
     End Function
 

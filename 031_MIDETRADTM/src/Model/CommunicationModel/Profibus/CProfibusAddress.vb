@@ -1,6 +1,6 @@
 Imports System
 Imports LANTAVIA.Libraries.VirtDatabase
-Imports MIDETRA.DTM.Model.IKSDTMModelInterfaces
+Imports MIDETRA.DTM.Model.CommunicationModel
 
 Namespace Model.CommunicationModel.Profibus
 Public Class CProfibusAddress

@@ -45,7 +45,7 @@ Public Class CProfibusCommandTable
     ' --------------------------------------------------------------------------
     ' public class properties
     ' --------------------------------------------------------------------------
-    Public Overrides ReadOnly Property Address() As MIDETRA.DTM.Model.IKSDTMModelInterfaces.CCommandAddress
+    Public Overrides ReadOnly Property Address() As MIDETRA.DTM.Model.CommunicationModel.CCommandAddress
         Get
             ' Builds a new CProfibusAddress on every access, and only from row 0 of the commands
             ' table. Column text that does not parse yields an address whose IsValid is False.

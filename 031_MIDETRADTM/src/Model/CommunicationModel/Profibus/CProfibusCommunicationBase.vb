@@ -34,11 +34,11 @@ Public Class CProfibusCommunicationBase
         Return New CProfibusCommunicationBase(aDatabase, astrFileName, astrProtocol)
     End Function
 
-    Public Overrides Function CreateCommandTable() As MIDETRA.DTM.Model.IKSDTMModelInterfaces.CCommandTable
+    Public Overrides Function CreateCommandTable() As MIDETRA.DTM.Model.CommunicationModel.CCommandTable
         Return New CProfibusCommandTable(m_ModelDatabase)
     End Function
 
-    Public Overrides Function CreateCommandDesc() As MIDETRA.DTM.Model.IKSDTMModelInterfaces.CCommandDesc
+    Public Overrides Function CreateCommandDesc() As MIDETRA.DTM.Model.CommunicationModel.CCommandDesc
         Return New CProfibusCommandDesc(m_ModelDatabase)
     End Function
 

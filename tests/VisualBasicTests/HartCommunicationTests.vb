@@ -1,0 +1,226 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Xml
+Imports LANTAVIA.Libraries.ProcessModel
+Imports MIDETRA.DTM.FDT.Runtime
+Imports MIDETRA.DTM.FDT.Runtime.Comm
+Imports MIDETRA.DTM.DeviceDTM.Business
+Imports MIDETRA.DTM.Model.CommunicationModel
+Imports MIDETRA.DTM.Model.DataModel
+Imports HartChannel
+Imports Xunit
+
+''' <summary>
+''' Communication of the generic HART DTM with a device (issue 12): the business layer (002)
+''' loads the HART plug-in (006, MidetraDtmFdtComm_HART) for the HART bus category; the plug-in's
+''' creators open the shipped HART command database, its protocol and command objects carry the
+''' commands through the FDT runtime's communicator (007) and the frame's HART channel stand-in to
+''' a simulated device. The Profibus plug-in (031) is selected the same way.
+''' </summary>
+Public Class HartCommunicationTests
+
+    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
+    Private Const PROFIBUS_DP As String = "036D1499-387B-11D4-86E1-00E0987270B9"
+
+    ''' <summary>Commands in the order and direction given, as the runtime walks them.</summary>
+    Private Class CCommandSequence
+        Implements IRTCommandList
+        Private ReadOnly m_Commands As New List(Of CDtmCommand)
+        Public Sub Add(aCommand As CDtmCommand)
+            m_Commands.Add(aCommand)
+        End Sub
+        Public Sub First(ByRef aCommand As IRTCommand, ByRef aDownLoad As Boolean) Implements IRTCommandList.First
+            aCommand = Nothing
+            If m_Commands.Count = 0 Then Return
+            aCommand = m_Commands(0)
+            aDownLoad = m_Commands(0).DownloadMode
+        End Sub
+        Public Sub NextElement(ByRef aCommand As IRTCommand, ByRef aDownLoad As Boolean) Implements IRTCommandList.NextElement
+            Dim nIndex As Integer = m_Commands.IndexOf(CType(aCommand, CDtmCommand)) + 1
+            aCommand = Nothing
+            If nIndex <= 0 OrElse nIndex >= m_Commands.Count Then Return
+            aCommand = m_Commands(nIndex)
+            aDownLoad = m_Commands(nIndex).DownloadMode
+        End Sub
+    End Class
+
+    ''' <summary>The plug-in, its command database and a runtime context talking to the device.</summary>
+    Private Class CSetup
+        Public Factory As CDtmProtocolFactory
+        Public ComModule As CCommunicationModule
+        Public Context As CRTContext
+        Public Device As CHartDevice
+
+        Public Sub New(aDevice As CHartDevice)
+            Device = aDevice
+            Factory = CDtmDefaultProtocolFactory.CreateMatchingProtocolFactory(HART)
+            Dim ModelBase As New CZenvitecModelBase(DtmRoot(), "XMLData/DTMDataModel.xml", New CVersionDesc("1.0", 0, 0, String.Empty), 1033, Nothing, Factory.GetDatabaseCreators())
+            Assert.True(ModelBase.Open())
+            Dim ComBase As CCommunicationBase = ModelBase.CreateCommunicationBase()
+            ComModule = ModelBase.CreateCommunicationModule()
+            Assert.True(ComModule.Create(ComBase))
+            Context = New CRTContext
+            Context.XmlHelpers.XMLFormPath = Path.Combine(DtmRoot(), "XMLData")
+            Context.XmlHelpers.SharedXMLFormPath = Path.Combine(DtmRoot(), "XMLData", "Runtime")
+            Context.Communicator.CommProtocolObject = Factory.CreateCommProtocolObject()
+            Context.Communicator.FdtCommunication = New CHartChannel(aDevice)
+        End Sub
+
+        ''' <summary>The database's command of the direction that carries the parameter.</summary>
+        Public Function CommandFor(aServerKey As String, aType As CCommand.eType) As CCommand
+            Return ComModule.GetCommands(TransIds(aServerKey), aType)(0)
+        End Function
+
+        ''' <summary>Runs the commands as one transaction group; its result.</summary>
+        Public Function Execute(ParamArray aCommands As CDtmCommand()) As CRTTransactionGroup.RTTransactionGroupStatus
+            Dim Sequence As New CCommandSequence
+            For Each Command As CDtmCommand In aCommands
+                Sequence.Add(Command)
+            Next
+            Dim Group As New CRTTransactionGroup(Context)
+            Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Group.AddRequests(Sequence))
+            Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Group.ExecuteRequests(Nothing, Nothing, False, True, False, True, String.Empty))
+            Return Group.LastResultStatus
+        End Function
+    End Class
+
+    Private Shared Function TransIds(ParamArray aKeys As String()) As CProcessTransIdList
+        Dim List As New CProcessTransIdList
+        For Each Key As String In aKeys
+            List.Add(CSDCTransId.CreateFromServerKey(Key), True)
+        Next
+        Return List
+    End Function
+
+    ''' <summary>The DTM's folder (016), which holds the shipped XMLData.</summary>
+    Private Shared Function DtmRoot() As String
+        Dim Dir As DirectoryInfo = New FileInfo(GetType(HartCommunicationTests).Assembly.Location).Directory
+        While Dir IsNot Nothing
+            Dim Candidate As String = Path.Combine(Dir.FullName, "016_PrinovelGenericHART")
+            If Directory.Exists(Path.Combine(Candidate, "XMLData")) Then Return Candidate
+            Dir = Dir.Parent
+        End While
+        Throw New DirectoryNotFoundException("016_PrinovelGenericHART")
+    End Function
+
+    ''' <summary>A simulated device answering the shipped command database, with its values.</summary>
+    Private Shared Function NewDevice() As CHartDevice
+        Dim Device As New CHartDevice(Path.Combine(DtmRoot(), "XMLData", "DTMCommands.xml"))
+        Device.SetValue("MANUFACTURER_ID", 38)
+        Device.SetValue("DEVICE_TYPE", 7)
+        Device.SetValue("DEVICE_ID", &H123456)
+        Device.SetValue("TAG", "PT-101")
+        Device.SetValue("DESCRIPTOR", "INLET PRESSURE")
+        Device.SetValue("DATE", New Date(2024, 3, 5))
+        Device.SetValue("PV", 42.25)
+        Device.SetValue("PV_UNIT", 12)
+        Device.SetValue("PV_URV", 250.0)
+        Device.SetValue("PV_LRV", -10.0)
+        Return Device
+    End Function
+
+    Private Shared Function ValueOf(aCommand As CCommand, aServerKey As String) As Object
+        Dim Result As Object = Nothing
+        aCommand.GetValue(aCommand.FindServerKey(aServerKey)).GetValue(Result)
+        Return Result
+    End Function
+
+    <Fact>
+    Public Sub ConnectReachesTheDeviceAndLearnsItsIdentity()
+        Dim Setup As New CSetup(NewDevice())
+        Dim Communicator As CRTCommunicator = Setup.Context.Communicator
+        Assert.True(Communicator.OpenConnection())
+        Dim Until As Date = Date.Now.AddSeconds(20)
+        While Communicator.CommState = CRTCommunicator.RTCommunicatorCommState.Connecting AndAlso Date.Now < Until
+            Thread.Sleep(10)
+        End While
+        Assert.Equal(CRTCommunicator.RTCommunicatorCommState.Connected, Communicator.CommState)
+        Dim Protocol As MIDETRA.DTM.FDT.Comm_HART.CCommHartProtocol = CType(Communicator.CommProtocolObject, MIDETRA.DTM.FDT.Comm_HART.CCommHartProtocol)
+        Assert.Equal("PT-101", Protocol.DeviceTag)
+        Assert.Equal(CByte(38), Protocol.LongAddress.manufacturerId)
+        Assert.Equal(CByte(&H56), Protocol.LongAddress.address3)
+
+        ' A device at another polling address does not answer: the connection is disturbed.
+        Dim Other As CHartDevice = NewDevice()
+        Other.PollingAddress = 5
+        Dim Setup2 As New CSetup(Other)
+        Assert.True(Setup2.Context.Communicator.OpenConnection())
+        Until = Date.Now.AddSeconds(20)
+        While Setup2.Context.Communicator.CommState = CRTCommunicator.RTCommunicatorCommState.Connecting AndAlso Date.Now < Until
+            Thread.Sleep(10)
+        End While
+        Assert.Equal(CRTCommunicator.RTCommunicatorCommState.Disturbed, Setup2.Context.Communicator.CommState)
+    End Sub
+
+    <Fact>
+    Public Sub UploadReadsTheDevicesValuesIntoTheParameters()
+        Dim Setup As New CSetup(NewDevice())
+        Dim Ident As CCommand = Setup.CommandFor("TAG", CCommand.eType.ctRead)
+        Dim Process As CCommand = Setup.CommandFor("PV", CCommand.eType.ctRead)
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute( _
+            Setup.Factory.CreateCommandObject(Ident, False, Setup.Context, Nothing), _
+            Setup.Factory.CreateCommandObject(Process, False, Setup.Context, Nothing)))
+        Assert.Equal("PT-101", ValueOf(Ident, "TAG"))
+        Assert.Equal("INLET PRESSURE", ValueOf(Ident, "DESCRIPTOR"))
+        Assert.Equal("05.03.2024", ValueOf(Ident, "DATE"))
+        Assert.Equal(42.25F, CSng(ValueOf(Process, "PV")))
+        Assert.Equal(12, CInt(ValueOf(Process, "PV_UNIT")))
+        Assert.False(Process.ResponseCode.IsFailed)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadedParameterIsHeldByTheDeviceWithTheValuesReadForIt()
+        Dim Device As CHartDevice = NewDevice()
+        Dim Setup As New CSetup(Device)
+        ' Only the upper range value is written; command 35 carries the unit and the lower range
+        ' value too, which the command read before it supplies.
+        Dim Write As CCommand = Setup.CommandFor("PV_URV", CCommand.eType.ctWrite)
+        Dim Requested As CProcessTransIdList = TransIds("PV_URV")
+        Dim Reads As CCommandList = Setup.ComModule.GetNotRequested(Write, Requested)
+        Write.SetValue(Write.FindServerKey("PV_URV"), New CProcessValue(300.0, TypeCode.Single))
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute( _
+            Setup.Factory.CreateCommandObject(Reads(0), False, Setup.Context, Nothing), _
+            Setup.Factory.CreateCommandObject(Write, True, Setup.Context, Reads)))
+        Assert.Equal(300.0F, CSng(Device.GetValue("PV_URV")))
+        Assert.Equal(-10.0F, CSng(Device.GetValue("PV_LRV")))
+        Assert.Equal(12L, Device.GetValue("PV_UNIT"))
+    End Sub
+
+    <Fact>
+    Public Sub DeviceErrorResponseCodeIsReportedToTheCaller()
+        Dim Device As CHartDevice = NewDevice()
+        Device.SetValue("WRITE_PROTECT", 1)
+        Dim Setup As New CSetup(Device)
+        Dim Write As CCommand = Setup.CommandFor("MESSAGE", CCommand.eType.ctWrite)
+        Write.SetValue(Write.FindServerKey("MESSAGE"), New CProcessValue("NEW MESSAGE", TypeCode.String))
+        ' The device answered: the exchange succeeds, the command carries the device's refusal.
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute(Setup.Factory.CreateCommandObject(Write, True, Setup.Context, Nothing)))
+        Assert.True(Write.ResponseCode.IsFailed)
+        Assert.Equal(CByte(7), Write.Status.ResponseCodes(0))
+        Assert.Equal("", CStr(Device.GetValue("MESSAGE")))
+    End Sub
+
+    <Fact>
+    Public Sub DeviceStatusComesWithTheDevicesAnswer()
+        Dim Device As CHartDevice = NewDevice()
+        Device.DeviceStatus = &H80   ' field device malfunction
+        Dim Setup As New CSetup(Device)
+        Dim Process As CCommand = Setup.CommandFor("PV", CCommand.eType.ctRead)
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute(Setup.Factory.CreateCommandObject(Process, False, Setup.Context, Nothing)))
+        Assert.Equal(CByte(&H80), Process.Status.DeviceStatus)
+    End Sub
+
+    <Fact>
+    Public Sub ProfibusDeviceTypeSelectsThePBPlugInAndBuildsItsDpv1Request()
+        Dim Factory As CDtmProtocolFactory = CDtmDefaultProtocolFactory.CreateMatchingProtocolFactory(PROFIBUS_DP)
+        Assert.Equal("MidetraDtmFdtComm_PB", Factory.GetType().Assembly.GetName().Name)
+        Dim Protocol As CRTCommProtocol = Factory.CreateCommProtocolObject()
+        Assert.Equal(PROFIBUS_DP, Protocol.ProtocolGUID)
+        Dim Ctx As New CRTContext
+        Ctx.XmlHelpers.SharedXMLFormPath = Path.Combine(DtmRoot(), "XMLData", "Runtime")
+        Dim Request As New XmlDocument
+        Request.LoadXml(Protocol.CreateRequestXML(Ctx, CRTCommPacket.RTCommSchemaType.cstConnectRequest, Nothing))
+        Assert.NotNull(Request.DocumentElement.SelectSingleNode("ConnectRequest[@busAddress='0']"))
+    End Sub
+
+End Class
