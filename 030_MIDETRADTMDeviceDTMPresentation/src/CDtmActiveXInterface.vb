@@ -225,7 +225,7 @@ Public Class CDtmActiveXInterface
 	End Function
 
 	''' <summary>
-	''' Returns rsConnected when the root is a transparent proxy (remote DTM) and rsNone when it is
+	''' Returns rsConnected when the root is a transparent proxy (remote DTM) and rsInProcess when it is
 	''' in-process. An exception leaves retVal at the enum's default value.
 	''' </summary>
 	Protected Overridable Function StartRemoteService(ByVal remoteService As MIDETRA.DTM.Remoting.CRemoteService, ByVal remoteRoot As MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot) As MIDETRA.DTM.Remoting.CRemoteService.rsState
@@ -237,7 +237,7 @@ Public Class CDtmActiveXInterface
 			If System.Runtime.Remoting.RemotingServices.IsTransparentProxy(remoteRoot) Then
 				retVal = MIDETRA.DTM.Remoting.CRemoteService.rsState.rsConnected
 			Else
-				retVal = MIDETRA.DTM.Remoting.CRemoteService.rsState.rsNone
+				retVal = MIDETRA.DTM.Remoting.CRemoteService.rsState.rsInProcess
 			End If
 		Catch ex As System.Exception
 
@@ -275,7 +275,7 @@ Public Class CDtmActiveXInterface
 
 			dataServer = remoteDataServer
 
-		ElseIf (rsState = MIDETRA.DTM.Remoting.CRemoteService.rsState.rsNone) Then
+		ElseIf (rsState = MIDETRA.DTM.Remoting.CRemoteService.rsState.rsInProcess) Then
 
 			' In-process DTM: its data server is used directly, without a remoting channel.
 			dataServer = remoteRoot.OriginalDataServer

@@ -23,13 +23,13 @@ Public Class CDtmExternalControl
 		MyBase.New(aExternalControl.FunctionDepend)
 	End Sub
 
-	Public Overrides Function Close() As Boolean
+	Public Overrides Function Close() As Boolean Implements MIDETRA.DTM.GUI.Interface.IGUIDataControl.Close
 
 		Return MyBase.Close()
 
 	End Function
 
-	Public Overloads Overrides ReadOnly Property FormControl As Windows.Forms.Control
+	Public Overloads Overrides ReadOnly Property FormControl As Windows.Forms.Control Implements MIDETRA.DTM.GUI.Interface.IGUIDataControl.FormControl
 
 		Get
 			Return MyBase.FormControl
@@ -46,7 +46,7 @@ Public Class CDtmExternalControl
 		End Get
 	End Property
 
-	Public Overrides Sub SetLanguage(ByVal astrLanguage As String)
+	Public Overrides Sub SetLanguage(ByVal astrLanguage As String) Implements MIDETRA.DTM.GUI.Interface.IGUIDataControl.SetLanguage
 
 		MyBase.SetLanguage(astrLanguage)
 
@@ -68,7 +68,7 @@ Public Class CDtmExternalControl
 				l_CallContextAction = MIDETRA.DTM.Model.DataModel.CCallContext.eAction.acReadFromOnline
 		End Select
 
-		MyBase.UpdateData(l_CallContextAction)
+		Return MyBase.UpdateData(l_CallContextAction)
 
 	End Function
 

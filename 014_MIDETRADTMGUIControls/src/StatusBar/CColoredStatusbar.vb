@@ -99,8 +99,8 @@ Namespace StatusBar
     End Function
 
     ''' <summary>
-    ''' Returns a three-element array, or Nothing when the native call returns zero. Element 2 is
-    ''' used as the spacing between panels.
+    ''' Returns a three-element array, all zero when the native call returns zero (no borders
+    ''' known). Element 2 is used as the spacing between panels.
     ''' </summary>
     Private Function GetStatusbarBorders() As Integer()
       Dim vNativeRet As Integer
@@ -114,7 +114,7 @@ Namespace StatusBar
       If Convert.ToBoolean(vNativeRet) Then
         Return vBorders
       Else
-        Return Nothing
+        Return New Integer(2) {}
       End If
     End Function
 

@@ -346,7 +346,8 @@ Partial Public Class CToolBar
         ret.ToolTipText = GetButtonToolTipText(aToolBarButton, ShowToolTips)
         ret.Visible = aToolBarButton.Visible
         SetToolBarButtonIcon(aToolBarButton, ToolBar1, ret)
-        ret.DropDownMenu = aToolBarButton.DropDownMenu
+        ' A new button has no menu; Mono's setter refuses Nothing.
+        If aToolBarButton.DropDownMenu IsNot Nothing Then ret.DropDownMenu = aToolBarButton.DropDownMenu
         ' Verknüpfung zwischen Button und ToolBarButton dauerhaft speichern
         aToolBarButton.SystemToolBarButton = ret
 

@@ -31,7 +31,7 @@ Namespace Remoting
 #End Region	' Communication management
 
 		Private m_ICSyncControl As Windows.Forms.Control = Nothing
-		Public Property invokeControl As Windows.Forms.Control
+		Public Property invokeControl As Windows.Forms.Control Implements MIDETRA.DTM.PrivateFunctions.ICommunication.invokeControl
 			Get
 				Return m_ICSyncControl
 			End Get
@@ -46,7 +46,7 @@ Namespace Remoting
 
 #Region " Business -> Presentation events "
 
-		Private Event CreateEventCache(ByVal anEventName As String, ByVal aFargument As String) Implements MIDETRA.DTM.Model.DataModel.ICommunicationRemote.CreateEventStream
+		Private Event CreateEventCache(ByVal nSize As Integer) Implements MIDETRA.DTM.Model.DataModel.ICommunicationRemote.CreateEventStream
 
 		Public Event ErrorAsyncEvent As CommunicationResultEventHandler Implements MIDETRA.DTM.Model.DataModel.ICommunicationRemote.ErrorAsyncEvent
 		Public Event ReadAsyncEvent As ReadResultEventHandler Implements MIDETRA.DTM.Model.DataModel.ICommunicationRemote.ReadAsyncEvent
@@ -93,12 +93,12 @@ Namespace Remoting
 			Return l_oReturn
 		End Function
 
-		Public Event OnDisconnect(ByVal aCommunication As Object) Implements MIDETRA.DTM.Model.DataModel.ICommunicationRemote.OnDisconnect
+		Public Event OnDisconnect(ByVal bNotifyGUI As Boolean) Implements MIDETRA.DTM.Model.DataModel.ICommunicationRemote.OnDisconnect
 		Protected Sub Disconnect()
 			' The channel id is read before disposing, so the cached entry can still be removed by
 			' its key.
 			Dim l_strChanId As String = ChannelId
-			DirectCast(Me, CRemoteObject).IDisposable_Dispose()
+			DirectCast(Me, IDisposable).Dispose()
 			If m_Communications.Contains(l_strChanId) Then m_Communications.Remove(l_strChanId)
 		End Sub
 

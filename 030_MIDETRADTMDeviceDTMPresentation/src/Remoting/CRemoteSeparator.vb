@@ -47,25 +47,25 @@ Public Class CRemoteSeparator
 	''' Help, Label, Name and ToolTipText all forward to the attached separator and need a
 	''' successful Attach first.
 	''' </summary>
-	Public ReadOnly Property Help As String Implements MIDETRA.DTM.GUI.Interface.IGUIDataControl.Help
+	Public ReadOnly Property Help As String Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUISeparator.Help
 		Get
 			Return m_Separator.Help
 		End Get
 	End Property
 
-	Public ReadOnly Property Label As String Implements MIDETRA.DTM.GUI.Interface.IGUIDataControl.Label
+	Public ReadOnly Property Label As String Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUISeparator.Label
 		Get
 			Return m_Separator.Label
 		End Get
 	End Property
 
-	Public ReadOnly Property Name As String Implements MIDETRA.DTM.GUI.Interface.IGUIDataControl.Name
+	Public ReadOnly Property Name As String Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUISeparator.Name
 		Get
 			Return m_Separator.Name
 		End Get
 	End Property
 
-	Public ReadOnly Property ToolTipText As String Implements MIDETRA.DTM.GUI.Interface.IGUIDataControl.ToolTipText
+	Public ReadOnly Property ToolTipText As String Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUISeparator.ToolTipText
 		Get
 			Return m_Separator.ToolTipText
 		End Get
