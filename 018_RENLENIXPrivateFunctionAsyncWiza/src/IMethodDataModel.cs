@@ -1,4 +1,3 @@
-using RENLENIX.CMethodContext;
 
 namespace RENLENIX.PrivateFunction.AsyncWizard
 {

@@ -366,7 +366,7 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 			if( m_MethodWizardParameterData == null )
 				return;
 
-			int iParCount =  m_MethodWizardParameterData.ParameterArgs.Length;
+			int iParCount =  1;	// one response reports one communication item
 
 			// inform Usermethod interface
 			ArrayList par_success_list = new ArrayList( iParCount );
@@ -675,7 +675,7 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 					if ( m_MethodWizardParameterData.FindIndex( aCommParList[i].ToString(), ref iParIndex ) )
 					{
 						// only write 
-						if (  (bool) aCommWriteList[iParIndex] )
+						if (  (bool) aCommWriteList[i] )
 						{
 							//
 							// Write
@@ -801,7 +801,7 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 				return(false);
 
 			if ( !m_MethodContext.StartFunction( m_MethodWizardParameterData.FunctionId, Type.GetType( m_MethodWizardParameterData.UserMethodClassTypeName ),
-						(IMethodGUI) this, (IMethodDataModel) this, (IMethodWizardInt) this ) )
+						(IMethodWizardInt) this, (IMethodGUI) this, (IMethodDataModel) this ) )
 			{
 				m_MethodContext = null;
 			}

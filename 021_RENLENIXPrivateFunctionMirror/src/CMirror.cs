@@ -257,7 +257,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 
 			readTag.Tag = tag;
 			CProcessValue value = null;
-			bool res = base.ReadTagDirect( tag, out value );
+			bool res = base.ReadTagDirect( tag, ref value );
 			if ( res )
 			{
 				readTag.Value = value;
@@ -317,7 +317,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 				{
 					CProcessTag tag = tagList[i];
 					CProcessValue procVal = null;
-					if ( CProcessOperation.ConvertValue( writeTags[i], tag.DataType, out procVal ) == CVariantValue.eConvertValue.ConvertFailed )
+					if ( CProcessOperation.ConvertValue( writeTags[i], tag.DataType, ref procVal ) == CVariantValue.eConvertValue.ConvertFailed )
 					{
 						continue;
 					}
@@ -348,7 +348,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 		{
 			get
 			{
-				return m_Provider.ConnectState == eConnectState.Connected;
+				return m_Provider.ConnectState == (int)CTransServer.eCommState.csConnected;
 			}
 		}
 

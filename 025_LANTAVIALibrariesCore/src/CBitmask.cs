@@ -64,6 +64,22 @@ namespace LANTAVIA.Libraries.Core
     {
       return (((int)m_BitMask & (int)(1 << bit)) != 0);
     }
+    public void Set(long bit)
+    {
+      Set((int)bit);
+    }
+    public void Set(long bit, bool val)
+    {
+      Set((int)bit, val);
+    }
+    public void Reset(long bit)
+    {
+      Reset((int)bit);
+    }
+    public bool IsSet(long bit)
+    {
+      return IsSet((int)bit);
+    }
     public bool Toggle(int bit)
     {
       bool isset = IsSet(bit);

@@ -432,7 +432,7 @@ namespace RENLENIX.PrivateFunction.Mirror.PrivateControls
         // get groups, i.e. labels, groupParam1IDs, groupUnitStrings, groupValuesStrings
         // cArgGroupCount = 4, cArgParameterOffset = 6
         int _iIdx = (iIndex - cArgParameterOffset) / cArgGroupCount;
-        CParameterArea _parameterArea = m_ParametersArea.get_ParameterArea(_iIdx);
+        CParameterArea _parameterArea = m_ParametersArea[_iIdx];
 
         switch ((iIndex - cArgParameterOffset) % cArgGroupCount)
         {
