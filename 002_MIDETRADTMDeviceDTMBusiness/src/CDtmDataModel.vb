@@ -436,6 +436,11 @@ Public Class CDtmDataModel
 
             m_DataServer.SetLanguage(m_RtContext.CurrentLanguageId)
 
+            ' The communication module maps the parameters to the commands of the device.
+            If Not m_DataServer.CreateCommunicationModule() Then
+                m_RtContext.Tracer.ReportMessage("No communication module has been created.", ITracer.RTSeverity.Info)
+            End If
+
             ' Channels exist only if the server provides a channel module. Otherwise the table
             ' stays empty and persistence writes no channel entries.
             If m_DataServer.CreateChannelModule() Then

@@ -139,8 +139,8 @@ Public Class CDtmMirror
     End Sub
 
     ''' <summary>
-    ''' Up- and downloads without validation (DTM configuration Model.SuppressValidation). The
-    ''' validated group orders of the data model are to consult it.
+    ''' Up- and downloads without validation (DTM configuration Model.SuppressValidation); the
+    ''' group orders of the data model consult it (ValidationSuppressed).
     ''' </summary>
     Public Property SuppressValidation() As Boolean
         Get
@@ -149,6 +149,12 @@ Public Class CDtmMirror
         Set(ByVal Value As Boolean)
             m_bSuppressValidation = Value
         End Set
+    End Property
+
+    Protected Overrides ReadOnly Property ValidationSuppressed() As Boolean
+        Get
+            Return m_bSuppressValidation
+        End Get
     End Property
 
     Public ReadOnly Property UserLevel() As Integer Implements IGUIMirror.UserLevel

@@ -282,7 +282,7 @@ Imports FDT121 = Jigfdt.fdt100
                 End If
 
                 ' A code that DecodeApplicationID does not know, or Nothing, becomes faiNone.
-                Dim sAppID As String = .ReadAttribute("applicationId", .SelectSingleNode(fncCallNode, "appId:ApplicationId", False))
+                Dim sAppID As String = .ReadAttribute("applicationId", .SelectSingleNode(fncCallNode, "appId:ApplicationId", False), Nothing, False)
                 ApplicationID = DecodeApplicationID(sAppID)
 
 

@@ -1,6 +1,10 @@
 Imports System.IO
 Imports LANTAVIA.Libraries.EventLog
 Imports LANTAVIA.Libraries.ProcessModel
+Imports MIDETRA.DTM.DeviceDTM.Business
+Imports MIDETRA.DTM.FDT.Comm_HART
+Imports MIDETRA.DTM.FDT.Runtime
+Imports MIDETRA.DTM.FDT.Runtime.Comm
 Imports MIDETRA.DTM.Model.CommunicationModel
 Imports MIDETRA.DTM.Model.ChannelModel
 Imports MIDETRA.DTM.Model.DataModel
@@ -220,6 +224,54 @@ Public Class CommunicationModelTests
         Assert.True(aModelBase.OpenLanguage("deu"))
         Assert.Equal("Identifikation", aModelBase.LanguageTable.GetText("DIR_IDENT"))
         Assert.Equal("Auf nächstmöglichen Wert gesetzt", aCommand.ResponseCodes.GetResponseCode(New Byte() {8}).ErrorText)
+    End Sub
+
+    ''' <summary>The HART plug-in's factory and the command module it opens on the shipped database.</summary>
+    Private Shared Function HartModule(ByRef aFactory As CDtmProtocolFactory) As CCommunicationModule
+        aFactory = CDtmDefaultProtocolFactory.CreateMatchingProtocolFactory("036D1498-387B-11D4-86E1-00E0987270B9")
+        Dim aModelBase As New CZenvitecModelBase(DtmFolder(), "XMLData/DTMDataModel.xml", New CVersionDesc("1.0", 0, 0, String.Empty), 1033, New CListEventLog, aFactory.GetDatabaseCreators())
+        Assert.True(aModelBase.Open())
+        Dim aModule As CCommunicationModule = aModelBase.CreateCommunicationModule()
+        Assert.True(aModule.Create(aModelBase.CreateCommunicationBase()))
+        Return aModule
+    End Function
+
+    <Fact>
+    Public Sub ResponseBytes_AreDecodedIntoTheParametersByTheirDataTypes()
+        Dim aFactory As CDtmProtocolFactory = Nothing
+        Dim aModule As CCommunicationModule = HartModule(aFactory)
+        Dim aCommand As CCommand = aModule.GetCommands(TransIds("TAG"), CCommand.eType.ctRead)(0)
+        ' Command 13: tag "PT-101" and a blank descriptor in packed ASCII, the date 05.03.2024.
+        Dim aResponse As New CCommHartPacket
+        aResponse.CommandNumber = 13
+        aResponse.CommData = New CRTByteStream()
+        aResponse.CommData.Bytes = New Byte() {&H41, &H4B, &H71, &HC3, &H18, &H20, _
+            &H82, &H8, &H20, &H82, &H8, &H20, &H82, &H8, &H20, &H82, &H8, &H20, 5, 3, 124}
+        Dim aContext As New CRTContext
+        Assert.True(aFactory.CreateCommandObject(aCommand, False, aContext, Nothing).EvaluateTransactionResponse(aContext, aResponse, False))
+        Dim aValue As Object = Nothing
+        aCommand.GetValue(aCommand.FindServerKey("TAG")).GetValue(aValue)
+        Assert.Equal("PT-101", aValue)
+        aCommand.GetValue(aCommand.FindServerKey("DESCRIPTOR")).GetValue(aValue)
+        Assert.Equal("", aValue)
+        aCommand.GetValue(aCommand.FindServerKey("DATE")).GetValue(aValue)
+        Assert.Equal("05.03.2024", aValue)
+    End Sub
+
+    <Fact>
+    Public Sub ParameterValues_AreEncodedIntoTheWriteRequest()
+        Dim aFactory As CDtmProtocolFactory = Nothing
+        Dim aModule As CCommunicationModule = HartModule(aFactory)
+        Dim aCommand As CCommand = aModule.GetCommands(TransIds("PV_URV"), CCommand.eType.ctWrite)(0)
+        aCommand.SetValue(aCommand.FindServerKey("PV_UNIT"), New CProcessValue(12, TypeCode.Int32))
+        aCommand.SetValue(aCommand.FindServerKey("PV_URV"), New CProcessValue(300.0, TypeCode.Single))
+        aCommand.SetValue(aCommand.FindServerKey("PV_LRV"), New CProcessValue(-10.0, TypeCode.Single))
+        Dim aRequest As New CCommHartPacket
+        Dim aContext As New CRTContext
+        Assert.True(aFactory.CreateCommandObject(aCommand, True, aContext, Nothing).BuildTransactionRequest(aContext, aRequest, True))
+        ' Command 35: the unit byte, then both range values as IEEE floats, most significant byte first.
+        Assert.Equal(CByte(35), aRequest.CommandNumber)
+        Assert.Equal(New Byte() {12, &H43, &H96, 0, 0, &HC1, &H20, 0, 0}, aRequest.CommData.Bytes)
     End Sub
 
 End Class

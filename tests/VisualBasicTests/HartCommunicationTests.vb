@@ -8,6 +8,7 @@ Imports MIDETRA.DTM.DeviceDTM.Business
 Imports MIDETRA.DTM.Model.CommunicationModel
 Imports MIDETRA.DTM.Model.DataModel
 Imports HartChannel
+Imports MIDETRA.DTM.FDT.Comm_HART
 Imports Xunit
 
 ''' <summary>
@@ -221,6 +222,47 @@ Public Class HartCommunicationTests
         Dim Request As New XmlDocument
         Request.LoadXml(Protocol.CreateRequestXML(Ctx, CRTCommPacket.RTCommSchemaType.cstConnectRequest, Nothing))
         Assert.NotNull(Request.DocumentElement.SelectSingleNode("ConnectRequest[@busAddress='0']"))
+    End Sub
+
+    ''' <summary>A device DTM (002) whose data model the HART plug-in's factory makes.</summary>
+    Private Class CHartDtm
+        Inherits CDeviceDtm
+        Public Sub New(aContext As CRTContext)
+            MyBase.New(aContext, DtmRoot())
+        End Sub
+        Protected Overrides Function CreateDataModel(aRtContext As CRTContext) As CDtmDataModel
+            Return CDtmDefaultProtocolFactory.CreateMatchingProtocolFactory(HART).CreateDataModelObject(aRtContext)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub HartChannelParametersAreWrittenToTheFrameAndReadBack()
+        Dim Ctx As New CRTContext
+        Ctx.CurrentLanguageId = 1033
+        Dim Dtm As New CHartDtm(Ctx)
+        ' The primary variable: command 1 answers the unit byte and the float of channel PV.
+        Dim ReadCommand As New CHartChannelElement.CCommand(False)
+        ReadCommand.CommandNumber = 1
+        ReadCommand.ReplyItems = New Object() {1, "PV"}
+        Dim Channel As New CHartChannelParameter(Ctx.DataModel, "PV", False, CRTChannelElement.eDataType.fcdtFloat, _
+            CRTChannelElement.eSignalType.fcstInput, 32, Nothing, Nothing, ReadCommand, Nothing, New CHartChannelElement.CRange(-10.0, 250.0, Nothing))
+        Dim Xml As String = Channel.CreateXML(Ctx)
+        Dim Doc As New XmlDocument
+        Doc.LoadXml(Xml)
+        Assert.Equal("4", Doc.SelectSingleNode("//FDTChannel/@byteLength").Value)
+        Assert.Equal("1", Doc.SelectSingleNode("//FDTChannel/ReadCommand/@commandNumber").Value)
+        Assert.Null(Doc.SelectSingleNode("//FDTChannel/WriteCommand"))
+
+        Dim Other As New CHartChannelParameter(Ctx.DataModel, "SV", False, CRTChannelElement.eDataType.fcdtFloat, _
+            CRTChannelElement.eSignalType.fcstInput, 8, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Assert.True(Other.ReadXML(Xml, Ctx))
+        Dim Element As CHartChannelElement = Other.FDTChannelElement
+        Assert.Equal("PV", Element.Id)
+        Assert.Equal(4, Element.ByteLength)
+        Assert.Equal(CByte(1), Element.ReadCommand.CommandNumber)
+        Assert.Equal(New Object() {1, "PV"}, Element.ReadCommand.ReplyItems)
+        Assert.Null(Element.WriteCommand)
+        Assert.Equal(250.0, CDbl(Element.Range.UpperRangeNumberOrChannelId))
     End Sub
 
 End Class

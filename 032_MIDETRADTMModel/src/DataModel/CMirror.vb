@@ -26,6 +26,8 @@ Namespace DataModel
         Private m_ComModule As CZenvitecCommunicationModule = Nothing
         Private m_MainDependTable As CMainDependTable = Nothing
         Private m_SDCDependTable As CSDCDependTable = Nothing
+        ''' <summary>The provider of just-in-time parses (the transaction server).</summary>
+        Protected m_DependParseProvider As IDependParseProvider = Nothing
 
 #End Region
 
@@ -103,12 +105,15 @@ Namespace DataModel
 #Region "communication"
 
         ''' <summary>
-        ''' Maps the mirror's trans ids to the commands of the module and gives the response codes
-        ''' the texts of the communication database's language.
+        ''' Gives the parameters the server keys of the protocol's column (the trans ids), maps the
+        ''' mirror's trans ids to the commands of the module and gives the response codes the texts
+        ''' of the communication database's language.
         ''' </summary>
         Public Function InitCommunication(ByVal aModelBase As CModelBase, ByVal aComBase As CCommunicationBase, _
                                           ByVal aComModule As CZenvitecCommunicationModule) As Boolean
             If aComModule Is Nothing OrElse aComBase Is Nothing Then Return False
+            Dim aZenvitecModelBase As CZenvitecModelBase = TryCast(aModelBase, CZenvitecModelBase)
+            If aZenvitecModelBase IsNot Nothing Then ReadServerTransId(New Object() {aComBase, New CSDCParameterTable(aZenvitecModelBase, aZenvitecModelBase.Protocol)})
             If Not aComModule.Init(aComBase, TransIdArray) Then Return False
             If aModelBase IsNot Nothing AndAlso aModelBase.ComLanguageTable IsNot Nothing Then
                 aComModule.SetLanguage(aModelBase.ComLanguageTable)
@@ -151,12 +156,15 @@ Namespace DataModel
             Dim aMainDepend As CZenvitecDependTable = aParser.ParseTable(aMainTable, CZenvitecTable.NAME, False)
             If aMainDepend Is Nothing Then Return
             m_MainDependTable = CMainDependTable.Create(aMainDepend, aMainTable)
+            m_Dependences.AddDepend(CZenvitecTable.MAIN, m_MainDependTable)
 
             If aMainTable.PrimProtocolRow = -1 Then Return
             Dim aSDCTable As New CZenvitecSDCTable
             If Not aSDCTable.Open(aParser.Database, m_MainDependTable.PrimProtocol) Then Return
             Dim aSDCDepend As CZenvitecDependTable = aParser.ParseTable(aSDCTable, CZenvitecTable.NAME, False)
-            If aSDCDepend IsNot Nothing Then m_SDCDependTable = CSDCDependTable.Create(aSDCDepend)
+            If aSDCDepend Is Nothing Then Return
+            m_SDCDependTable = CSDCDependTable.Create(aSDCDepend)
+            m_Dependences.AddDepend(m_MainDependTable.PrimProtocol, m_SDCDependTable)
         End Sub
 
         Public ReadOnly Property MainDependTable() As CMainDependTable
@@ -278,9 +286,19 @@ Namespace DataModel
             If aProgress Is Nothing Then aProgress = New CCommunicationProgress(astrInvokeId)
             Dim nValidate As COrder.eValidateType = COrder.eValidateType.voRead
             If abWrite Then nValidate = COrder.eValidateType.voWrite
+            If ValidationSuppressed Then nValidate = COrder.eValidateType.voNone
             aOrder.TransArguments = COrder.PackTransArgs(nValidate, astrGroupPath = String.Empty, False, aProgress)
             Return aOrder
         End Function
+
+        ''' <summary>
+        ''' Group up- and downloads without validation; a DTM's mirror sets it from its configuration.
+        ''' </summary>
+        Protected Overridable ReadOnly Property ValidationSuppressed() As Boolean
+            Get
+                Return False
+            End Get
+        End Property
 
         Public Function GetReadGroupValidatedOrder(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abReadChilds As Boolean) As COrder
             Return CreateGroupOrder(astrInvokeId, astrGroupPath, abReadChilds, False, Nothing)
@@ -449,7 +467,8 @@ Namespace DataModel
             Dim aModelDatabase As CZenvitecModelDatabase = TryCast(aBase.ModelDatabase, CZenvitecModelDatabase)
             If aModelDatabase Is Nothing Then Return Nothing
 
-            Dim aParser As New CZenvitecDependParser(aModelDatabase, TryCast(m_Provider, IDependParseProvider), EventLog)
+            m_DependParseProvider = TryCast(m_Provider, IDependParseProvider)
+            Dim aParser As CZenvitecDependParser = CreateDependParser(aModelDatabase)
             If Not aParser.Create(GetGroups(String.Empty), Blocks, New CProcessKey(aModelDatabase.SingletonBlockName), Me) Then Return Nothing
             If Not abJitParse Then
                 aParser.ParseGroups()
@@ -460,6 +479,43 @@ Namespace DataModel
                 aParser.ParseSeparators()
             End If
             Return aParser
+        End Function
+
+        ''' <summary>
+        ''' The parser of the model's dependences; a DTM may parse with its own depends.
+        ''' </summary>
+        Protected Overridable Function CreateDependParser(ByVal aModelDatabase As CZenvitecModelDatabase) As CZenvitecDependParser
+            Return New CZenvitecDependParser(aModelDatabase, m_DependParseProvider, EventLog)
+        End Function
+
+        ''' <summary>
+        ''' Prepares the data before CProcessMirror initialises the blocks: each block's parameter
+        ''' table is parsed, linked to the block's tags and handed to the model base, whose block
+        ''' data the tags are read from; each group takes its row, its items' rows (of the joined
+        ''' tree) and its separators; the parser's dependences become the mirror's.
+        ''' </summary>
+        Protected Overrides Function ConfirmInit(ByVal aModelBase As CProcessModelBase) As Boolean
+            Dim aParser As CZenvitecDependParser = CreateParser(aModelBase, True)
+            If aParser Is Nothing Then Return False
+            Dim aSemanticTable As New CZenvitecSemanticTable
+            aSemanticTable.Open(aParser.Database)
+            For nBlock As Integer = 0 To Blocks.Count - 1
+                Dim aBlock As CBlock = TryCast(Blocks(nBlock), CBlock)
+                If aBlock Is Nothing Then Continue For
+                Dim aBlockDepend As CZenvitecDependTable = aParser.ParseBlock(aBlock)
+                If aBlockDepend Is Nothing OrElse Not aBlock.PrepareInit(aBlockDepend, aSemanticTable) Then Return False
+                CType(aModelBase, CModelBase).AddBlockDependTable(aBlock.Key, aBlockDepend)
+            Next nBlock
+            Dim aGroupDepend As CZenvitecDependTable = aParser.ParseGroups()
+            Dim aSeparatorDepend As CZenvitecDependTable = aParser.ParseSeparators()
+            Dim aViewProperties As New Hashtable
+            Dim aGroups As CProcessGroupList = GetGroups(String.Empty)
+            For nGroup As Integer = 0 To aGroups.Count - 1
+                Dim aGroup As CGroup = TryCast(aGroups(nGroup), CGroup)
+                If aGroup IsNot Nothing Then aGroup.PrepareInit(aGroupDepend, aGroupDepend, aGroupDepend, aSeparatorDepend, aViewProperties)
+            Next nGroup
+            ParseCompleted(aParser)
+            Return MyBase.ConfirmInit(aModelBase)
         End Function
 
         Protected Overrides ReadOnly Property EventLog() As IEventLog

@@ -5,7 +5,10 @@ Namespace DataModel
     ''' <summary>
     ''' The description of a block of the device database: the block type is the name of its
     ''' parameter table, each row one tag described by CZenvitecParamDesc (with its row of the
-    ''' semantic table, when the database has one). Blocks have no aspects or events.
+    ''' semantic table, when the database has one). Each group of the tree (joined tree table)
+    ''' whose items come from the table is an aspect of the block, named by the group's ID, with
+    ''' those items as its tags; the groups' load lists take their parameters from it. Blocks have
+    ''' no events.
     ''' </summary>
     Public Class CZenvitecModelBlockDesc
         Inherits CProcessBlockDesc
@@ -13,6 +16,8 @@ Namespace DataModel
         Private m_ModelDatabase As CZenvitecModelDatabase = Nothing
         Private m_ParamTable As CZenvitecParameterTable = Nothing
         Private m_SemanticTable As CZenvitecSemanticTable = Nothing
+        Private m_Aspects As New ArrayList
+        Private m_AspectTags As New Hashtable
 
         Public Sub New(ByVal aModelDatabase As CZenvitecModelDatabase)
             MyBase.New()
@@ -25,6 +30,19 @@ Namespace DataModel
             m_ParamTable = aParamTable
             m_SemanticTable = New CZenvitecSemanticTable
             m_SemanticTable.Open(m_ModelDatabase.Database)
+            m_Aspects.Clear()
+            m_AspectTags.Clear()
+            Dim aTree As New CZenvitecJoinedTreeTable
+            If Not aTree.Open(m_ModelDatabase.Database) Then Return True
+            For nRow As Integer = 0 To aTree.RowCount - 1
+                If aTree.GetFromTable(nRow) <> astrBlockType Then Continue For
+                Dim strGroupId As String = aTree.GetParentID(nRow)
+                If Not m_AspectTags.ContainsKey(strGroupId) Then
+                    m_Aspects.Add(strGroupId)
+                    m_AspectTags.Add(strGroupId, New ArrayList)
+                End If
+                CType(m_AspectTags(strGroupId), ArrayList).Add(aTree.GetItemString(nRow, CZenvitecTreeTable.ITEMID))
+            Next nRow
             Return True
         End Function
 
@@ -57,16 +75,16 @@ Namespace DataModel
 
         Public Overrides ReadOnly Property AspectCount() As Integer
             Get
-                Return 0
+                Return m_Aspects.Count
             End Get
         End Property
 
         Public Overrides Function GetAspectName(ByVal anIndex As Integer) As String
-            Return String.Empty
+            Return CStr(m_Aspects(anIndex))
         End Function
 
         Public Overrides Function GetAspectDesc(ByVal anIndex As Integer) As CProcessAspectDesc
-            Return Nothing
+            Return New CZenvitecAspectDesc(CType(m_AspectTags(m_Aspects(anIndex)), ArrayList))
         End Function
 
         Public Overrides ReadOnly Property EventCount() As Integer
@@ -81,6 +99,31 @@ Namespace DataModel
 
         Public Overrides Function GetEventDesc(ByVal anIndex As Integer) As CProcessAspectDesc
             Return Nothing
+        End Function
+
+    End Class
+
+    ''' <summary>
+    ''' The tags of a block that one group of the tree shows, by name.
+    ''' </summary>
+    Public Class CZenvitecAspectDesc
+        Inherits CProcessAspectDesc
+
+        Private m_TagNames As ArrayList
+
+        Public Sub New(ByVal aTagNames As ArrayList)
+            MyBase.New()
+            m_TagNames = aTagNames
+        End Sub
+
+        Public Overrides ReadOnly Property TagCount() As Integer
+            Get
+                Return m_TagNames.Count
+            End Get
+        End Property
+
+        Public Overrides Function GetTagName(ByVal anIndex As Integer) As String
+            Return CStr(m_TagNames(anIndex))
         End Function
 
     End Class

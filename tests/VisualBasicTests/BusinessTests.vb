@@ -1,0 +1,237 @@
+Imports System.IO
+Imports System.Xml
+Imports Jigfdt.Fdt100
+Imports LANTAVIA.Libraries.ProcessModel
+Imports MIDETRA.DTM.DeviceDTM.Business
+Imports MIDETRA.DTM.FDT.Runtime
+Imports MIDETRA.DTM.GUI.Interface.Remoting
+Imports Xunit
+
+' The DTM keeps its application data below its assembly's company and title (CDtmBusiness.InitializePaths)
+' and reports title and description as its name and descriptor (CDtmDataModel.DtmProperty).
+<Assembly: System.Reflection.AssemblyCompany("MIDETRA")>
+<Assembly: System.Reflection.AssemblyTitle("VisualBasicTests")>
+<Assembly: System.Reflection.AssemblyDescription("Tests of the DTM parts")>
+
+''' <summary>
+''' Jobs of the device DTM business layer (002) on the shipped device database (016 XMLData):
+''' CDeviceDtm with its CDtmDataModel and CDtmServer, the chain CDtmMain joins below the licence
+''' gate.
+''' </summary>
+Public Class BusinessTests
+
+#Region "Test doubles"
+
+    ''' <summary>The device DTM without licence layer, installed beside the shipped XMLData.</summary>
+    Private Class CTestDeviceDtm
+        Inherits CDeviceDtm
+        Public Sub New()
+            MyBase.New(New CDtmContext(), InstallationPath())
+        End Sub
+    End Class
+
+    ''' <summary>The frame's container: grants locks, knows the other DTMs by system tag.</summary>
+    Private Class CTestContainer
+        Implements IFdtContainer
+        Public ReadOnly Dtms As New Dictionary(Of String, Object)
+        Public ReadOnly Errors As New List(Of String)
+        Public Function SaveRequest(systemTag As String) As Boolean Implements IFdtContainer.SaveRequest
+            Return True
+        End Function
+        Public Function LockDataSet(systemTag As String) As Boolean Implements IFdtContainer.LockDataSet
+            Return True
+        End Function
+        Public Function UnlockDataSet(systemTag As String) As Boolean Implements IFdtContainer.UnlockDataSet
+            Return True
+        End Function
+        Public Sub OnFunctionChanged(systemTag As String) Implements IFdtContainer.OnFunctionChanged
+        End Sub
+        Public Function CloseActiveXControlRequest(invokeId As String) As Boolean Implements IFdtContainer.CloseActiveXControlRequest
+            Return True
+        End Function
+        Public Sub OnApplicationClosed(invokeId As String) Implements IFdtContainer.OnApplicationClosed
+        End Sub
+        Public Sub OnInvokedFunctionFinished(invokeId As String, success As Boolean) Implements IFdtContainer.OnInvokedFunctionFinished
+        End Sub
+        Public Sub OnUploadFinished(invokeId As String, success As Boolean) Implements IFdtContainer.OnUploadFinished
+        End Sub
+        Public Sub OnDownloadFinished(invokeId As String, success As Boolean) Implements IFdtContainer.OnDownloadFinished
+        End Sub
+        Public Sub OnProgress(systemTag As String, title As String, percent As Short, show As Boolean) Implements IFdtContainer.OnProgress
+        End Sub
+        Public Sub OnErrorMessage(systemTag As String, errorMessage As String) Implements IFdtContainer.OnErrorMessage
+            Errors.Add(errorMessage)
+        End Sub
+        Public Function GetDtmForSystemTag(systemTag As String) As Object Implements IFdtContainer.GetDtmForSystemTag
+            Return If(Dtms.ContainsKey(systemTag), Dtms(systemTag), Nothing)
+        End Function
+        Public Function ReleaseDtmForSystemTag(systemTag As String) As Boolean Implements IFdtContainer.ReleaseDtmForSystemTag
+            Return True
+        End Function
+        Public Sub OnAuditTrailEvent(systemTag As String, auditTrailEvent As String) Implements IFdtContainer.OnAuditTrailEvent
+        End Sub
+        Public Function OnStartTransaction(systemTag As String) As Boolean Implements IFdtContainer.OnStartTransaction
+            Return True
+        End Function
+        Public Function OnEndTransaction(systemTag As String) As Boolean Implements IFdtContainer.OnEndTransaction
+            Return True
+        End Function
+        Public Sub OnItemListResponse(invokeId As String, response As String) Implements IFdtContainer.OnItemListResponse
+        End Sub
+        Public Sub OnReadResponse(invokeId As String, response As String) Implements IFdtContainer.OnReadResponse
+        End Sub
+        Public Sub OnWriteResponse(invokeId As String, response As String) Implements IFdtContainer.OnWriteResponse
+        End Sub
+        Public Sub OnDeviceItemListChanged(systemTag As String) Implements IFdtContainer.OnDeviceItemListChanged
+        End Sub
+        Public Sub OnInstanceItemListChanged(systemTag As String) Implements IFdtContainer.OnInstanceItemListChanged
+        End Sub
+    End Class
+
+    ''' <summary>A GUI open on the DTM.</summary>
+    Private Class CTestGui
+        Implements IGUIObserver
+        Public ReadOnly Events As New List(Of IGUIObserver.GuiManEventType)
+        Public Function GUIEvent(aEvent As IGUIObserver.GuiManEventType, Optional aEventParameter As Object = Nothing) As Boolean Implements IGUIObserver.GUIEvent
+            Events.Add(aEvent)
+            Return True
+        End Function
+        Public ReadOnly Property InvokeId() As String Implements IGUIObserver.InvokeId
+            Get
+                Return "{GUI-1}"
+            End Get
+        End Property
+        Public Function Release() As Integer Implements IGUIObserver.Release
+            Return 0
+        End Function
+    End Class
+
+#End Region
+
+    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
+
+    ''' <summary>The generic HART device type the DTM publishes (DTMInformation).</summary>
+    Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
+        "<fdt:DtmDeviceType subDeviceType="""" classificationId=""generic"">" &
+        "<fdt:VersionInformation name=""Generic HART Device"" vendor=""RENLENIX"" version=""1.0""/>" &
+        "<fdt:BusCategories><fdt:BusCategory busCategory=""" & HART & """ busCategoryName=""HART"">" &
+        "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
+        "</fdt:DtmDeviceType></FDT>"
+
+    Private Const USER As String = "<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"
+
+    ''' <summary>The folder of the DTM (016) that holds the shipped XMLData.</summary>
+    Private Shared Function InstallationPath() As String
+        Dim Dir As DirectoryInfo = New FileInfo(GetType(BusinessTests).Assembly.Location).Directory
+        While Dir IsNot Nothing
+            Dim Candidate As String = Path.Combine(Dir.FullName, "016_PrinovelGenericHART")
+            If Directory.Exists(Path.Combine(Candidate, "XMLData")) Then Return Candidate
+            Dir = Dir.Parent
+        End While
+        Throw New DirectoryNotFoundException("016_PrinovelGenericHART/XMLData")
+    End Function
+
+    ''' <summary>A DTM in the container under the tag, configured for a planning engineer.</summary>
+    Private Shared Function NewDtm(ByVal aContainer As CTestContainer, ByVal astrTag As String, ByVal abInitNew As Boolean) As CTestDeviceDtm
+        Dim Dtm As New CTestDeviceDtm
+        Dim FdtDtm As IDtm = Dtm
+        Assert.True(FdtDtm.Environment(astrTag, aContainer))
+        Assert.True(FdtDtm.Config(USER))
+        If abInitNew Then Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
+        aContainer.Dtms(astrTag) = Dtm
+        Return Dtm
+    End Function
+
+    Private Shared Function FunctionCall(ByVal aDtm As CTestDeviceDtm, ByVal anFunctionId As Integer) As String
+        Dim Call_ As New CRTFunctionCall
+        Call_.FunctionId = anFunctionId
+        Call_.OperationPhase = CRTOperationPhase.RTDtmOperationPhase.dopEngineering
+        Return Call_.CreateXML(aDtm.RTContext)
+    End Function
+
+    <Fact>
+    Public Sub InitNewCreatesTheDataModelOfTheShippedHartDevice()
+        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Model As CDtmDataModel = Assert.IsType(Of CDtmDataModel)(Dtm.RTContext.DataModel)
+        Assert.Same(Dtm.DataServer, Model.GetDataServer(CProcessTransServer.MainServerId))
+        Assert.NotNull(Dtm.GetInstanceParameter("TAG"))
+        Assert.Equal(CRTDtmInterface.RTDtmFdtState.dfsConfigured, Dtm.FdtState)
+    End Sub
+
+    <Fact>
+    Public Sub FunctionListHoldsTheShippedFunctions()
+        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Functions As New XmlDocument
+        Functions.LoadXml(CType(Dtm, IDtm).GetFunctions("<FDT xmlns:ops=""x-schema:FDTOperationPhaseSchema.xml"" ops:operationPhase=""engineering""/>"))
+        Assert.NotNull(Functions.SelectSingleNode("//*[@functionId='1']"))
+        Assert.Equal(15, Functions.SelectNodes("//Status").Count)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentationOfAFunctionListsTheParametersOfItsTree()
+        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dtm.GetInstanceParameter("TAG").ValueFromString("PT-100")
+        Dim Doc As String = CType(Dtm, IDtmDocumentation).GetDocumentation(FunctionCall(Dtm, 5))
+        Assert.Contains("DocumentVariable", Doc)
+        Assert.Contains("PT-100", Doc)
+    End Sub
+
+    <Fact>
+    Public Sub InstanceDataIsSavedAndLoadedThroughThePropertyBag()
+        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dtm.GetInstanceParameter("TAG").ValueFromString("PT-100")
+        Dim Bag As New CRTPropertyBag
+        Dtm.RTContext.DtmDataState.WriteToPropBag(Bag)
+
+        Dim Other As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_2", True)
+        Other.RTContext.DtmDataState.ReadFromPropBag(Bag)
+        Assert.Equal("PT-100", CStr(Other.GetInstanceParameter("TAG").Value).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub OfflineCompareOfTwoInstancesFindsAChangedParameter()
+        Dim Container As New CTestContainer
+        Dim Dtm As CTestDeviceDtm = NewDtm(Container, "DTM_1", True)
+        Dim Other As CTestDeviceDtm = NewDtm(Container, "DTM_2", True)
+        Dim Diagnosis As IDtmDiagnosis = Dtm
+        Assert.True(Diagnosis.InitCompare("DTM_2"))
+        Assert.True(Diagnosis.Compare())
+        Other.GetInstanceParameter("TAG").ValueFromString("OTHER")
+        Assert.False(Diagnosis.Compare())
+        Assert.True(Diagnosis.ReleaseCompare())
+    End Sub
+
+    <Fact>
+    Public Sub ReadingAGroupFetchesItsParametersFromTheDeviceThroughTheHartChannel()
+        Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+        Device.SetValue("MANUFACTURER_ID", 38)
+        Device.SetValue("DEVICE_ID", &H123456)
+        Device.SetValue("PV", 42.25)
+        Device.SetValue("PV_UNIT", 12)
+        ' The frame's language selects the command database's dictionary.
+        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", False)
+        Assert.True(CType(Dtm, IDtm).SetLanguage(1033))
+        Assert.True(CType(Dtm, IDtm).InitNew(DEVICE_TYPE))
+        Assert.True(CType(Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(Device)))
+        ' Group 3 ($DIR_PROCESS) holds PV and PV_UNIT; the read goes as an order of the data server.
+        Assert.True(Dtm.DataServer.DtmMirror.ReadGroup("{READ-1}", "3", False, Nothing))
+        Dim Until As Date = Date.Now.AddSeconds(20)
+        While CStr(Dtm.GetInstanceParameter("PV_UNIT").Value) <> "12" AndAlso Date.Now < Until
+            Threading.Thread.Sleep(10)
+        End While
+        Assert.Equal(42.25F, CSng(Dtm.GetInstanceParameter("PV").Value))
+        Assert.Equal("12", CStr(Dtm.GetInstanceParameter("PV_UNIT").Value))
+    End Sub
+
+    <Fact>
+    Public Sub PrepareToDeleteIsRefusedWhileAGuiIsRegistered()
+        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Gui As New CTestGui
+        Dim DataServer As IGUIDataServer = Dtm.DataServer
+        Assert.True(DataServer.RegisterGuiObserver(IGUIObserver.eControlingContext.ccDataModel, Gui))
+        Assert.False(CType(Dtm, IDtm).PrepareToDelete())
+        Assert.True(DataServer.DeregisterGuiObserver(IGUIObserver.eControlingContext.ccDataModel, Gui))
+        Assert.True(CType(Dtm, IDtm).PrepareToDelete())
+    End Sub
+
+End Class

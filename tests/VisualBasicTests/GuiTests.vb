@@ -1,0 +1,226 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Jigfdt.Fdt100
+Imports MIDETRA.DTM.DeviceDTM.Business
+Imports MIDETRA.DTM.DeviceDTM.Presentation
+Imports MIDETRA.DTM.FDT.Runtime
+Imports MIDETRA.DTM.GUI.Interface.Remoting
+Imports Xunit
+
+''' <summary>
+''' Jobs of the DTM's GUI (005 008 010 014 030) on a data server of the shipped device database
+''' (016 XMLData): the GUI control of a function, as the frame opens it, with its navigation
+''' tree, parameter grid and status bar. Run under Xvfb; the DTM is the business layer below the
+''' licence gate.
+''' </summary>
+Public Class GuiTests
+
+#Region "Test doubles"
+
+    ''' <summary>The device DTM without licence layer, installed beside the shipped XMLData.</summary>
+    Private Class CTestDeviceDtm
+        Inherits CDeviceDtm
+        Public Sub New()
+            MyBase.New(New CDtmContext(), InstallationPath())
+        End Sub
+    End Class
+
+    ''' <summary>The frame's container: grants every request.</summary>
+    Private Class CTestContainer
+        Implements IFdtContainer
+        Public Function SaveRequest(systemTag As String) As Boolean Implements IFdtContainer.SaveRequest
+            Return True
+        End Function
+        Public Function LockDataSet(systemTag As String) As Boolean Implements IFdtContainer.LockDataSet
+            Return True
+        End Function
+        Public Function UnlockDataSet(systemTag As String) As Boolean Implements IFdtContainer.UnlockDataSet
+            Return True
+        End Function
+        Public Sub OnFunctionChanged(systemTag As String) Implements IFdtContainer.OnFunctionChanged
+        End Sub
+        Public Function CloseActiveXControlRequest(invokeId As String) As Boolean Implements IFdtContainer.CloseActiveXControlRequest
+            Return True
+        End Function
+        Public Sub OnApplicationClosed(invokeId As String) Implements IFdtContainer.OnApplicationClosed
+        End Sub
+        Public Sub OnInvokedFunctionFinished(invokeId As String, success As Boolean) Implements IFdtContainer.OnInvokedFunctionFinished
+        End Sub
+        Public Sub OnUploadFinished(invokeId As String, success As Boolean) Implements IFdtContainer.OnUploadFinished
+        End Sub
+        Public Sub OnDownloadFinished(invokeId As String, success As Boolean) Implements IFdtContainer.OnDownloadFinished
+        End Sub
+        Public Sub OnProgress(systemTag As String, title As String, percent As Short, show As Boolean) Implements IFdtContainer.OnProgress
+        End Sub
+        Public Sub OnErrorMessage(systemTag As String, errorMessage As String) Implements IFdtContainer.OnErrorMessage
+        End Sub
+        Public Function GetDtmForSystemTag(systemTag As String) As Object Implements IFdtContainer.GetDtmForSystemTag
+            Return Nothing
+        End Function
+        Public Function ReleaseDtmForSystemTag(systemTag As String) As Boolean Implements IFdtContainer.ReleaseDtmForSystemTag
+            Return True
+        End Function
+        Public Sub OnAuditTrailEvent(systemTag As String, auditTrailEvent As String) Implements IFdtContainer.OnAuditTrailEvent
+        End Sub
+        Public Function OnStartTransaction(systemTag As String) As Boolean Implements IFdtContainer.OnStartTransaction
+            Return True
+        End Function
+        Public Function OnEndTransaction(systemTag As String) As Boolean Implements IFdtContainer.OnEndTransaction
+            Return True
+        End Function
+        Public Sub OnItemListResponse(invokeId As String, response As String) Implements IFdtContainer.OnItemListResponse
+        End Sub
+        Public Sub OnReadResponse(invokeId As String, response As String) Implements IFdtContainer.OnReadResponse
+        End Sub
+        Public Sub OnWriteResponse(invokeId As String, response As String) Implements IFdtContainer.OnWriteResponse
+        End Sub
+        Public Sub OnDeviceItemListChanged(systemTag As String) Implements IFdtContainer.OnDeviceItemListChanged
+        End Sub
+        Public Sub OnInstanceItemListChanged(systemTag As String) Implements IFdtContainer.OnInstanceItemListChanged
+        End Sub
+    End Class
+
+    ''' <summary>A GUI control of a DTM function, open in a window of the frame.</summary>
+    Private Class COpenGui
+        Implements IDisposable
+        Public ReadOnly Dtm As New CTestDeviceDtm
+        Public ReadOnly Control As New CDtmActiveXInterface
+        Public ReadOnly Window As New Form
+        Public DataServer As IGUIDataServer
+        Public Opened As Boolean
+
+        ''' <summary>Configures the DTM as the frame does and opens the control of the function.</summary>
+        Public Sub New(ByVal anFunctionId As Integer)
+            Dim FdtDtm As IDtm = Dtm
+            Assert.True(FdtDtm.Environment("DTM_1", New CTestContainer))
+            Assert.True(FdtDtm.Config(USER))
+            Assert.True(FdtDtm.SetLanguage(ENGLISH))
+            Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
+            Window.Width = 1000 : Window.Height = 700
+            Control.Dock = DockStyle.Fill
+            Window.Controls.Add(Control)
+            Window.Show()
+            Application.DoEvents()
+            ' The frame's call of a DTM function names the function, not an application id.
+            Dim Call_ As New CRTFunctionCall
+            Call_.FunctionId = anFunctionId
+            Call_.OperationPhase = CRTOperationPhase.RTDtmOperationPhase.dopEngineering
+            Dim FunctionCall As String = Call_.CreateXML(Dtm.RTContext)
+            Dim Root As MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot = CType(CType(Dtm, IRTRemotingProvider).GetRemotingRoot(), MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot)
+            DataServer = CType(Root.OriginalDataServer, IGUIDataServer).StartSubServer(FunctionCall)
+            Opened = Control.InitDtmGUIControl("{GUI-1}", FunctionCall, DataServer, Root.Tracer)
+            Application.DoEvents()
+        End Sub
+
+        Public Function Find(Of T As System.Windows.Forms.Control)() As T
+            Return FindIn(Of T)(Control)
+        End Function
+
+        Private Shared Function FindIn(Of T As System.Windows.Forms.Control)(ByVal aControl As System.Windows.Forms.Control) As T
+            If TypeOf aControl Is T Then Return CType(aControl, T)
+            For Each Child As System.Windows.Forms.Control In aControl.Controls
+                Dim Found As T = FindIn(Of T)(Child)
+                If Found IsNot Nothing Then Return Found
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>The dictionary text of a GUI key, as the GUI shows it.</summary>
+        Public Function Text(ByVal astrKey As String) As String
+            Return DataServer.GetDictionaryTexts("STRING", New String() {astrKey})(0)
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Opened Then Control.PrepareToRelease()
+            Window.Close()
+            Window.Dispose()
+        End Sub
+    End Class
+
+#End Region
+
+    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
+    Private Const ENGLISH As Integer = 1033
+    Private Const ONLINE_PARAMETER As Integer = 1
+
+    ''' <summary>The generic HART device type the DTM publishes (DTMInformation).</summary>
+    Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
+        "<fdt:DtmDeviceType subDeviceType="""" classificationId=""generic"">" &
+        "<fdt:VersionInformation name=""Generic HART Device"" vendor=""RENLENIX"" version=""1.0""/>" &
+        "<fdt:BusCategories><fdt:BusCategory busCategory=""" & HART & """ busCategoryName=""HART"">" &
+        "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
+        "</fdt:DtmDeviceType></FDT>"
+
+    Private Const USER As String = "<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"
+
+    ''' <summary>The folder of the DTM (016) that holds the shipped XMLData.</summary>
+    Private Shared Function InstallationPath() As String
+        Dim Dir As DirectoryInfo = New FileInfo(GetType(GuiTests).Assembly.Location).Directory
+        While Dir IsNot Nothing
+            Dim Candidate As String = Path.Combine(Dir.FullName, "016_PrinovelGenericHART")
+            If Directory.Exists(Path.Combine(Candidate, "XMLData")) Then Return Candidate
+            Dir = Dir.Parent
+        End While
+        Throw New DirectoryNotFoundException("016_PrinovelGenericHART/XMLData")
+    End Function
+
+    <Fact>
+    Public Sub GuiControlOfADeviceFunctionOpensAndCloses()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Assert.True(Gui.Opened)
+            Assert.True(Gui.Control.PrepareToRelease())
+            Gui.Opened = False
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NavigationTreeShowsTheGroupsOfTheDevice()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Tree As TreeView = Gui.Find(Of TreeView)()
+            Assert.Equal(1, Tree.Nodes.Count)
+            Assert.Equal("Device", Tree.Nodes(0).Text)
+            Dim Groups As New List(Of String)
+            For Each Node As TreeNode In Tree.Nodes(0).Nodes
+                Groups.Add(Node.Text)
+            Next
+            Assert.Equal(New String() {"Identification", "Process value", "Range and output", "Diagnosis"}, Groups.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelectingANodeShowsItsParametersInTheGrid()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Tree As TreeView = Gui.Find(Of TreeView)()
+            Tree.SelectedNode = Tree.Nodes(0).Nodes(2)
+            Application.DoEvents()
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = Gui.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)()
+            Dim Shown As New List(Of String)
+            For Row As Integer = Grid.Rows.Fixed To Grid.Rows.Count - 1
+                Shown.Add(Convert.ToString(Grid(Row, "Name")))
+            Next
+            Assert.Equal(New String() {"PV_URV", "PV_LRV", "DAMPING"}, Shown.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StatusBarShowsTheConnectionStateOfTheDevice()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Connection As StatusBarPanel = Gui.Find(Of StatusBar)().Panels(0)
+            Assert.Equal(Gui.Text("GuiSbCnsNoneTxt"), Connection.Text)
+
+            Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+            Assert.True(CType(Gui.Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(Device)))
+            Application.DoEvents()
+            Assert.Equal(Gui.Text("GuiSbCnsDisconnectedTxt"), Connection.Text)
+
+            Assert.True(Gui.DataServer.Communicator.OpenConnection())
+            Dim Until As Date = Date.Now.AddSeconds(10)
+            While Connection.Text <> Gui.Text("GuiSbCnsValidConnectedTxt") AndAlso Date.Now < Until
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
+            Assert.Equal(Gui.Text("GuiSbCnsValidConnectedTxt"), Connection.Text)
+        End Using
+    End Sub
+
+End Class
