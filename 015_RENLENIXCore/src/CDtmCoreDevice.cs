@@ -32,6 +32,19 @@ namespace RENLENIX.Core
         private ProhibitModels m_ProhibitModel;
         private RequiredRights m_RequiredRight;
         internal static readonly string[] cRequiredRights = new string[] { "Standard", "Professional", "Site" };
+
+        /// <summary>
+        /// The device DTM of the installation path. Types and assemblies that remoting asks for
+        /// by name are resolved among the DTM's own assemblies and those already loaded.
+        /// </summary>
+        public CDtmCoreDevice(CRTContext aRtContext, string aInstallationPath)
+            : base(aRtContext, aInstallationPath)
+        {
+            m_ResolveHandler = new CAssemblyResolveHandler();
+            m_ResolveHandler.Add(new CCurrentDomainAssemblyResolver());
+            m_TypeResolveHandler = new CAssemblyTypeResolveHandler();
+            m_TypeResolveHandler.Add(new CKnownAssemblyTypeResolver(new Assembly[] { GetType().Assembly, typeof(CDtmCoreDevice).Assembly }));
+        }
         /// <summary>
         /// On elapsed invoked when the timer is trigger.
         /// </summary>

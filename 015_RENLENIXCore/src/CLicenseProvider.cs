@@ -38,7 +38,7 @@ namespace RENLENIX.Core
         {
             get
             {
-                if (IsGeneral)
+                if (((IModuleReader)this).IsGeneral)
                     return (CDeviceTypeModule.cRights);
                 else
                     return (CXmlSignatureModule.cRights);
@@ -48,7 +48,7 @@ namespace RENLENIX.Core
         {
             get
             {
-                if (IsGeneral && m_IsLicensor)
+                if (((IModuleReader)this).IsGeneral && m_IsLicensor)
                     return (CDeviceTypeModule.cLimits);
                 else
                 {

@@ -31,7 +31,9 @@ namespace RENLENIX.Core {
     public enum RequiredRights {
         Standard,
         Professional,
-        Site       
+        Site,
+        /// <summary>Submitting data needs the least paid right, Standard.</summary>
+        SubmitData = Standard
     }
 
     public sealed class CTransServer : CDtmServer, ILicenseProvider {

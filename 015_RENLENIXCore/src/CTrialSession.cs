@@ -4,7 +4,6 @@ using System.Collections;
 using MIDETRA.DTM.FDT.Runtime;
 using MIDETRA.DTM.DeviceDTM.Business;
 using MIDETRA.DTM.Model;
-using MIDETRA.DTM.Model.DeviceDTMPresentation;
 using MIDETRA.DTM.Model.DataServer;
 using LANTAVIA.Libraries.ProcessModel;
 using System.Timers;
@@ -29,6 +28,7 @@ namespace RENLENIX.Core
     public const string cLicenseTrialSessionNoMoreDTM= "LicenseTrialSessionNoMoreDTM";
     public const string cLicenseTrialSessionNoMoreCom= "LicenseTrialSessionNoMoreCommunication";
     public const string cLicenseTrialSessionStep2= "LicenseTrialSessionStep2";
+    public const string cLicenseTrialSessionContinue= "LicenseTrialSessionContinue";
     #endregion
 
     #region Fields 
@@ -154,9 +154,22 @@ namespace RENLENIX.Core
       return DisplayMessage(RTContext, ElapsedTimes);
     }
 
-    public void DisplayMessage(CRTContext RTContext, string key)
+    public DialogResult DisplayMessage(CRTContext RTContext, string key)
     {
       string str = string.Empty;
+
+      // the question whether to go on, with the time left
+      if (key == cLicenseTrialSessionContinue)
+      {
+        return RTContext.DisplayMessage(
+          string.Format(GetLanguageText(RTContext, key), GetFormattedInterval(Interval)),
+          RTContext.GetAppropriateGuiLabel(),
+          MessageBoxButtons.YesNo,
+          MessageBoxIcon.Question,
+          MessageBoxDefaultButton.Button1,
+          string.Empty, string.Empty
+          );
+      }
 
       switch (key)
       {
@@ -174,7 +187,7 @@ namespace RENLENIX.Core
 
       str = m_LicenseTrialSessionIsExpired + Environment.NewLine + str + Environment.NewLine + m_LicenseTrialSessionStep2;
       
-      RTContext.DisplayMessage(
+      return RTContext.DisplayMessage(
         str,
         RTContext.GetAppropriateGuiLabel(),
         MessageBoxButtons.OK, 

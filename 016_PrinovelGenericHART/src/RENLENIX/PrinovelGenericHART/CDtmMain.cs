@@ -75,9 +75,9 @@ namespace RENLENIX.PrinovelGenericHART
 							// If function is in online state, enable the Secured flag
 							aFilterOn |= CRTDtmFunctions.RTFunctionStatusFlags.Secured;
 
-							// If license is not granted, the calibration functions are secured as well
+							// If license is not granted (or there is none), the calibration functions are secured as well
 							var licenseModule = GetLicenseModule();
-							if (!licenseModule.IsGranted("Standard"))
+							if (licenseModule == null || !licenseModule.IsGranted("Standard"))
 								aFilterOff = aFilterOn;
 						}
 
