@@ -204,7 +204,7 @@ Public Class CommunicationModelTests
         ' The HART universal parameters of the device block.
         Dim aBlock As CProcessBlockDesc = aModelBase.CreateBlockDesc()
         Assert.True(aBlock.Open("_PARAMETER"))
-        Assert.Equal(15, aBlock.TagCount)
+        Assert.Equal(16, aBlock.TagCount)
         Assert.Equal("RW", aBlock.GetTagDesc("PV_URV").TagModeStr)
     End Sub
 
