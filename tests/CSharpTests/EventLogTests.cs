@@ -4,11 +4,10 @@ using System.Linq;
 using LANTAVIA.Libraries.EventLog;
 using Xunit;
 
-[CollectionDefinition("TraceLog", DisableParallelization = true)]
-public class TraceLogCollection { }
+// The trace log is one per process, and the Windows Forms screens share their message loops:
+// the tests run one after another.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
-// The trace log is one per process: no other test may write to it meanwhile.
-[Collection("TraceLog")]
 public class EventLogTests {
   static string[] Entries(string source) {
     var log = new System.Diagnostics.EventLog(source);
