@@ -648,6 +648,8 @@ Public Class CDtmServer
         aAsyncCommandList.SetUnassignedStatus(commStatus)
         aOrder = aAsyncCommandList.Order
         bDatasetChanged = MyBase.ExecuteCompleted(aAsyncCommandList, aResult)
+        ' The order's transaction ends with its command list: its client is told, the connection released.
+        If CCommunicationProgress.TryCast(aOrder.Progress) IsNot Nothing Then IDeviceProvider_OnTransactionDone(CCommunicationProgress.TryCast(aOrder.Progress))
 
         ' Reports a change only when the base class committed one, the transfer ended eOK, and
         ' the order shows communication status 0.
@@ -755,13 +757,14 @@ Public Class CDtmServer
 
         With RtContext.DtmInterface.InQueue
             If m_ClientTransactions.ContainsKey(aProgress.InvokeId) Then
-                ' bDone is False only when the transfer was aborted during the Down phase.
+                ' bDone is False only when the transfer was aborted during the Down phase; the client
+                ' reads its extra data as 'interrupted'.
                 Dim bDone As Boolean = ((aProgress.State = CCommunicationProgress.eState.Aborting AndAlso aProgress.Phase = CCommunicationProgress.ePhase.Down) = False)
                 Dim clientTransaction As CClientTransaction = DirectCast(m_ClientTransactions.Item(aProgress.InvokeId), CClientTransaction)
                 ' The client entry is removed before the client is notified, so the same
                 ' invoke id can be reused from inside OnProcessFinished.
                 m_ClientTransactions.Remove(aProgress.InvokeId)
-                .AsyncInvoke(clientTransaction.Client, "OnProcessFinished", New Object() {aProgress.InvokeId, bDone})
+                .AsyncInvoke(clientTransaction.Client, "OnProcessFinished", New Object() {aProgress.InvokeId, Not bDone})
             End If
             ' Queued after the client notification, so the connection closes after every
             ' transaction, cyclic ones included.

@@ -407,6 +407,7 @@ Public Class CRTCallQueue
                 m_AsyncQueueThread = New Threading.Thread(AddressOf RunAsyncQueue)
                 m_nAsyncQueueThreads += 1
                 m_AsyncQueueThread.Name = THREAD_NAME_PREFIX & CStr(m_nAsyncQueueThreads)
+                m_AsyncQueueThread.IsBackground = True
                 m_AsyncQueueThread.Start()
             End If
         End SyncLock

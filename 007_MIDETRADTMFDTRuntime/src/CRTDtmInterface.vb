@@ -608,26 +608,28 @@ Public Class CRTDtmInterface
 
     Private Function OnlineCompare() As String Implements IDtmOnlineDiagnosis.OnlineCompare
         Dim sRet As String = String.Empty
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        ' Without the in-queue lock: the read's finish comes through the in-queue while this waits.
+        Tracer.EnterMethod(System.Reflection.MethodBase.GetCurrentMethod())
         Try
             sRet = m_Diagnosis.OnlineCompare()
         Catch ex As Exception
             Tracer.ReportException(ex)
         Finally
-            LeaveCall(sRet)
+            Tracer.LeaveMethod(sRet)
         End Try
         Return sRet
     End Function
 
     Private Function GetDeviceStatus() As String Implements IDtmOnlineDiagnosis.GetDeviceStatus
         Dim sRet As String = String.Empty
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
+        ' Without the in-queue lock: the read's finish comes through the in-queue while this waits.
+        Tracer.EnterMethod(System.Reflection.MethodBase.GetCurrentMethod())
         Try
             sRet = m_Diagnosis.ReadDeviceStatus()
         Catch ex As Exception
             Tracer.ReportException(ex)
         Finally
-            LeaveCall(sRet)
+            Tracer.LeaveMethod(sRet)
         End Try
         Return sRet
     End Function

@@ -4,6 +4,7 @@ Imports Jigfdt.Fdt100
 Imports MIDETRA.DTM.DeviceDTM.Business
 Imports MIDETRA.DTM.DeviceDTM.Presentation
 Imports MIDETRA.DTM.FDT.Runtime
+Imports MIDETRA.DTM.GUI.Interface
 Imports MIDETRA.DTM.GUI.Interface.Remoting
 Imports Xunit
 
@@ -82,6 +83,35 @@ Public Class GuiTests
         End Sub
     End Class
 
+    ''' <summary>Gives the answer to each modal message box the GUI shows while it lives, counting them.</summary>
+    Private Class CMessageBoxAnswer
+        Implements IDisposable
+        Private ReadOnly m_Timer As New System.Windows.Forms.Timer
+        Private ReadOnly m_Answer As DialogResult
+        Public Asked As Integer
+
+        Public Sub New(ByVal aAnswer As DialogResult)
+            m_Answer = aAnswer
+            m_Timer.Interval = 50
+            AddHandler m_Timer.Tick, AddressOf Answer
+            m_Timer.Start()
+        End Sub
+
+        Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+            For Each Box As Form In Application.OpenForms
+                If Box.Modal AndAlso Box.DialogResult = DialogResult.None Then
+                    Asked += 1
+                    Box.DialogResult = m_Answer
+                    Exit For
+                End If
+            Next
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_Timer.Dispose()
+        End Sub
+    End Class
+
 #End Region
 
     Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
@@ -144,6 +174,65 @@ Public Class GuiTests
                 Shown.Add(Convert.ToString(Grid(Row, "Name")))
             Next
             Assert.Equal(New String() {"PV_URV", "PV_LRV", "DAMPING"}, Shown.ToArray())
+        End Using
+    End Sub
+
+    ''' <summary>Edits the value of a row of the grid as the user does: editor opened, text typed, edit finished.</summary>
+    Private Shared Sub EditCell(ByVal aGrid As C1.Win.C1FlexGrid.C1FlexGrid, ByVal anRow As Integer, ByVal astrText As String)
+        Assert.True(aGrid.StartEditing(anRow, aGrid.Cols("Value").Index))
+        aGrid.Editor.Text = astrText
+        Assert.True(aGrid.FinishEditing())
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>The grid showing the group "Range and output", whose last row is DAMPING (range 0..32 s).</summary>
+    Private Shared Function RangeAndOutputGrid(ByVal aGui As COpenGui) As C1.Win.C1FlexGrid.C1FlexGrid
+        Dim Tree As TreeView = aGui.Find(Of TreeView)()
+        Tree.SelectedNode = Tree.Nodes(0).Nodes(2)
+        Application.DoEvents()
+        Return aGui.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)()
+    End Function
+
+    <Fact>
+    Public Sub AValueEditedInTheGridIsValidatedAndApplied()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
+            Dim Row As Integer = Grid.Rows.Count - 1
+            Assert.Equal("DAMPING", Convert.ToString(Grid(Row, "Name")))
+            Dim Damping As IGUIParameter = Gui.DataServer.Mirror.GetParameter("DAMPING")
+
+            EditCell(Grid, Row, "40")
+            Assert.Equal("0.00", Damping.Value)
+            Assert.NotEqual(ParameterState.Modified, Damping.State)
+
+            EditCell(Grid, Row, "5")
+            Assert.Equal("5.00", Damping.Value)
+            Assert.Equal(ParameterState.Modified, Damping.State)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClosingWithUnsavedChangesAsksToApplyThem()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
+            Dim Damping As IGUIParameter = Gui.DataServer.Mirror.GetParameter("DAMPING")
+            EditCell(Grid, Grid.Rows.Count - 1, "5")
+            ' The GUI takes up the edit in its node states as the DTM has it update.
+            Gui.Dtm.DtmEvent(CRTDtmInterface.RTDtmEventType.GuiUpdateAll)
+            Application.DoEvents()
+
+            Using Box As New CMessageBoxAnswer(DialogResult.Cancel)
+                Assert.False(Gui.Control.PrepareToRelease())
+                Assert.Equal(1, Box.Asked)
+            End Using
+            Assert.Equal("5.00", Damping.Value)
+
+            Using Box As New CMessageBoxAnswer(DialogResult.No)
+                Assert.True(Gui.Control.PrepareToRelease())
+                Assert.Equal(1, Box.Asked)
+            End Using
+            Gui.Opened = False
+            Assert.Equal("0.00", Damping.Value)
         End Using
     End Sub
 

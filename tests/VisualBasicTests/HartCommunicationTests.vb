@@ -265,4 +265,45 @@ Public Class HartCommunicationTests
         Assert.Equal(250.0, CDbl(Element.Range.UpperRangeNumberOrChannelId))
     End Sub
 
+    ''' <summary>A device DTM (002) configured by the frame and talking to the device through its HART channel.</summary>
+    Private Class COnlineDtm
+        Inherits CDeviceDtm
+        Public Sub New()
+            MyBase.New(New CDtmContext(), DtmRoot())
+        End Sub
+    End Class
+
+    ''' <summary>The generic HART device type the DTM publishes (DTMInformation).</summary>
+    Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
+        "<fdt:DtmDeviceType subDeviceType="""" classificationId=""generic"">" &
+        "<fdt:VersionInformation name=""Generic HART Device"" vendor=""RENLENIX"" version=""1.0""/>" &
+        "<fdt:BusCategories><fdt:BusCategory busCategory=""" & HART & """ busCategoryName=""HART"">" &
+        "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
+        "</fdt:DtmDeviceType></FDT>"
+
+    Private Shared Function OnlineDtm(aDevice As CHartDevice) As CDeviceDtm
+        Dim Dtm As New COnlineDtm
+        Dim FdtDtm As Jigfdt.Fdt100.IDtm = Dtm
+        Dim Container As New CTestContainer
+        Container.Dtms("DTM_1") = Dtm
+        Assert.True(FdtDtm.Environment("DTM_1", Container))
+        Assert.True(FdtDtm.Config("<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"))
+        Assert.True(FdtDtm.SetLanguage(1033))
+        Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
+        Assert.True(FdtDtm.SetCommunication(New CHartChannel(aDevice)))
+        Return Dtm
+    End Function
+
+    <Fact>
+    Public Sub OnlineCompareReadsTheDeviceAndAnswersWithAResult()
+        Dim Dtm As CDeviceDtm = OnlineDtm(NewDevice())
+        Dim Diagnosis As Jigfdt.Fdt100.IDtmOnlineDiagnosis = Dtm
+        ' The call returns once the read has finished; an answered read gives a compare result,
+        ' no communication error.
+        Dim Result As New XmlDocument
+        Result.LoadXml(Diagnosis.OnlineCompare())
+        Assert.NotNull(Result.SelectSingleNode("/FDT/CompareResult/@statusFlag"))
+        Assert.Null(Result.SelectSingleNode("//*[local-name()='CommunicationError']"))
+    End Sub
+
 End Class

@@ -16,7 +16,7 @@ Namespace DataModel
     ''' </summary>
     Partial Public MustInherit Class CMirror
         Inherits CProcessMirror
-        Implements IMirrorGlobalData
+        Implements IMirrorGlobalData, IParameterNotify
 
 #Region "declarations"
 
@@ -74,9 +74,29 @@ Namespace DataModel
 
         Public Overridable ReadOnly Property ParameterNotify() As IParameterNotify Implements IMirrorGlobalData.ParameterNotify
             Get
-                Return Nothing
+                Return Me
             End Get
         End Property
+
+#End Region
+
+#Region "IParameterNotify"
+
+        ''' <summary>
+        ''' An edit out of the parameter's range is refused; one in range is stored as a change.
+        ''' </summary>
+        Public Function EditValue(ByVal astrClient As String, ByVal aParameter As CParameter, ByVal aValue As CProcessValue) As Boolean Implements IParameterNotify.EditValue
+            If aValue Is Nothing OrElse Not aParameter.CheckRange(aValue) Then Return False
+            Return SetValue(astrClient, aParameter, aValue, False)
+        End Function
+
+        ''' <summary>
+        ''' Stores the value as a change, recorded for the client (restorable until its recording
+        ''' stops); forced, the device is read back at once.
+        ''' </summary>
+        Public Function SetValue(ByVal astrClient As String, ByVal aParameter As CParameter, ByVal aValue As CProcessValue, ByVal abForced As Boolean) As Boolean Implements IParameterNotify.SetValue
+            Return SetValueWait(aParameter, aValue, abForced, New CProcessHistoryClient(astrClient))
+        End Function
 
 #End Region
 
