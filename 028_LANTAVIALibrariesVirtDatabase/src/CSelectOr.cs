@@ -1,70 +1,18 @@
-using System;
-
-using LANTAVIA.Libraries.Core;
-
 namespace LANTAVIA.Libraries.VirtDatabase
 {
 	/// <summary>
 	/// Selects the rows that satisfy one of two conditions. An empty part is left out.
 	/// </summary>
-	public class CSelectOr : CSelectCondition
+	public class CSelectOr : CSelectJunction
 	{
-		private CSelectCondition m_Condition1 = null;
-		private CSelectCondition m_Condition2 = null;
-
 		/// <summary>
-		/// Initializes the disjunction of two conditions.
+		/// Initializes the disjunction of two conditions: TRUE decides.
 		/// </summary>
 		public CSelectOr(
 			CSelectCondition aCondition1,
 			CSelectCondition aCondition2
-			)
+			) : base(aCondition1, aCondition2, true)
 		{
-			m_Condition1 = aCondition1;
-			m_Condition2 = aCondition2;
-		}
-
-		/// <summary>
-		/// The disjunction is empty when both parts are.
-		/// </summary>
-		public override bool IsEmpty
-		{
-			get
-			{
-				return (IsEmptyCondition(m_Condition1) && IsEmptyCondition(m_Condition2));
-			}
-		}
-
-		/// <summary>
-		/// TRUE when a part is TRUE, otherwise NULL when a part is NULL (or both are empty),
-		/// otherwise FALSE.
-		/// </summary>
-		public override CTriState Execute(
-			ITableQuery aTable,
-			int anRow
-			)
-		{
-			if (IsEmpty)
-				return CTriState.NULL;
-			if (IsEmptyCondition(m_Condition1))
-				return m_Condition2.Execute(aTable,anRow);
-			if (IsEmptyCondition(m_Condition2))
-				return m_Condition1.Execute(aTable,anRow);
-
-			CTriState bResult1 = m_Condition1.Execute
-				(aTable,anRow);
-			if (bResult1.IsTrue)
-				return CTriState.TRUE;
-
-			CTriState bResult2 = m_Condition2.Execute
-				(aTable,anRow);
-			if (bResult2.IsTrue)
-				return CTriState.TRUE;
-
-			if (bResult1.IsNull || bResult2.IsNull)
-				return CTriState.NULL;
-
-			return CTriState.FALSE;
 		}
 	}
 }
