@@ -143,26 +143,46 @@ Public Class BusinessTests
         Assert.True(Diagnosis.ReleaseCompare())
     End Sub
 
-    <Fact>
-    Public Sub ReadingAGroupFetchesItsParametersFromTheDeviceThroughTheHartChannel()
-        Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
-        Device.SetValue("MANUFACTURER_ID", 38)
-        Device.SetValue("DEVICE_ID", &H123456)
-        Device.SetValue("PV", 42.25)
-        Device.SetValue("PV_UNIT", 12)
+    ''' <summary>A DTM on the HART channel to the device that has read group 3 ($DIR_PROCESS: PV and PV_UNIT).</summary>
+    Private Shared Function ReadProcessGroup(ByVal aDevice As HartChannel.CHartDevice) As CTestDeviceDtm
         ' The frame's language selects the command database's dictionary.
         Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", False)
         Assert.True(CType(Dtm, IDtm).SetLanguage(1033))
         Assert.True(CType(Dtm, IDtm).InitNew(DEVICE_TYPE))
-        Assert.True(CType(Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(Device)))
-        ' Group 3 ($DIR_PROCESS) holds PV and PV_UNIT; the read goes as an order of the data server.
+        Assert.True(CType(Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(aDevice)))
+        ' The read goes as an order of the data server.
         Assert.True(Dtm.DataServer.DtmMirror.ReadGroup("{READ-1}", "3", False, Nothing))
         Dim Until As Date = Date.Now.AddSeconds(20)
         While CStr(Dtm.GetInstanceParameter("PV_UNIT").Value) <> "12" AndAlso Date.Now < Until
             Threading.Thread.Sleep(10)
         End While
+        Return Dtm
+    End Function
+
+    Private Shared Function NewDevice() As HartChannel.CHartDevice
+        Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+        Device.SetValue("PV_UNIT", 12)
+        Return Device
+    End Function
+
+    <Fact>
+    Public Sub ReadingAGroupFetchesItsParametersFromTheDeviceThroughTheHartChannel()
+        Dim Device As HartChannel.CHartDevice = NewDevice()
+        Device.SetValue("MANUFACTURER_ID", 38)
+        Device.SetValue("DEVICE_ID", &H123456)
+        Device.SetValue("PV", 42.25)
+        Dim Dtm As CTestDeviceDtm = ReadProcessGroup(Device)
         Assert.Equal(42.25F, CSng(Dtm.GetInstanceParameter("PV").Value))
         Assert.Equal("12", CStr(Dtm.GetInstanceParameter("PV_UNIT").Value))
+    End Sub
+
+    <Fact>
+    Public Sub RangeValuesFollowTheUnitParameterTheyDependOnWhenItChanges()
+        ' PV_URV's unit is the depend "&PV_UNIT"; PV_URV is not in the group read.
+        Dim Dtm As CTestDeviceDtm = ReadProcessGroup(NewDevice())
+        Assert.Equal("12", CStr(Dtm.GetInstanceParameter("PV_UNIT").Value))
+        Assert.Equal("12", Dtm.GetInstanceParameter("PV_URV").Unit)
+        Assert.Equal("12", Dtm.GetInstanceParameter("PV_LRV").Unit)
     End Sub
 
     <Fact>
