@@ -217,6 +217,8 @@ Public MustInherit Class CDeviceDtm
                 GuiEvent = IGUIObserver.GuiManEventType.SetLanguage
                 GuiParameter = RTContext.CurrentLanguageId
             Case RTDtmEventType.CommunicationStateChanged
+                ' Whether the frame gave a channel goes to the GUIs before the connection state.
+                If m_GuiObserver IsNot Nothing Then m_GuiObserver.GUIEvent(IGUIObserver.GuiManEventType.SetCommunication, RTContext.Communicator.FdtCommunication IsNot Nothing)
                 GuiEvent = IGUIObserver.GuiManEventType.SetConnectionState
             Case RTDtmEventType.FdtUploadEnded
                 GuiEvent = IGUIObserver.GuiManEventType.FdtUploadEnded

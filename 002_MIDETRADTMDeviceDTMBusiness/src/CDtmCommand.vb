@@ -19,6 +19,7 @@ Public MustInherit Class CDtmCommand
     Private m_CommError As CRTCommPacket.RTCommErrorCode = CRTCommPacket.RTCommErrorCode.cecNone
     Private m_nBusyRetryCount As Integer = 0
     Private m_nBusyRetryDelay As Integer = 0
+    Private m_nBusyRetries As Integer = 0
 
     Public Sub New(ByVal aCommand As CCommand, ByVal abDownload As Boolean, ByVal aRTContext As CRTContext, ByVal aSuspendedCommandList As CCommandList)
         m_Command = aCommand
@@ -75,6 +76,22 @@ Public MustInherit Class CDtmCommand
             m_nBusyRetryDelay = Value
         End Set
     End Property
+
+    ''' <summary>
+    ''' For an answer of the device: True when it is a busy answer (abBusy) that is to be sent
+    ''' again, at most BusyRetryCount times in a row; the command then waits BusyRetryDelay and
+    ''' carries cecBusy, which has the communicator send it again.
+    ''' </summary>
+    Protected Function RetryWhenBusy(ByVal abBusy As Boolean) As Boolean
+        If Not abBusy OrElse m_nBusyRetries >= m_nBusyRetryCount Then
+            m_nBusyRetries = 0
+            Return False
+        End If
+        m_nBusyRetries += 1
+        If m_nBusyRetryDelay > 0 Then Threading.Thread.Sleep(m_nBusyRetryDelay)
+        m_CommError = CRTCommPacket.RTCommErrorCode.cecBusy
+        Return True
+    End Function
 
 #End Region
 

@@ -17,7 +17,7 @@ Imports MIDETRA.DTM.Model.DataServer
 <System.Runtime.InteropServices.ComVisible(False)> _
 Public Class CDtmMirror
     Inherits CMirror
-    Implements IGUIMirror
+    Implements IGUIMirror, IProcessGroupCreator
 
 #Region "Members"
 
@@ -36,6 +36,9 @@ Public Class CDtmMirror
     Private m_PrintNodes As New Hashtable
     ''' <summary>The timers of the cyclic refreshes by GUI id.</summary>
     Private m_CyclicRefreshs As New Hashtable
+    ''' <summary>The mirror a sub server's mirror is cloned from, and the provider of that clone.</summary>
+    Private m_Original As CDtmMirror = Nothing
+    Private m_CloneProvider As ICloneProvider = Nothing
 
 #End Region
 
@@ -56,6 +59,10 @@ Public Class CDtmMirror
         m_UserLevelTable = aMirror.m_UserLevelTable
         m_UserRole = aMirror.m_UserRole
         m_bSuppressValidation = aMirror.m_bSuppressValidation
+        m_Original = aMirror
+        m_CloneProvider = aCloneProvider
+        ' The clones of the original's blocks, groups and parameters share this mirror's data.
+        CCloneProxy.Register(aCloneProvider, aMirror, Me)
     End Sub
 
 #End Region
@@ -72,18 +79,36 @@ Public Class CDtmMirror
         Return New CDtmGroup(Me)
     End Function
 
+    ''' <summary>
+    ''' A sub server's groups are clones of the original's (tree and view properties, items and
+    ''' load order come with them); the main mirror creates its groups.
+    ''' </summary>
+    Private Function CreateGroupById(ByVal aGroupId As String) As CProcessGroup Implements IProcessGroupCreator.CreateGroup
+        If m_Original Is Nothing Then Return CreateGroup()
+        Return CType(m_Original.GetGroup(aGroupId).Clone(m_CloneProvider), CProcessGroup)
+    End Function
+
     Public Overrides Function Clone(ByVal aTransProvider As IProcessTransProvider, ByVal aCloneProvider As ICloneProvider) As CProcessMirror
         Return New CDtmMirror(Me, CType(aTransProvider, CDtmServer), aCloneProvider)
     End Function
 
     ''' <summary>
+    ''' A sub server's blocks and groups are clones: their dependences are parsed with the
+    ''' original's, and its model (the original's running mirror) has no device database to parse.
+    ''' </summary>
+    Protected Overrides Function ConfirmInit(ByVal aModelBase As CProcessModelBase) As Boolean
+        If m_Original IsNot Nothing Then Return True
+        Return MyBase.ConfirmInit(aModelBase)
+    End Function
+
+    ''' <summary>
     ''' After the model is initialised the user level table (_LEVEL) of the device database is
-    ''' read; the user level of the current role is taken from it.
+    ''' read (a sub server keeps the original's); the user level of the current role is taken from it.
     ''' </summary>
     Protected Overrides Function InitCompleted(ByVal aModelBase As CProcessModelBase) As Boolean
         If Not MyBase.InitCompleted(aModelBase) Then Return False
         Dim UserLevelTable As New CUserLevelTable
-        If UserLevelTable.Create(CType(aModelBase, CModelBase).ModelDatabase) Then
+        If m_Original Is Nothing AndAlso UserLevelTable.Create(CType(aModelBase, CModelBase).ModelDatabase) Then
             m_UserLevelTable = UserLevelTable
         End If
         SetUserLevelFromUserRole(CInt(m_UserRole))

@@ -398,6 +398,16 @@ Public Class CRTCommunicator
             Transaction.StatusCode = m_CommProtocol.CommError
             If Transaction.StatusCode = CRTCommPacket.RTCommErrorCode.cecNone Then Transaction.StatusCode = CRTCommPacket.RTCommErrorCode.cecUnknownError
         End If
+        ' The device answered busy and the command asks to be sent again (its busy retries): it
+        ' goes first in the queue. A channel's busy (communication error) ends the exchange.
+        If Transaction.StatusCode = CRTCommPacket.RTCommErrorCode.cecBusy AndAlso Transaction.Command.CommError = CRTCommPacket.RTCommErrorCode.cecBusy _
+           AndAlso m_CommProtocol.CommErrorInfo.CommunicationError = CRTCommPacket.RTCommErrorCode.cecNone Then
+            SyncLock m_Lock
+                m_Queue.Insert(0, Transaction)
+            End SyncLock
+            SendNext()
+            Return
+        End If
         Complete(Transaction)
         SendNext()
     End Sub

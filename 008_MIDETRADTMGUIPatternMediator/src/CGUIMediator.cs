@@ -29,7 +29,8 @@ namespace MIDETRA.DTM.GUI.Pattern.Mediator
 			CGUIEventData.eResult result = CGUIEventData.eResult.nSucceed;
 			CGUIEventData.eResult result2;
 
-			foreach (IGUIColleague item in m_Colleagues)
+			// A copy: a colleague may join while the event is handed round (a control the event creates).
+			foreach (IGUIColleague item in m_Colleagues.ToArray())
 			{
 				if (item != colleague)
 				{

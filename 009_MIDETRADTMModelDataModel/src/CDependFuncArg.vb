@@ -14,12 +14,12 @@ Public Class CDependFuncArg
         MyBase.New()
     End Sub
 
-    Protected Sub New(ByVal aDepend As CDependFuncArg, ByVal aProvider As ICloneProvider)
-        MyBase.New(aDepend)
-    End Sub
-
+    ''' <summary>
+    ''' Independent of the data it is cloned with, so clones share it (a text keeps its text and
+    ''' follows the language of the main mirror); the item depends clone their item.
+    ''' </summary>
     Public Overrides Function SelfClone(ByVal aProvider As ICloneProvider) As ICloneSource
-        Return New CDependFuncArg(Me, aProvider)
+        Return Me
     End Function
 
     ''' <summary>

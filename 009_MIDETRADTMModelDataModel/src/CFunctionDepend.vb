@@ -65,9 +65,13 @@ Public Class CFunctionDepend
         m_ReturnType = aDepend.m_ReturnType
         m_strRelation = aDepend.m_strRelation
         ReDim m_Args(aDepend.m_Args.Length - 1)
+        ' An argument controls this function (it lists it among its controlled depends): while
+        ' the arguments are cloned, this clone stands in for the original.
+        If aProvider IsNot Nothing Then aProvider.RegisterInProgress(aDepend, Me, Nothing)
         For i As Integer = 0 To m_Args.Length - 1
             m_Args(i) = CCloneDependProvider.SelfCloneOf(aProvider, aDepend.m_Args(i))
         Next
+        If aProvider IsNot Nothing Then aProvider.DeregisterInProgress(aDepend)
     End Sub
 
     Public Overrides Function SelfClone(ByVal aProvider As ICloneProvider) As ICloneSource

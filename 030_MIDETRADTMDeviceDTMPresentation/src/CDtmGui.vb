@@ -86,14 +86,15 @@ Public Class CDtmGui
 #Region "states"
 
 	''' <summary>
-	''' Sets the connection, communication, data source, data set, device diagnosis and user
-	''' states of the control from the data server.
+	''' Sets the connection, communication (whether the frame gave a channel), data source, data
+	''' set, device diagnosis and user states of the control from the data server.
 	''' </summary>
 	Public Sub UpdateGUIStates()
 		If m_DataServer Is Nothing OrElse m_Control Is Nothing Then Return
 
 		Dim lCommunicator As IGUICommunicator = m_DataServer.Communicator
 		If Not lCommunicator Is Nothing Then
+			GuiControl.SetGUICommunication(lCommunicator.IsFdtCommunication)
 			GuiControl.SetGUIConnenctionState(lCommunicator.CommState)
 			GuiControl.SetGUICommunicationInProgressState(lCommunicator.CommunicationInProgressState)
 		End If
@@ -214,14 +215,17 @@ Public Class CDtmGui
 #Region "IGUIObserver"
 
 	''' <summary>
-	''' Runs on the control's thread; events from other threads are passed there first.
+	''' Runs on the control's thread. Events from other threads are posted there, not waited for:
+	''' the control's thread may itself wait for the data server (a read or write of a group),
+	''' whose communication raises them; such an event reports True.
 	''' </summary>
 	Public Function GUIEvent(ByVal aEvent As IGUIObserver.GuiManEventType, Optional ByVal aEventParameter As Object = Nothing) As Boolean Implements IGUIObserver.GUIEvent
 		Dim lControl As CDtmActiveXInterface = m_Control
 		If lControl Is Nothing Then Return False
 		Dim lSync As System.ComponentModel.ISynchronizeInvoke = lControl.SynchronizeInvoke
 		If Not lSync Is Nothing AndAlso lSync.InvokeRequired Then
-			Return CBool(lSync.Invoke(New GUIEventDelegate(AddressOf DoGUIEvent), New Object() {aEvent, aEventParameter}))
+			lSync.BeginInvoke(New GUIEventDelegate(AddressOf DoGUIEvent), New Object() {aEvent, aEventParameter})
+			Return True
 		End If
 		Return DoGUIEvent(aEvent, aEventParameter)
 	End Function

@@ -6,7 +6,8 @@
 // each parameter is the type the database's _PARAMTYPE table gives it.
 //
 // Response codes (HART): 0 success, 5 too few data bytes, 7 in write protect mode (the device's
-// WRITE_PROTECT value is not 0), 64 command not implemented (not in the database).
+// WRITE_PROTECT value is not 0), 32 busy (while BusyAnswers is above 0), 64 command not
+// implemented (not in the database).
 
 using System;
 using System.Collections.Generic;
@@ -22,6 +23,7 @@ namespace HartChannel
 		public const byte RC_SUCCESS = 0;
 		public const byte RC_TOO_FEW_BYTES = 5;
 		public const byte RC_WRITE_PROTECTED = 7;
+		public const byte RC_BUSY = 32;
 		public const byte RC_NOT_IMPLEMENTED = 64;
 
 		private enum Kind { Unsigned, Signed, Float, Double, Ascii, PackedAscii, Date, Raw }
@@ -74,6 +76,9 @@ namespace HartChannel
 
 		/// <summary>The device status byte sent with every answer (HART field device status).</summary>
 		public byte DeviceStatus { get; set; }
+
+		/// <summary>How many of the next commands the device answers busy, without doing them.</summary>
+		public int BusyAnswers { get; set; }
 
 		/// <summary>The command numbers the device answers.</summary>
 		public ICollection<byte> CommandNumbers
@@ -298,6 +303,12 @@ namespace HartChannel
 			List<string> Response = Cmd.Write ? Cmd.WriteResponse : Cmd.ReadResponse;
 			lock (m_Lock)
 			{
+				if (BusyAnswers > 0)
+				{
+					BusyAnswers--;
+					aResponseCode = RC_BUSY;
+					return new byte[0];
+				}
 				int Needed = 0;
 				foreach (string Name in Request) Needed += m_Types[Name].Size;
 				if (aRequest.Length < Needed)

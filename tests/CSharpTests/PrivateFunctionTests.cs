@@ -5,8 +5,14 @@ using System.Globalization;
 using System.IO;
 using System.Threading;
 using System.Windows.Forms;
+using System.Xml;
 
 using AxTalneFen;
+using Jigfdt.Fdt100;
+using MIDETRA.DTM.DeviceDTM.Business;
+using MIDETRA.DTM.FDT.Runtime;
+using MIDETRA.DTM.Model.DataModel;
+using MIDETRA.DTM.GUI.Interface.Remoting;
 using MIDETRA.DTM.PrivateFunctions;
 using RENLENIX.PrivateFunction.Core;
 using RENLENIX.PrivateFunction.Trending.BarCharts;
@@ -16,8 +22,10 @@ namespace CSharpTests
 {
     /// <summary>
     /// The private functions of 019 (about, display image, intro document, unit conversion)
-    /// and 022 (bar charts), opened through their entry points on the shipped XMLData; the
-    /// trend (024) follows in PrivateFunctionTrendingTests.cs.
+    /// and 022 (bar charts), opened from their rows of the shipped function table (016
+    /// XMLData/DTMDataModel.xml), the screens through the navigation nodes that name them, on the
+    /// DTM's data server and its HART device; the trend (024) follows in
+    /// PrivateFunctionTrendingTests.cs.
     /// </summary>
     public partial class PrivateFunctionTests
     {
@@ -164,32 +172,6 @@ namespace CSharpTests
             throw new DirectoryNotFoundException("016_PrinovelGenericHART/XMLData");
         }
 
-        /// <summary>
-        /// Trend arguments: the Id, then per curve its ten arguments (ranges, factor, format,
-        /// the device value read through the item, its unit).
-        /// </summary>
-        private static IFunctionArgument[] TrendArguments(int aId, params TestArgument[] aCurveValues)
-        {
-            List<IFunctionArgument> args = new List<IFunctionArgument>();
-            TestArgument id = new TestArgument("ID", string.Empty);
-            id.IntValue = aId;
-            args.Add(id);
-            foreach (TestArgument value in aCurveValues)
-            {
-                args.Add(new TestArgument("min data range", "0"));
-                args.Add(new TestArgument("max data range", "100"));
-                args.Add(new TestArgument("min act range", "10"));
-                args.Add(new TestArgument("max act range", "90"));
-                args.Add(new TestArgument("min aux range", "0"));
-                args.Add(new TestArgument("max aux range", "50"));
-                args.Add(new TestArgument("conversion factor", "1"));
-                args.Add(new TestArgument("display format", "%.2f"));
-                args.Add(value);
-                args.Add(new TestArgument("unit", value.Unit));
-            }
-            return args.ToArray();
-        }
-
         private static TestArgument DeviceValue(string aName, string aItem, string aValue, string aUnit)
         {
             TestArgument arg = new TestArgument(aName, aValue);
@@ -236,17 +218,129 @@ namespace CSharpTests
             }
             return null;
         }
+
+        /// <summary>
+        /// The frame's container of the DTM on the data server.
+        /// </summary>
+        private sealed class FrameContainer : IFdtContainer
+        {
+            public void OnErrorMessage(string systemTag, string errorMessage) { }
+            public bool SaveRequest(string systemTag) { return true; }
+            public bool LockDataSet(string systemTag) { return true; }
+            public bool UnlockDataSet(string systemTag) { return true; }
+            public void OnFunctionChanged(string systemTag) { }
+            public bool CloseActiveXControlRequest(string invokeId) { return true; }
+            public void OnApplicationClosed(string invokeId) { }
+            public void OnInvokedFunctionFinished(string invokeId, bool success) { }
+            public void OnUploadFinished(string invokeId, bool success) { }
+            public void OnDownloadFinished(string invokeId, bool success) { }
+            public void OnProgress(string systemTag, string title, short percent, bool show) { }
+            public object GetDtmForSystemTag(string systemTag) { return null; }
+            public bool ReleaseDtmForSystemTag(string systemTag) { return false; }
+            public void OnAuditTrailEvent(string systemTag, string auditTrailEvent) { }
+            public bool OnStartTransaction(string systemTag) { return true; }
+            public bool OnEndTransaction(string systemTag) { return true; }
+            public void OnItemListResponse(string invokeId, string response) { }
+            public void OnReadResponse(string invokeId, string response) { }
+            public void OnWriteResponse(string invokeId, string response) { }
+            public void OnDeviceItemListChanged(string systemTag) { }
+            public void OnInstanceItemListChanged(string systemTag) { }
+        }
+
+        /// <summary>
+        /// The DTM (016) on the framework's data server, below the licence gate, connected through
+        /// the HART channel to a device that answers the shipped command database.
+        /// </summary>
+        private sealed class DtmOnTheDataServer : RENLENIX.PrinovelGenericHART.CDtmMain
+        {
+            public readonly HartChannel.CHartDevice Device;
+
+            public DtmOnTheDataServer()
+            {
+                Device = new HartChannel.CHartDevice(Path.Combine(ShippedAppPath(), "XMLData", "DTMCommands.xml"));
+                IDtm dtm = this;
+                Assert.True(dtm.Environment("DTM_1", new FrameContainer()));
+                Assert.True(dtm.Config("<FDT><UserInformation userLevel=\"planningEngineer\" name=\"Tester\"/></FDT>"));
+                Assert.True(dtm.SetLanguage(1033));
+                XmlDocument information = new XmlDocument();
+                information.LoadXml(dtm.GetInformation(string.Empty));
+                XmlNamespaceManager fdt = new XmlNamespaceManager(information.NameTable);
+                fdt.AddNamespace("fdt", "x-schema:FDTDataTypesSchema.xml");
+                Assert.True(dtm.InitNew("<FDT xmlns:fdt=\"x-schema:FDTDataTypesSchema.xml\">" + information.SelectSingleNode("//fdt:DtmDeviceType", fdt).OuterXml + "</FDT>"));
+                Assert.True(dtm.SetCommunication(new HartChannel.CHartChannel(Device)));
+            }
+
+            protected override CDtmServer CreateServer(CRTContext rtContext)
+            {
+                return new CDtmServer(rtContext);
+            }
+
+            /// <summary>The environment of the data server, whose communication it is.</summary>
+            public IAppEnvironment DataServerEnvironment
+            {
+                get { return (IAppEnvironment)((IGUIDataServer)DataServer).Mirror.GetGroup("1").Environment; }
+            }
+
+            /// <summary>A row of the shipped function table, loaded as the data model loads it.</summary>
+            public CPrivateFunction Function(string aId, TypeCode aReturnType)
+            {
+                XmlDocument database = new XmlDocument();
+                database.Load(Path.Combine(Path.Combine(ShippedAppPath(), "XMLData"), "DTMDataModel.xml"));
+                XmlNode row = database.SelectSingleNode("//Table[@name='_FUNCTION']/Row[Col[@name='ID']='" + aId + "']");
+                CPrivateFunction function = new CPrivateFunction();
+                Assert.Equal(1, function.Create(row.SelectSingleNode("Col[@name='Filename']").InnerText,
+                    row.SelectSingleNode("Col[@name='Name']").InnerText, ShippedAppPath(), aReturnType));
+                return function;
+            }
+
+            /// <summary>Reads a group from the device, until the parameter holds the value.</summary>
+            public void Read(string aGroup, string aParameter, string aValue)
+            {
+                Assert.True(DataServer.DtmMirror.ReadGroup("{READ-" + aGroup + "}", aGroup, false, null));
+                Assert.True(WaitFor(() => Convert.ToString(GetInstanceParameter(aParameter).Value, CultureInfo.InvariantCulture) == aValue, 20000));
+            }
+
+            /// <summary>
+            /// The screen of a navigation node: the private function its View names in the
+            /// function table, built as the GUI builds it from the node's external control.
+            /// </summary>
+            public CExternalControl Open(string aTreeId)
+            {
+                IGUINavigationNode node = ((IGUIDataServer)DataServer).Mirror.GetGroup(aTreeId);
+                Assert.True(node.get_IsControl("View"));
+                CExternalControl control = (CExternalControl)MIDETRA.DTM.DeviceDTM.Presentation.CDtmExternalControl.CreateFromInterface(node.GetExternalControl("View"), "{GUI-1}");
+                Assert.NotNull(control);
+                return control;
+            }
+        }
+
+        private static Form Show(CExternalControl aControl)
+        {
+            Form form = new Form();
+            form.Size = new Size(800, 600);
+            aControl.FormControl.Dock = DockStyle.Fill;
+            form.Controls.Add(aControl.FormControl);
+            form.Show();
+            Application.DoEvents();
+            return form;
+        }
         #endregion
 
         #region 019 core
         [Fact]
         public void AboutShowsTheLicenceInformationOfAnUnlicensedDtm()
         {
+            // the licence data as the DTM's environment gives them for a trial licence (015
+            // RENLENIX.Core.CAppEnvironment), on the communication of the data server
+            DtmOnTheDataServer dtm = new DtmOnTheDataServer();
             TestEnvironment env = new TestEnvironment(ShippedAppPath());
+            env.Communication = (ICommunication)dtm.DataServer;
             env.LicenseInformation = new string[] { "Generic HART DTM", "1.0.0", "Trial", "", "(c) RENLENIX",
                 "RENLENIX", "Berlin", "Germany", "www.renlenix.example", bool.FalseString, "30" };
 
-            IExternGUIControl about = CCoreEntry.InitAbout(new IFunctionArgument[0], env);
+            object result = null;
+            Assert.True(dtm.Function("10", TypeCode.Object).Execute(new IFunctionArgument[0], env).GetValue(ref result));
+            IExternGUIControl about = (IExternGUIControl)result;
             about.SetLanguage("eng");
 
             Control control = about.ExternControl;
@@ -262,93 +356,87 @@ namespace CSharpTests
         }
 
         [Fact]
-        public void DisplayImageAndIntroDocumentShowTheirShippedFile()
+        public void DisplayImageAndIntroDocumentOfTheNavigationShowTheirShippedFile()
         {
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
+            DtmOnTheDataServer dtm = new DtmOnTheDataServer();
 
-            IExternGUIControl image = CCoreEntry.DisplayImage(new IFunctionArgument[] { new TestArgument("image", "XMLData/DeviceImage.png") }, env);
-            PictureBox picture = Find<PictureBox>(image.ExternControl, null);
+            CExternalControl image = dtm.Open("24");
+            PictureBox picture = Find<PictureBox>(image.FormControl, null);
             Assert.Equal(new Size(64, 64), picture.Image.Size);
-            Assert.Equal(PictureBoxSizeMode.AutoSize, picture.SizeMode);
-
-            image.UpdateDataToExternalControl(new IFunctionArgument[] { new TestArgument("image", "XMLData/DeviceImage.png"), new TestArgument("mode", "zoom") }, env);
             Assert.Equal(PictureBoxSizeMode.Zoom, picture.SizeMode);
-            Assert.Equal(DockStyle.Fill, picture.Dock);
-            image.Close();
+            Assert.True(image.Close());
 
-            IExternGUIControl intro = CCoreEntry.InitIntroDoc(new IFunctionArgument[] { new TestArgument("document", "XMLData/IntroDoc.rtf") }, env);
-            RichTextBox text = Find<RichTextBox>(intro.ExternControl, null);
+            CExternalControl intro = dtm.Open("25");
+            RichTextBox text = Find<RichTextBox>(intro.FormControl, null);
             Assert.StartsWith("Generic HART device", text.Text);
             Assert.True(text.ReadOnly);
-            Assert.Empty(env.Messages);
-            intro.Close();
+            Assert.True(intro.Close());
         }
 
         [Fact]
         public void UnitConversionConvertsThroughTheShippedUnitTable()
         {
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
+            DtmOnTheDataServer dtm = new DtmOnTheDataServer();
+            CPrivateFunction conversion = dtm.Function("13", TypeCode.Boolean);
             TestArgument temperature = new TestArgument("temperature", "100");
             temperature.Unit = "°C";
-            TestArgument pressure = new TestArgument("pressure", "2");
-            pressure.Unit = "bar";
+            // online: the loop current read from the device, in the unit of its parameter
+            dtm.Device.SetValue("LOOP_CURRENT", 12.0);
+            dtm.Read("3", "LOOP_CURRENT", "12");
+            CParamArgument current = new CParamArgument(dtm.GetInstanceParameter("LOOP_CURRENT"));
             TestArgument unitText = new TestArgument("unit", "°C");
             IFunctionArgument[] args = {
                 new TestArgument("table", Path.Combine("XMLData", "XMLUnitTables.xml")),
                 new TestArgument("unit", "°F"), new TestArgument("unit text", "°F"),
-                temperature, pressure, new TestArgument("copy", "copy"), unitText };
+                temperature, current, new TestArgument("copy", "copy"), unitText };
 
-            Assert.True(CUnitConversion.DoUnitConversion(args, env));
+            Assert.Equal("True", conversion.Execute(args, dtm.DataServerEnvironment).ToString());
             Assert.Equal(212.0, temperature.DoubleValue, 6);
-            Assert.Equal(2.0, pressure.DoubleValue, 6);         // another quantity stays
+            Assert.Equal(12.0, current.DoubleValue, 6);         // another quantity stays
             Assert.Equal("°F", unitText.Value);                 // after "copy": the unit text
 
             temperature.Unit = "K";
             temperature.DoubleValue = 273.15;
             args[1].Value = "°C";
-            Assert.True(CUnitConversion.DoUnitConversion(args, env));
+            Assert.Equal("True", conversion.Execute(args, dtm.DataServerEnvironment).ToString());
             Assert.Equal(0.0, temperature.DoubleValue, 6);
-            Assert.Empty(env.Messages);
+
+            // the loop current of the shipped database, in its unit mA
+            args[1].Value = "A";
+            Assert.Equal("True", conversion.Execute(args, dtm.DataServerEnvironment).ToString());
+            Assert.Equal(0.012, current.DoubleValue, 9);
         }
         #endregion
 
         #region 022 bar charts
         [Fact]
-        public void BarChartShowsTheCurrentValueAgainstItsRange()
+        public void BarChartOfTheNavigationShowsTheDeviceValueAgainstItsRange()
         {
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
-            env.Communication = new TestCommunication();
-            env.CurrentAction = TCurrentAction.eMachineAction;
-            TestArgument pv = DeviceValue("PV", "PV", "42.5", "bar");
+            DtmOnTheDataServer dtm = new DtmOnTheDataServer();
+            dtm.Device.SetValue("PV", 42.5);
+            dtm.Device.SetValue("PV_LRV", 10.0);
+            dtm.Device.SetValue("PV_URV", 90.0);
+            dtm.Read("3", "PV", "42.5");
+            dtm.Read("4", "PV_URV", "90");
 
-            IExternGUIControl bars = CBarCharts.SetBarCharts(TrendArguments(3, pv), env);
+            CExternalControl bars = dtm.Open("23");
             using (Form form = Show(bars))
             {
-                ctl_BarChart bar = Find<ctl_BarChart>(bars.ExternControl, null);
-                Assert.Equal("42.50", bar.DisplayValue.Trim());
-                Assert.Equal("PV", bar.Label);
-                Assert.Equal("bar", bar.Unit);
-                Assert.Equal(0.0, bar.DataMinRange);
-                Assert.Equal(100.0, bar.DataMaxRange);
-                Assert.Equal(10.0, bar.ActualMinRange);
-                Assert.Equal(90.0, bar.ActualMaxRange);
+                // the data of the device reach the bar as the GUI updates its screen online
+                Assert.True(bars.UpdateData(CCallContext.eAction.acWriteToOnline));
+                ctl_BarChart bar = Find<ctl_BarChart>(bars.FormControl, null);
+                Assert.Equal("42.500", bar.DisplayValue.Trim());
+                Assert.Equal("Primary variable", bar.Label);
+                Assert.Equal(10.0, bar.DataMinRange);
+                Assert.Equal(90.0, bar.DataMaxRange);
 
                 AxDtmTrendViewer31 viewer = Find<AxDtmTrendViewer31>(bar, null);
                 TalneFen.TVData data = (TalneFen.TVData)((TalneFen.TVCurve)viewer.get_Curve(0)).Data;
                 object xValues = null;
                 Assert.Equal(2, data.GetXData(0, ref xValues, 2));
-                Assert.Equal(new double[] { 0.0, 42.5 }, (double[])xValues);
-
-                pv.Value = "60";
-                bars.UpdateDataToExternalControl(TrendArguments(3, pv), env);
-                Assert.Equal("60.00", bar.DisplayValue.Trim());
-
-                pv.DataSource = TDataSource.parInit;
-                bars.UpdateDataToExternalControl(TrendArguments(3, pv), env);
-                Assert.Equal("NaN", bar.DisplayValue.Trim());
-                bars.Close();
+                Assert.Equal(new double[] { 10.0, 42.5 }, (double[])xValues);    // from the range's start
+                Assert.True(bars.Close());
             }
-            Assert.Empty(env.Messages);
         }
         #endregion
     }

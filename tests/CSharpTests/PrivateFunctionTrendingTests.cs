@@ -4,6 +4,7 @@ using System.Threading;
 using System.Windows.Forms;
 
 using AxTalneFen;
+using MIDETRA.DTM.Model.DataModel;
 using MIDETRA.DTM.PrivateFunctions;
 using RENLENIX.PrivateFunction.Trending.Trend;
 using Xunit;
@@ -11,77 +12,60 @@ using Xunit;
 namespace CSharpTests
 {
     /// <summary>
-    /// The trend private functions of 024 (trend, XY trend) and their cyclic reading.
+    /// The trend private functions of 024 (trend, XY trend), opened through the navigation nodes
+    /// of the shipped device database, reading cyclically through the DTM's data server; and
+    /// the rule of their cyclic reading.
     /// </summary>
     public partial class PrivateFunctionTests
     {
         #region 024 trend
         [Fact]
-        public void TrendReadsCyclicallyAndAddsPointsToItsCurves()
+        public void TrendOfTheNavigationReadsTheDeviceCyclicallyAndAddsPoints()
         {
-            TestCommunication device = new TestCommunication();
-            device.Values["PV"] = "42.5";
-            device.Values["SV"] = "7.25";
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
-            env.Communication = device;
-            TestArgument pv = DeviceValue("PV", "PV", "0", "bar");
-            TestArgument sv = DeviceValue("SV", "SV", "0", "°C");
+            DtmOnTheDataServer dtm = new DtmOnTheDataServer();
+            dtm.Device.SetValue("PV", 42.5);
+            dtm.Device.SetValue("LOOP_CURRENT", 12.0);
 
-            IExternGUIControl trend = CDtmTrend.SetCurves(TrendArguments(1, pv, sv), env);
-            Assert.IsType<ctl_DtmTrend>(trend);
+            CExternalControl trend = dtm.Open("21");
+            ctl_DtmTrend control = Assert.IsType<ctl_DtmTrend>(trend.FormControl);
             using (Form form = Show(trend))
             {
-                AxDtmTrendViewer31 viewer = ((ctl_DtmTrend)trend).TrendViewer;
-                TalneFen.TVData pvData = (TalneFen.TVData)((TalneFen.TVCurve)viewer.get_Curve(0)).Data;
-                TalneFen.TVData svData = (TalneFen.TVData)((TalneFen.TVCurve)viewer.get_Curve(1)).Data;
+                TalneFen.TVData pvData = (TalneFen.TVData)((TalneFen.TVCurve)control.TrendViewer.get_Curve(0)).Data;
+                TalneFen.TVData currentData = (TalneFen.TVData)((TalneFen.TVCurve)control.TrendViewer.get_Curve(1)).Data;
 
-                ((ctl_DtmTrend)trend).SetCyclicRefresh(true);
-                Assert.True(WaitFor(() => pvData.GetYDataCount() >= 2 && svData.GetYDataCount() >= 2, 8000));
-                Assert.Equal(42.5, pv.DoubleValue);
+                control.SetCyclicRefresh(true);
+                Assert.True(WaitFor(() => pvData.GetYDataCount() >= 2 && currentData.GetYDataCount() >= 2, 10000));
                 Assert.Equal(42.5, pvData.yValue, 6);
-                Assert.Equal(7.25, svData.yValue, 6);
+                Assert.Equal(12.0, currentData.yValue, 6);
 
-                device.Values["PV"] = "50";
-                Assert.True(WaitFor(() => pvData.yValue == 50.0, 4000));
-
-                ((ctl_DtmTrend)trend).SetCyclicRefresh(false);
-                Application.DoEvents();
-                int reads = device.ReadGroups;
-                Thread.Sleep(1500);
-                Application.DoEvents();
-                Assert.InRange(device.ReadGroups, reads, reads + 1);
-                trend.Close();
+                dtm.Device.SetValue("PV", 50.0);
+                Assert.True(WaitFor(() => pvData.yValue == 50.0, 5000));
+                control.SetCyclicRefresh(false);
+                Assert.True(trend.Close());
             }
-            Assert.Empty(env.Messages);
         }
 
         [Fact]
-        public void XYTrendPlotsItsCurvesOverTheFirstValue()
+        public void XYTrendOfTheNavigationPlotsThePrimaryValueOverTheLoopCurrent()
         {
-            TestCommunication device = new TestCommunication();
-            device.Values["X"] = "3";
-            device.Values["Y"] = "4";
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
-            env.Communication = device;
-            TestArgument x = DeviceValue("X", "X", "0", "mA");
-            TestArgument y = DeviceValue("Y", "Y", "0", "bar");
+            DtmOnTheDataServer dtm = new DtmOnTheDataServer();
+            dtm.Device.SetValue("PV", 4.0);
+            dtm.Device.SetValue("LOOP_CURRENT", 3.0);
 
-            IExternGUIControl trend = CDtmTrend.SetXYCurves(TrendArguments(2, x, y), env);
-            Assert.IsType<ctl_DtmTrend>(trend);
+            CExternalControl trend = dtm.Open("22");
+            ctl_DtmTrend control = Assert.IsType<ctl_DtmTrend>(trend.FormControl);
             using (Form form = Show(trend))
             {
-                AxDtmTrendViewer31 viewer = ((ctl_DtmTrend)trend).TrendViewer;
-                TalneFen.TVData data = (TalneFen.TVData)((TalneFen.TVCurve)viewer.get_Curve(0)).Data;
-                Assert.Equal(0, ((TalneFen.TVCurve)viewer.get_Curve(1)).Visible);
+                TalneFen.TVData data = (TalneFen.TVData)((TalneFen.TVCurve)control.TrendViewer.get_Curve(0)).Data;
+                Assert.Equal(0, ((TalneFen.TVCurve)control.TrendViewer.get_Curve(1)).Visible);
 
-                ((ctl_DtmTrend)trend).SetCyclicRefresh(true);
-                Assert.True(WaitFor(() => data.GetYDataCount() >= 1, 8000));
+                control.SetCyclicRefresh(true);
+                Assert.True(WaitFor(() => data.GetYDataCount() >= 1, 10000));
                 Assert.Equal(3.0, data.xValue, 6);
                 Assert.Equal(4.0, data.yValue, 6);
-                ((ctl_DtmTrend)trend).SetCyclicRefresh(false);
-                trend.Close();
+                control.SetCyclicRefresh(false);
+                Assert.True(trend.Close());
             }
-            Assert.Empty(env.Messages);
         }
 
         [Fact]

@@ -171,6 +171,8 @@ Public Class BusinessTests
         Device.SetValue("MANUFACTURER_ID", 38)
         Device.SetValue("DEVICE_ID", &H123456)
         Device.SetValue("PV", 42.25)
+        ' A busy device gets the commands again (DEVICE_BUSY_RETRIES of the database's _SDC_HART).
+        Device.BusyAnswers = 2
         Dim Dtm As CTestDeviceDtm = ReadProcessGroup(Device)
         Assert.Equal(42.25F, CSng(Dtm.GetInstanceParameter("PV").Value))
         Assert.Equal("12", CStr(Dtm.GetInstanceParameter("PV_UNIT").Value))

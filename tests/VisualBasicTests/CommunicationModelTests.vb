@@ -197,14 +197,14 @@ Public Class CommunicationModelTests
 
         Dim aModelBase As CZenvitecModelBase = CreateModelBase("1.0", 1033)
         Assert.True(aModelBase.Open())
-        ' The five directories of the device and the generated main directory.
+        ' The five directories of the device, the six of the calibration methods and the generated main directory.
         Dim aGroups As LANTAVIA.Libraries.ProcessModel.CProcessGroupTable = aModelBase.GetGroupTable()
         Assert.True(aGroups.Open())
-        Assert.Equal(6, aGroups.GroupCount)
-        ' The HART universal parameters of the device block.
+        Assert.Equal(18, aGroups.GroupCount)
+        ' The HART universal parameters of the device block and the five of the calibration commands.
         Dim aBlock As CProcessBlockDesc = aModelBase.CreateBlockDesc()
         Assert.True(aBlock.Open("_PARAMETER"))
-        Assert.Equal(16, aBlock.TagCount)
+        Assert.Equal(22, aBlock.TagCount)
         Assert.Equal("RW", aBlock.GetTagDesc("PV_URV").TagModeStr)
     End Sub
 

@@ -4,6 +4,7 @@ Imports Jigfdt.Fdt100
 Imports MIDETRA.DTM.DeviceDTM.Business
 Imports MIDETRA.DTM.DeviceDTM.Presentation
 Imports MIDETRA.DTM.FDT.Runtime
+Imports MIDETRA.DTM.GUI.Controls.ToolBar
 Imports MIDETRA.DTM.GUI.Interface
 Imports MIDETRA.DTM.GUI.Interface.Remoting
 Imports Xunit
@@ -36,12 +37,13 @@ Public Class GuiTests
         Public Opened As Boolean
 
         ''' <summary>Configures the DTM as the frame does and opens the control of the function.</summary>
-        Public Sub New(ByVal anFunctionId As Integer)
+        Public Sub New(ByVal anFunctionId As Integer, Optional ByVal aDevice As HartChannel.CHartDevice = Nothing)
             Dim FdtDtm As IDtm = Dtm
             Assert.True(FdtDtm.Environment("DTM_1", New CTestContainer))
             Assert.True(FdtDtm.Config(USER))
             Assert.True(FdtDtm.SetLanguage(ENGLISH))
             Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
+            If aDevice IsNot Nothing Then Assert.True(FdtDtm.SetCommunication(New HartChannel.CHartChannel(aDevice)))
             Window.Width = 1000 : Window.Height = 700
             Control.Dock = DockStyle.Fill
             Window.Controls.Add(Control)
@@ -77,7 +79,12 @@ Public Class GuiTests
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            If Opened Then Control.PrepareToRelease()
+            ' a test that failed with changes left is not held by the question to apply them
+            If Opened Then
+                Using Box As New CMessageBoxAnswer(DialogResult.No)
+                    Control.PrepareToRelease()
+                End Using
+            End If
             Window.Close()
             Window.Dispose()
         End Sub
@@ -158,7 +165,7 @@ Public Class GuiTests
             For Each Node As TreeNode In Tree.Nodes(0).Nodes
                 Groups.Add(Node.Text)
             Next
-            Assert.Equal(New String() {"Identification", "Process value", "Range and output", "Diagnosis"}, Groups.ToArray())
+            Assert.Equal(New String() {"Identification", "Process value", "Range and output", "Diagnosis", "Device image", "Introduction", "About", "Calibration"}, Groups.ToArray())
         End Using
     End Sub
 
@@ -213,13 +220,18 @@ Public Class GuiTests
 
     <Fact>
     Public Sub ClosingWithUnsavedChangesAsksToApplyThem()
-        Using Gui As New COpenGui(ONLINE_PARAMETER)
+        ' Online, the GUI reads the device as it opens.
+        Using Gui As New COpenGui(ONLINE_PARAMETER, New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml")))
             Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
             Dim Damping As IGUIParameter = Gui.DataServer.Mirror.GetParameter("DAMPING")
             EditCell(Grid, Grid.Rows.Count - 1, "5")
             ' The GUI takes up the edit in its node states as the DTM has it update.
             Gui.Dtm.DtmEvent(CRTDtmInterface.RTDtmEventType.GuiUpdateAll)
-            Application.DoEvents()
+            Dim Until As Date = Date.Now.AddSeconds(1)
+            While Date.Now < Until
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
 
             Using Box As New CMessageBoxAnswer(DialogResult.Cancel)
                 Assert.False(Gui.Control.PrepareToRelease())
@@ -245,7 +257,8 @@ Public Class GuiTests
             Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
             Assert.True(CType(Gui.Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(Device)))
             Application.DoEvents()
-            Assert.Equal(Gui.Text("GuiSbCnsDisconnectedTxt"), Connection.Text)
+            ' Not connected yet, but with a channel: the GUI shows that a communication is set.
+            Assert.Equal(Gui.Text("GuiSbCnsCommunicationSetTxt"), Connection.Text)
 
             Assert.True(Gui.DataServer.Communicator.OpenConnection())
             Dim Until As Date = Date.Now.AddSeconds(10)
@@ -254,6 +267,61 @@ Public Class GuiTests
                 Threading.Thread.Sleep(10)
             End While
             Assert.Equal(Gui.Text("GuiSbCnsValidConnectedTxt"), Connection.Text)
+        End Using
+    End Sub
+
+    ''' <summary>The HART device behind the frame's channel, connected, with the range of the group "Range and output".</summary>
+    Private Shared Sub ConnectDevice(ByVal aGui As COpenGui)
+        Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+        Device.SetValue("PV_URV", 250.0)
+        Assert.True(CType(aGui.Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(Device)))
+        Assert.True(aGui.DataServer.Communicator.OpenConnection())
+        Dim Connection As StatusBarPanel = aGui.Find(Of StatusBar)().Panels(0)
+        WaitFor(Function() Connection.Text = aGui.Text("GuiSbCnsValidConnectedTxt"))
+    End Sub
+
+    ''' <summary>
+    ''' Picks an entry of a tool bar button's drop-down menu as the user does: the button's
+    ''' drop-down arrow (its handler: Mono cannot open the menu), then the entry's click. True
+    ''' when the entry is enabled and its request was sent (the button stays pushed until done).
+    ''' </summary>
+    Private Shared Function PickToolBarEntry(ByVal aGui As COpenGui, ByVal aButton As ToolBarButtons, ByVal anEntry As Integer) As Boolean
+        Dim Bar As CToolBar = aGui.Find(Of CToolBar)()
+        Dim Button As CToolBarButton = Bar.Buttons.Item(aButton.ToString())
+        If Not Button.Enabled OrElse Not Button.DropDownMenu.MenuItems(anEntry).Enabled Then Return False
+        Dim DropDown As Reflection.MethodInfo = GetType(CToolBar).GetMethod("ToolBar1_ButtonDropDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        DropDown.Invoke(Bar, New Object() {Button.SystemToolBarButton.Parent, New ToolBarButtonClickEventArgs(Button.SystemToolBarButton)})
+        Button.DropDownMenu.MenuItems(anEntry).PerformClick()
+        Return Button.Pushed
+    End Function
+
+    ''' <summary>Lets the GUI work until the condition holds (10 s at most).</summary>
+    Private Shared Sub WaitFor(ByVal aCondition As Func(Of Boolean))
+        Dim Until As Date = Date.Now.AddSeconds(10)
+        While Not aCondition() AndAlso Date.Now < Until
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+    End Sub
+
+    <Fact>
+    Public Sub ToolBarReadsTheSelectedGroupFromTheDevice()
+        ' The data server does not tell the GUI yet that the read ended (DoneReadNodeParameter):
+        ' the read button stays pushed, and closing asks whether to cancel the communication.
+        Using Box As New CMessageBoxAnswer(DialogResult.OK)
+            Using Gui As New COpenGui(ONLINE_PARAMETER)
+                ConnectDevice(Gui)
+                RangeAndOutputGrid(Gui)
+                Dim Upper As IGUIParameter = Gui.DataServer.Mirror.GetParameter("PV_URV")
+                Assert.Equal("100.000", Upper.Value)
+
+                ' The entry's text comes from the application's dictionary (DTMCommon_eng).
+                Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
+                Assert.Equal("Read parameters of this group", Read.DropDownMenu.MenuItems(1).Text)
+                Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
+                WaitFor(Function() Upper.Value = "250.000")
+                Assert.Equal("250.000", Upper.Value)
+            End Using
         End Using
     End Sub
 

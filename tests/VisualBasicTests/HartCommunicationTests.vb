@@ -202,6 +202,27 @@ Public Class HartCommunicationTests
     End Sub
 
     <Fact>
+    Public Sub BusyDeviceGetsTheCommandAgainUpToTheRetryCount()
+        Dim Device As CHartDevice = NewDevice()
+        Dim Setup As New CSetup(Device)
+        Dim Process As CCommand = Setup.CommandFor("PV", CCommand.eType.ctRead)
+        ' Two busy answers and two retries (the command list gives them from the device
+        ' database's _SDC_ table): the third sending is answered.
+        Device.BusyAnswers = 2
+        Dim Command As CDtmCommand = Setup.Factory.CreateCommandObject(Process, False, Setup.Context, Nothing)
+        Command.BusyRetryCount = 2
+        Command.BusyRetryDelay = 10
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute(Command))
+        Assert.False(Process.ResponseCode.IsFailed)
+        Assert.Equal(42.25F, CSng(ValueOf(Process, "PV")))
+        ' One busy answer more than retries: the busy answer is the command's response.
+        Device.BusyAnswers = 3
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute(Command))
+        Assert.Equal(CByte(CHartDevice.RC_BUSY), Process.Status.ResponseCodes(0))
+        Assert.Equal(0, Device.BusyAnswers)
+    End Sub
+
+    <Fact>
     Public Sub DeviceStatusComesWithTheDevicesAnswer()
         Dim Device As CHartDevice = NewDevice()
         Device.DeviceStatus = &H80   ' field device malfunction
@@ -268,9 +289,31 @@ Public Class HartCommunicationTests
     ''' <summary>A device DTM (002) configured by the frame and talking to the device through its HART channel.</summary>
     Private Class COnlineDtm
         Inherits CDeviceDtm
-        Public Sub New()
-            MyBase.New(New CDtmContext(), DtmRoot())
+        Public ReadOnly Context As CDtmContext
+        Public Sub New(aContext As CDtmContext, aRoot As String)
+            MyBase.New(aContext, aRoot)
+            Context = aContext
         End Sub
+    End Class
+
+    ''' <summary>The frame's container, keeping the answers to the single data requests by invoke id.</summary>
+    Private Class CSingleDataContainer
+        Inherits CTestContainer
+        Implements Jigfdt.Fdt100.IFdtContainer
+        Private ReadOnly m_Responses As New System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
+        Private Sub OnResponse(invokeId As String, response As String) Implements Jigfdt.Fdt100.IFdtContainer.OnItemListResponse, Jigfdt.Fdt100.IFdtContainer.OnReadResponse, Jigfdt.Fdt100.IFdtContainer.OnWriteResponse
+            m_Responses(invokeId) = response
+        End Sub
+        ''' <summary>The answer to the request, waited for.</summary>
+        Public Function Response(aInvokeId As String) As XmlDocument
+            Dim Until As Date = Date.Now.AddSeconds(20)
+            While Not m_Responses.ContainsKey(aInvokeId) AndAlso Date.Now < Until
+                Thread.Sleep(10)
+            End While
+            Dim Doc As New XmlDocument
+            Doc.LoadXml(m_Responses(aInvokeId))
+            Return Doc
+        End Function
     End Class
 
     ''' <summary>The generic HART device type the DTM publishes (DTMInformation).</summary>
@@ -281,10 +324,10 @@ Public Class HartCommunicationTests
         "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
         "</fdt:DtmDeviceType></FDT>"
 
-    Private Shared Function OnlineDtm(aDevice As CHartDevice) As CDeviceDtm
-        Dim Dtm As New COnlineDtm
+    Private Shared Function OnlineDtm(aDevice As CHartDevice, Optional aContainer As CTestContainer = Nothing) As COnlineDtm
+        Dim Dtm As New COnlineDtm(New CDtmContext(), DtmRoot())
         Dim FdtDtm As Jigfdt.Fdt100.IDtm = Dtm
-        Dim Container As New CTestContainer
+        Dim Container As CTestContainer = If(aContainer, New CTestContainer)
         Container.Dtms("DTM_1") = Dtm
         Assert.True(FdtDtm.Environment("DTM_1", Container))
         Assert.True(FdtDtm.Config("<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"))
@@ -294,16 +337,56 @@ Public Class HartCommunicationTests
         Return Dtm
     End Function
 
+    ''' <summary>The value of a parameter of the DTM's own data (the instance).</summary>
+    Private Shared Function InstanceValue(aDtm As COnlineDtm, aName As String) As Object
+        Return aDtm.Context.DataModel.GetParameterList(New String() {aName}).First().Value
+    End Function
+
     <Fact>
     Public Sub OnlineCompareReadsTheDeviceAndAnswersWithAResult()
-        Dim Dtm As CDeviceDtm = OnlineDtm(NewDevice())
+        Dim Dtm As COnlineDtm = OnlineDtm(NewDevice())
         Dim Diagnosis As Jigfdt.Fdt100.IDtmOnlineDiagnosis = Dtm
         ' The call returns once the read has finished; an answered read gives a compare result,
-        ' no communication error.
+        ' no communication error. The device's values are read into a data set of their own:
+        ' they differ from the instance's (upper range value 250, the instance's default 100),
+        ' and the instance keeps its own.
         Dim Result As New XmlDocument
         Result.LoadXml(Diagnosis.OnlineCompare())
-        Assert.NotNull(Result.SelectSingleNode("/FDT/CompareResult/@statusFlag"))
+        Assert.Equal("notEqual", Result.SelectSingleNode("/FDT/CompareResult/@statusFlag").Value)
         Assert.Null(Result.SelectSingleNode("//*[local-name()='CommunicationError']"))
+        Assert.Equal(100.0, CDbl(InstanceValue(Dtm, "PV_URV")))
+    End Sub
+
+    <Fact>
+    Public Sub SingleItemsAreReadFromTheDeviceAndWrittenToIt()
+        Dim Device As CHartDevice = NewDevice()
+        Dim Container As New CSingleDataContainer
+        Dim Dtm As COnlineDtm = OnlineDtm(Device, Container)
+        Dim Access As Jigfdt.Fdt100.IDtmSingleDeviceDataAccess = Dtm
+        Const FDT_NS As String = "xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"""
+        Dim Ns As New XmlNamespaceManager(New NameTable)
+        Ns.AddNamespace("fdt", "x-schema:FDTDataTypesSchema.xml")
+
+        ' The item list names the items of the device's data set, with their labels.
+        Assert.True(Access.ItemListRequest("List"))
+        Dim Items As XmlDocument = Container.Response("List")
+        Dim TagId As String = Items.SelectSingleNode("//DtmItemInfo[@fdt:name='TAG']/@fdt:id", Ns).Value
+        Dim UrvId As String = Items.SelectSingleNode("//DtmItemInfo[@fdt:name='PV_URV']/@fdt:id", Ns).Value
+        Assert.Equal("Upper range value", Items.SelectSingleNode("//DtmItemInfo[@fdt:name='PV_URV']/@label", Ns).Value)
+
+        Assert.True(Access.ReadRequest("Read", "<FDT " & FDT_NS & "><DtmItemSelectionList><DtmItemSelection fdt:id=""" & TagId & """/><DtmItemSelection fdt:id=""" & UrvId & """/></DtmItemSelectionList></FDT>"))
+        Dim Read As XmlDocument = Container.Response("Read")
+        Assert.Equal("PT-101", Read.SelectSingleNode("//DtmItem[@fdt:id='" & TagId & "']/fdt:Variant/fdt:StringData/@string", Ns).Value)
+        Assert.Equal("250", Read.SelectSingleNode("//DtmItem[@fdt:id='" & UrvId & "']/fdt:Variant/fdt:NumberData/@number", Ns).Value)
+
+        Assert.True(Access.WriteRequest("Write", "<FDT " & FDT_NS & "><DtmItemList>" &
+            "<DtmItem fdt:id=""" & TagId & """><fdt:Variant dataType=""ascii""><fdt:StringData string=""FT-7""/></fdt:Variant></DtmItem>" &
+            "<DtmItem fdt:id=""" & UrvId & """><fdt:Variant dataType=""float""><fdt:NumberData number=""300""/></fdt:Variant></DtmItem></DtmItemList></FDT>"))
+        Assert.Null(Container.Response("Write").SelectSingleNode("//ItemError"))
+        Assert.Equal("FT-7", CStr(Device.GetValue("TAG")))
+        Assert.Equal(300.0F, CSng(Device.GetValue("PV_URV")))
+        ' The device's data set is not the instance: the instance keeps its value.
+        Assert.Equal(100.0, CDbl(InstanceValue(Dtm, "PV_URV")))
     End Sub
 
 End Class

@@ -9,6 +9,7 @@ Namespace Remoting
     ''' </summary>
     <System.Runtime.InteropServices.ComVisible(False)> _
     Public Interface IDtmExternalControl
+        Inherits MIDETRA.DTM.GUI.Interface.Remoting.IGUIExternalControl
         ReadOnly Property FunctionDepend() As IFunctionDepend
     End Interface
 

@@ -1275,7 +1275,8 @@ Partial Public Class CToolBar
                     (aButton.Key = ToolBarButtons.WriteParameter.ToString()) Then
                     'The drop-down menus should be deleted in the pushed state.
                     If (sysToolBarButton.Pushed = True) Then
-                        sysToolBarButton.DropDownMenu = Nothing
+                        ' An empty menu: Mono's setter refuses Nothing.
+                        sysToolBarButton.DropDownMenu = New ContextMenu
                     Else
                         ' Releasing restores the CToolBarButton's own menu, which was never
                         ' discarded, so its items and handlers survive the pushed phase.

@@ -173,7 +173,7 @@ Namespace DataModel
         Private Sub ParseMainTables(ByVal aParser As CZenvitecDependParser)
             Dim aMainTable As New CZenvitecMainTable
             If Not aMainTable.Open(aParser.Database) Then Return
-            Dim aMainDepend As CZenvitecDependTable = aParser.ParseTable(aMainTable, CZenvitecTable.NAME, False)
+            Dim aMainDepend As CZenvitecDependTable = aParser.ParseTable(aMainTable, String.Empty, False)
             If aMainDepend Is Nothing Then Return
             m_MainDependTable = CMainDependTable.Create(aMainDepend, aMainTable)
             m_Dependences.AddDepend(CZenvitecTable.MAIN, m_MainDependTable)
@@ -181,7 +181,7 @@ Namespace DataModel
             If aMainTable.PrimProtocolRow = -1 Then Return
             Dim aSDCTable As New CZenvitecSDCTable
             If Not aSDCTable.Open(aParser.Database, m_MainDependTable.PrimProtocol) Then Return
-            Dim aSDCDepend As CZenvitecDependTable = aParser.ParseTable(aSDCTable, CZenvitecTable.NAME, False)
+            Dim aSDCDepend As CZenvitecDependTable = aParser.ParseTable(aSDCTable, String.Empty, False)
             If aSDCDepend Is Nothing Then Return
             m_SDCDependTable = CSDCDependTable.Create(aSDCDepend)
             m_Dependences.AddDepend(m_MainDependTable.PrimProtocol, m_SDCDependTable)

@@ -519,6 +519,8 @@ Namespace DataServer
     Friend Function SetLanguage(ByVal aModelBase As CModelBase) As Boolean
       Dim aLanguageTable As CLanguageTable = aModelBase.LanguageTable
       Dim aMirror As CMirror = CType(Mirror, CMirror)
+      ' the private functions of this server read the language from its environment
+      m_Environment.Language = aLanguageTable.LanguageId
 
       ' Without a mirror, the table is kept here. With a mirror, the mirror holds it and the local
       ' table is cleared so lookups go to the mirror.

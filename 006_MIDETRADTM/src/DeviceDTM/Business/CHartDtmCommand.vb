@@ -86,9 +86,10 @@ Public Class CHartDtmCommand
 
     ''' <summary>
     ''' True when the device answered this command, whatever its command response: that one
-    ''' reaches the caller through the command's status. The response data are read only when the
-    ''' command response is not a failure (a warning still carries them); missing bytes of an
-    ''' optional block mark the parameters as not sent.
+    ''' reaches the caller through the command's status (a busy answer to be sent again gives False
+    ''' with cecBusy). The response data are read only when the command response is not a failure
+    ''' (a warning still carries them); missing bytes of an optional block mark the parameters as
+    ''' not sent.
     ''' </summary>
     Public Overrides Function EvaluateTransactionResponse(ByVal aRTContext As CRTContext, ByVal aResponseObj As CRTCommPacket, ByVal aDownload As Boolean) As Boolean
         Dim Packet As CCommHartPacket = TryCast(aResponseObj, CCommHartPacket)
@@ -110,6 +111,8 @@ Public Class CHartDtmCommand
         ' The database's class of the command response decides; a command without response
         ' codes in the database takes only 0 as success.
         Dim Code As CResponseCode = Command.ResponseCode
+        ' A busy device (the database's DEVICE_BUSY class) gets the command again.
+        If RetryWhenBusy(Code.Class = CProcessTagErrorCode.eClass.DeviceBusy) Then Return False
         If Code Is CResponseCode.Empty Then
             If Packet.CommandResponse <> 0 Then Return True
         ElseIf Code.IsFailed Then

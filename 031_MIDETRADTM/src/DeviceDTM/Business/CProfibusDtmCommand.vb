@@ -96,8 +96,8 @@ Public Class CProfibusDtmCommand
 
     ''' <summary>
     ''' True when the device answered this command's slot and index, whatever its DPV1 error code:
-    ''' that one reaches the caller through the command's status. Response data are read only
-    ''' without an error code.
+    ''' that one reaches the caller through the command's status (a busy answer to be sent again
+    ''' gives False with cecBusy). Response data are read only without an error code.
     ''' </summary>
     Public Overrides Function EvaluateTransactionResponse(ByVal aRTContext As CRTContext, ByVal aResponseObj As CRTCommPacket, ByVal aDownload As Boolean) As Boolean
         Dim Packet As CCommDpv1Packet = TryCast(aResponseObj, CCommDpv1Packet)
@@ -116,6 +116,8 @@ Public Class CProfibusDtmCommand
             Next
         End If
         Command.Status = New CProfibusCmdStatus(If(Packet.ErrorCodes, New Byte() {0, 0, 0}), Data.Length > 0)
+        ' A busy device (the database's DEVICE_BUSY class) gets the command again.
+        If RetryWhenBusy(Command.ResponseCode.Class = CProcessTagErrorCode.eClass.DeviceBusy) Then Return False
         If bError Then Return True
 
         Dim bWrite As Boolean = IsWrite(aDownload)

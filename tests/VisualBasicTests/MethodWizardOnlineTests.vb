@@ -1,0 +1,152 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Windows.Forms
+Imports HartChannel
+Imports MIDETRA.DTM.DeviceDTM.Business
+Imports MIDETRA.DTM.DeviceDTM.Presentation
+Imports MIDETRA.DTM.GUI.Interface
+Imports MIDETRA.DTM.GUI.Interface.Remoting
+Imports Xunit
+
+''' <summary>
+''' The method wizard screens (020) as the DTM joins them through the shipped device database
+''' (016 XMLData: _DIRECTORY View cells naming _FUNCTION rows with their arguments), run online
+''' against the HART device stand-in.
+''' </summary>
+Public Class MethodWizardOnlineTests
+
+    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
+
+    Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
+        "<fdt:DtmDeviceType subDeviceType="""" classificationId=""generic"">" &
+        "<fdt:VersionInformation name=""Generic HART Device"" vendor=""RENLENIX"" version=""1.0""/>" &
+        "<fdt:BusCategories><fdt:BusCategory busCategory=""" & HART & """ busCategoryName=""HART"">" &
+        "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
+        "</fdt:DtmDeviceType></FDT>"
+
+    ''' <summary>The DTM's folder (016), which holds the shipped XMLData.</summary>
+    Private Shared Function DtmRoot() As String
+        Dim Dir As DirectoryInfo = New FileInfo(GetType(MethodWizardOnlineTests).Assembly.Location).Directory
+        While Dir IsNot Nothing
+            Dim Candidate As String = Path.Combine(Dir.FullName, "016_PrinovelGenericHART")
+            If Directory.Exists(Path.Combine(Candidate, "XMLData")) Then Return Candidate
+            Dir = Dir.Parent
+        End While
+        Throw New DirectoryNotFoundException("016_PrinovelGenericHART")
+    End Function
+
+    Private Class COnlineDtm
+        Inherits CDeviceDtm
+        Public Sub New()
+            MyBase.New(New CDtmContext(), DtmRoot())
+        End Sub
+    End Class
+
+    ''' <summary>A DTM configured by the frame, talking to aDevice through its HART channel.</summary>
+    Private Class COnline
+        Implements IDisposable
+        Public ReadOnly Device As CHartDevice
+        Public ReadOnly Dtm As New COnlineDtm
+        Public ReadOnly DataServer As IGUIDataServer
+        Public ReadOnly Window As New Form
+
+        Public Sub New()
+            Device = New CHartDevice(Path.Combine(DtmRoot(), "XMLData", "DTMCommands.xml"))
+            Device.SetValue("MANUFACTURER_ID", 38)
+            Device.SetValue("DEVICE_TYPE", 7)
+            Device.SetValue("DEVICE_ID", &H123456)
+            Device.SetValue("TAG", "PT-101")
+            Device.SetValue("PV", 42.25)
+            Device.SetValue("PV_UNIT", 12)
+            Dim FdtDtm As Jigfdt.Fdt100.IDtm = Dtm
+            Dim Container As New CTestContainer
+            Container.Dtms("DTM_1") = Dtm
+            Assert.True(FdtDtm.Environment("DTM_1", Container))
+            Assert.True(FdtDtm.Config("<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"))
+            Assert.True(FdtDtm.SetLanguage(1033))
+            Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
+            Assert.True(FdtDtm.SetCommunication(New CHartChannel(Device)))
+            Dim Root As MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot = CType(CType(Dtm, MIDETRA.DTM.FDT.Runtime.IRTRemotingProvider).GetRemotingRoot(), MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot)
+            ' The frame opens the DTM's loop test function (DTMFunctions 7, a calibration: online).
+            Dim Call_ As New MIDETRA.DTM.FDT.Runtime.CRTFunctionCall
+            Call_.FunctionId = 7
+            Call_.OperationPhase = MIDETRA.DTM.FDT.Runtime.CRTOperationPhase.RTDtmOperationPhase.dopEngineering
+            DataServer = CType(Root.OriginalDataServer, IGUIDataServer).StartSubServer(Call_.CreateXML(Dtm.RTContext))
+            Window.Width = 800 : Window.Height = 600
+            Window.Show()
+        End Sub
+
+        ''' <summary>The navigation node whose directory is the given dictionary text.</summary>
+        Public Function Node(ByVal astrText As String) As IGUINavigationNode
+            Return Find(DataServer.Mirror.GetRootGroupOfFunction(Nothing), astrText)
+        End Function
+
+        Private Shared Function Find(ByVal aNode As IGUINavigationNode, ByVal astrText As String) As IGUINavigationNode
+            If aNode.Text = astrText Then Return aNode
+            For i As Integer = 0 To aNode.ChildNodeCount - 1
+                Dim Found As IGUINavigationNode = Find(aNode.ChildNode(i), astrText)
+                If Found IsNot Nothing Then Return Found
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>The control of the node's view cell as the GUI builds it, shown in the window.</summary>
+        Public Function Show(ByVal aNode As IGUINavigationNode, ByVal astrView As String) As Control
+            Assert.True(aNode.IsControl(astrView))
+            Dim Data As IGUIDataControl = CDtmExternalControl.CreateFromInterface(aNode.GetExternalControl(astrView), "{GUI-1}")
+            Assert.NotNull(Data)
+            Window.Controls.Add(Data.FormControl)
+            ' The application area gives the control the GUI's language once it holds it.
+            Data.SetLanguage("eng")
+            Application.DoEvents()
+            Return Data.FormControl
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Window.Close()
+            Window.Dispose()
+        End Sub
+    End Class
+
+    Private Shared Function WaitFor(ByVal aCondition As Func(Of Boolean), ByVal anMilliseconds As Integer) As Boolean
+        Dim Until As Date = Date.Now.AddMilliseconds(anMilliseconds)
+        While Not aCondition() AndAlso Date.Now < Until
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return aCondition()
+    End Function
+
+    Private Shared Function FindControl(Of T As Control)(ByVal aControl As Control, ByVal astrName As String) As T
+        If TypeOf aControl Is T AndAlso aControl.Name = astrName Then Return CType(aControl, T)
+        For Each Child As Control In aControl.Controls
+            Dim Found As T = FindControl(Of T)(Child, astrName)
+            If Found IsNot Nothing Then Return Found
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Sub Click(ByVal aControl As Control, ByVal astrButton As String)
+        Dim Button As Button = FindControl(Of Button)(aControl, astrButton)
+        Assert.True(Button.Visible, astrButton & " is not offered")
+        Button.PerformClick()
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub SendCommandsShowsTheDevicesResponses()
+        Using Online As New COnline
+            Online.Device.SetValue("Cmd048_AdditionalDeviceStatus", New Byte() {1, 2, 3, 4, 5, &HA6})
+            Online.Device.SetValue("DESCRIPTOR", "INLET PRESSURE")
+            Dim Screen As Control = Online.Show(Online.Node("Send commands"), "View")
+            Dim Responses As ListView = FindControl(Of ListView)(Screen, "lvCommands")
+            Assert.Equal(New String() {"Cmd048_AdditionalDeviceStatus", "PV", "DESCRIPTOR"}, Responses.Items.Cast(Of ListViewItem).Select(Function(r) r.Text).ToArray())
+            Click(Screen, "cmdSend")
+            Assert.True(WaitFor(Function() Responses.Items.Cast(Of ListViewItem).All(Function(r) r.SubItems(2).Text <> String.Empty), 20000))
+            ' Commands 48, 1 and 13 answered: each value with the device's response code.
+            Assert.Equal(New String() {"0102030405A6", "42.25", "INLET PRESSURE"}, Responses.Items.Cast(Of ListViewItem).Select(Function(r) r.SubItems(1).Text).ToArray())
+            Assert.All(Responses.Items.Cast(Of ListViewItem), Sub(r) Assert.StartsWith("0 ", r.SubItems(2).Text))
+        End Using
+    End Sub
+
+End Class
