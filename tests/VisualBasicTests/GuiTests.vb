@@ -315,7 +315,7 @@ Public Class GuiTests
                 Dim Upper As IGUIParameter = Gui.DataServer.Mirror.GetParameter("PV_URV")
                 Assert.Equal("100.000", Upper.Value)
 
-                ' The entry's text comes from the application's dictionary (DTMCommon_eng).
+                ' The entry's text comes from the device's dictionary (DTMDataModel_eng).
                 Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
                 Assert.Equal("Read parameters of this group", Read.DropDownMenu.MenuItems(1).Text)
                 Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
