@@ -6,12 +6,12 @@ Option Explicit On
 ''' names the different callers write); [Enum].GetValues lists such a value once per name, while
 ''' the loops over the values here build one table entry or one panel state per value.
 ''' </summary>
-Friend Module CEnumValues
+Public Module CEnumValues
 
     ''' <summary>
     ''' The distinct values of aEnumType in ascending order, typed as that enum.
     ''' </summary>
-    Friend Function GetValues(ByVal aEnumType As Type) As Array
+    Public Function GetValues(ByVal aEnumType As Type) As Array
         Dim allValues As Array = [Enum].GetValues(aEnumType)
         Dim distinctValues As New System.Collections.ArrayList
         For Each value As Object In allValues
