@@ -193,6 +193,23 @@ Public Class CRTDtmInterface
         End Try
     End Sub
 
+    ''' <summary>
+    ''' One call of the frame: traced with its arguments and run with the call queue locked. An
+    ''' exception is reported and the call answers aFailed.
+    ''' </summary>
+    Private Function FdtCall(Of T)(ByVal aMethod As System.Reflection.MethodBase, ByVal aFailed As T, ByVal aCall As Func(Of T), ByVal ParamArray aArgs() As Object) As T
+        Dim Result As T = aFailed
+        EnterCall(aMethod, aArgs)
+        Try
+            Result = aCall()
+        Catch ex As Exception
+            Tracer.ReportException(ex)
+        Finally
+            LeaveCall(Result)
+        End Try
+        Return Result
+    End Function
+
 #End Region
 
 #Region "IDtm"
@@ -291,133 +308,43 @@ Public Class CRTDtmInterface
     End Sub
 
     Private Function Environment(ByVal systemTag As String, ByVal container As IFdtContainer) As Boolean Implements IDtm.Environment
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), systemTag)
-        Try
-            bRet = IDtm_Environment(systemTag, container)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_Environment(systemTag, container), systemTag)
     End Function
 
     Private Function Config(ByVal userInformation As String) As Boolean Implements IDtm.Config
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), userInformation)
-        Try
-            bRet = IDtm_Config(userInformation)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_Config(userInformation), userInformation)
     End Function
 
     Private Function InitNew(ByVal deviceType As String) As Boolean Implements IDtm.InitNew
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), deviceType)
-        Try
-            bRet = IDtm_InitNew(deviceType)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_InitNew(deviceType), deviceType)
     End Function
 
     Private Function SetLanguage(ByVal languageId As Integer) As Boolean Implements IDtm.SetLanguage
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), languageId)
-        Try
-            bRet = IDtm_SetLanguage(languageId)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_SetLanguage(languageId), languageId)
     End Function
 
     Private Function GetInformation(ByVal parameterPath As String) As String Implements IDtm.GetInformation
-        Dim sRet As String = String.Empty
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), parameterPath)
-        Try
-            sRet = IDtm_GetInformation(parameterPath)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(sRet)
-        End Try
-        Return sRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), String.Empty, Function() IDtm_GetInformation(parameterPath), parameterPath)
     End Function
 
     Private Function GetFunctions(ByVal operationState As String) As String Implements IDtm.GetFunctions
-        Dim sRet As String = String.Empty
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), operationState)
-        Try
-            sRet = IDtm_GetFunctions(operationState)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(sRet)
-        End Try
-        Return sRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), String.Empty, Function() IDtm_GetFunctions(operationState), operationState)
     End Function
 
     Private Function InvokeFunctionRequest(ByVal invokeId As String, ByVal functionCall As String) As Boolean Implements IDtm.InvokeFunctionRequest
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, functionCall)
-        Try
-            bRet = IDtm_InvokeFunctionRequest(invokeId, functionCall)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_InvokeFunctionRequest(invokeId, functionCall), invokeId, functionCall)
     End Function
 
     Private Function SetCommunication(ByVal communication As IFdtCommunication) As Boolean Implements IDtm.SetCommunication
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
-        Try
-            bRet = IDtm_SetCommunication(communication)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_SetCommunication(communication))
     End Function
 
     Private Function PrepareToReleaseCommunication() As Boolean Implements IDtm.PrepareToReleaseCommunication
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
-        Try
-            bRet = IDtm_PrepareToReleaseCommunication()
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_PrepareToReleaseCommunication())
     End Function
 
     Private Function ReleaseCommunication() As Boolean Implements IDtm.ReleaseCommunication
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
-        Try
-            bRet = IDtm_ReleaseCommunication()
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_ReleaseCommunication())
     End Function
 
     ''' <summary>
@@ -438,16 +365,7 @@ Public Class CRTDtmInterface
     End Function
 
     Private Function PrepareToDelete() As Boolean Implements IDtm.PrepareToDelete
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
-        Try
-            bRet = IDtm_PrepareToDelete()
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() IDtm_PrepareToDelete())
     End Function
 
 #End Region
@@ -568,42 +486,15 @@ Public Class CRTDtmInterface
 #Region "IDtmDiagnosis, IDtmOnlineDiagnosis"
 
     Private Function InitCompare(ByVal systemTag As String) As Boolean Implements IDtmDiagnosis.InitCompare
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), systemTag)
-        Try
-            bRet = m_Diagnosis.InitCompare(systemTag)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() m_Diagnosis.InitCompare(systemTag), systemTag)
     End Function
 
     Private Function Compare() As Boolean Implements IDtmDiagnosis.Compare
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
-        Try
-            bRet = m_Diagnosis.Compare()
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() m_Diagnosis.Compare())
     End Function
 
     Private Function ReleaseCompare() As Boolean Implements IDtmDiagnosis.ReleaseCompare
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
-        Try
-            bRet = m_Diagnosis.ReleaseCompare()
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() m_Diagnosis.ReleaseCompare())
     End Function
 
     Private Function OnlineCompare() As String Implements IDtmOnlineDiagnosis.OnlineCompare
@@ -639,94 +530,40 @@ Public Class CRTDtmInterface
 #Region "IDtmSingleDeviceDataAccess, IDtmSingleInstanceDataAccess"
 
     Private Function ItemListRequest(ByVal invokeId As String) As Boolean Implements IDtmSingleDeviceDataAccess.ItemListRequest
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId)
-        Try
-            m_SingleData.DeviceItemListRequest(invokeId)
-            Return True
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-            Return False
-        Finally
-            LeaveCall(Nothing)
-        End Try
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function()
+                                                                                     m_SingleData.DeviceItemListRequest(invokeId)
+                                                                                     Return True
+                                                                                 End Function, invokeId)
     End Function
 
     Private Function ReadRequest(ByVal invokeId As String, ByVal itemSelectionList As String) As Boolean Implements IDtmSingleDeviceDataAccess.ReadRequest
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, itemSelectionList)
-        Try
-            m_SingleData.DeviceReadRequest(invokeId, itemSelectionList)
-            Return True
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-            Return False
-        Finally
-            LeaveCall(Nothing)
-        End Try
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function()
+                                                                                     m_SingleData.DeviceReadRequest(invokeId, itemSelectionList)
+                                                                                     Return True
+                                                                                 End Function, invokeId, itemSelectionList)
     End Function
 
     Private Function WriteRequest(ByVal invokeId As String, ByVal itemList As String) As Boolean Implements IDtmSingleDeviceDataAccess.WriteRequest
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId, itemList)
-        Try
-            m_SingleData.DeviceWriteRequest(invokeId, itemList)
-            Return True
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-            Return False
-        Finally
-            LeaveCall(Nothing)
-        End Try
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function()
+                                                                                     m_SingleData.DeviceWriteRequest(invokeId, itemList)
+                                                                                     Return True
+                                                                                 End Function, invokeId, itemList)
     End Function
 
     Private Function CancelRequest(ByVal invokeId As String) As Boolean Implements IDtmSingleDeviceDataAccess.CancelRequest
-        Dim bRet As Boolean = False
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), invokeId)
-        Try
-            bRet = m_SingleData.DeviceCancelRequest(invokeId)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(bRet)
-        End Try
-        Return bRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function() m_SingleData.DeviceCancelRequest(invokeId), invokeId)
     End Function
 
     Private Function GetItemList() As String Implements IDtmSingleInstanceDataAccess.GetItemList
-        Dim sRet As String = String.Empty
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod())
-        Try
-            sRet = m_SingleData.CreateInstanceItemList()
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(sRet)
-        End Try
-        Return sRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), String.Empty, Function() m_SingleData.CreateInstanceItemList())
     End Function
 
     Private Function Read(ByVal itemSelectionList As String) As String Implements IDtmSingleInstanceDataAccess.Read
-        Dim sRet As String = String.Empty
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), itemSelectionList)
-        Try
-            sRet = m_SingleData.ReadInstanceData(itemSelectionList)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(sRet)
-        End Try
-        Return sRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), String.Empty, Function() m_SingleData.ReadInstanceData(itemSelectionList), itemSelectionList)
     End Function
 
     Private Function Write(ByVal itemList As String) As String Implements IDtmSingleInstanceDataAccess.Write
-        Dim sRet As String = String.Empty
-        EnterCall(System.Reflection.MethodBase.GetCurrentMethod(), itemList)
-        Try
-            sRet = m_SingleData.WriteInstanceData(itemList)
-        Catch ex As Exception
-            Tracer.ReportException(ex)
-        Finally
-            LeaveCall(sRet)
-        End Try
-        Return sRet
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), String.Empty, Function() m_SingleData.WriteInstanceData(itemList), itemList)
     End Function
 
 #End Region
