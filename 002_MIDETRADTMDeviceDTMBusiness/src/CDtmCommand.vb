@@ -1,3 +1,4 @@
+Imports LANTAVIA.Libraries.ProcessModel
 Imports MIDETRA.DTM.FDT.Runtime
 Imports MIDETRA.DTM.FDT.Runtime.Comm
 Imports MIDETRA.DTM.Model.CommunicationModel
@@ -92,6 +93,95 @@ Public MustInherit Class CDtmCommand
         m_CommError = CRTCommPacket.RTCommErrorCode.cecBusy
         Return True
     End Function
+
+#End Region
+
+#Region "Request and response data"
+
+    ''' <summary>True when the exchange writes: the transfer writes and the command can write.</summary>
+    Public Function IsWrite(ByVal aDownload As Boolean) As Boolean
+        Return aDownload AndAlso Command.IsTypeOf(CCommand.eType.ctWrite)
+    End Function
+
+    ''' <summary>
+    ''' The value sent for a request parameter: a constant's own value, for a parameter nobody
+    ''' asked to write the value the suspended commands read just before, else the parameter's.
+    ''' </summary>
+    Private Function GetRequestValue(ByVal aParameter As CCommandParameter) As Object
+        If aParameter.IsConstant Then Return aParameter.ConstantValue
+        If aParameter.NotRequested AndAlso SuspendedCommandList IsNot Nothing Then
+            For i As Integer = 0 To SuspendedCommandList.Count - 1
+                Dim Suspended As CCommand = SuspendedCommandList.Me(i)
+                Dim nIndex As Integer = Suspended.FindServerKey(aParameter.ServerKey)
+                If nIndex <> -1 AndAlso Not Suspended.GetValue(nIndex).IsEmpty Then
+                    Return Suspended.GetParameter(nIndex).DeviceValue
+                End If
+            Next
+        End If
+        Return aParameter.DeviceValue
+    End Function
+
+    ''' <summary>
+    ''' The request parameters' bytes, each value coded by aEncode; Nothing, with an internal
+    ''' communication error, when a value is missing or can't be coded.
+    ''' </summary>
+    Protected Function EncodeRequest(ByVal abWrite As Boolean, ByVal aEncode As Func(Of CCommandDataType, Object, Byte())) As Byte()
+        Dim Data As New List(Of Byte)
+        For i As Integer = 0 To Command.RequestCount(abWrite) - 1
+            Dim Parameter As CCommandParameter = Command.GetRequest(abWrite, i)
+            Dim Value As Object = GetRequestValue(Parameter)
+            If Value Is Nothing Then
+                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueEmpty
+                CommError = CRTCommPacket.RTCommErrorCode.cecInternal
+                Return Nothing
+            End If
+            Try
+                Data.AddRange(aEncode(Parameter.DataType, Value))
+                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
+            Catch ex As OverflowException
+                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueTooLarge
+                CommError = CRTCommPacket.RTCommErrorCode.cecInternal
+                Return Nothing
+            Catch ex As Exception
+                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueException
+                CommError = CRTCommPacket.RTCommErrorCode.cecInternal
+                Return Nothing
+            End Try
+        Next
+        Return Data.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Fills the response parameters from the answer's bytes, each value decoded by aDecode;
+    ''' missing bytes of an optional block mark the parameters as not sent.
+    ''' </summary>
+    Protected Sub DecodeResponse(ByVal abWrite As Boolean, ByVal aData() As Byte, ByVal aDecode As Func(Of CCommandDataType, Byte(), Integer, Object))
+        Dim nOffset As Integer = 0
+        For i As Integer = 0 To Command.ResponseCount(abWrite) - 1
+            Dim Parameter As CCommandParameter = Command.GetResponse(abWrite, i)
+            Dim nSize As Integer = Parameter.SizeOf
+            If nSize < 0 Then nSize = aData.Length - nOffset
+            If nOffset + nSize > aData.Length Then
+                ' A shorter answer that ends at a block boundary leaves out optional blocks.
+                If Command.IsValidSize(abWrite, nOffset) Then
+                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadNoOptionalValue
+                Else
+                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadStreamTooShort
+                End If
+            ElseIf Parameter.IsConstant Then
+                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
+            Else
+                Try
+                    ' A new value each time, so no value object the caller holds is changed.
+                    Parameter.Value = New CProcessValue(aDecode(Parameter.DataType, aData, nOffset), Parameter.DataType.MirrorType)
+                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
+                Catch ex As Exception
+                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadValueException
+                End Try
+            End If
+            nOffset += nSize
+        Next
+    End Sub
 
 #End Region
 

@@ -20,29 +20,6 @@ Public Class CHartDtmCommand
         MyBase.New(aCommand, abDownload, aRTContext, aSuspendedCommandList)
     End Sub
 
-    ''' <summary>The write orders apply when the transfer writes and the command can write.</summary>
-    Private Function IsWrite(ByVal aDownload As Boolean) As Boolean
-        Return aDownload AndAlso Command.IsTypeOf(CCommand.eType.ctWrite)
-    End Function
-
-    ''' <summary>
-    ''' The value sent for a request parameter: a constant's own value, for a parameter nobody
-    ''' asked to write the value the suspended commands read just before, else the parameter's.
-    ''' </summary>
-    Private Function GetRequestValue(ByVal aParameter As CCommandParameter) As Object
-        If aParameter.IsConstant Then Return aParameter.ConstantValue
-        If aParameter.NotRequested AndAlso SuspendedCommandList IsNot Nothing Then
-            For i As Integer = 0 To SuspendedCommandList.Count - 1
-                Dim Suspended As CCommand = SuspendedCommandList.Me(i)
-                Dim nIndex As Integer = Suspended.FindServerKey(aParameter.ServerKey)
-                If nIndex <> -1 AndAlso Not Suspended.GetValue(nIndex).IsEmpty Then
-                    Return Suspended.GetParameter(nIndex).DeviceValue
-                End If
-            Next
-        End If
-        Return aParameter.DeviceValue
-    End Function
-
     Public Overrides Function BuildTransactionRequest(ByVal aRTContext As CRTContext, ByVal aRequestObj As CRTCommPacket, ByVal aDownload As Boolean) As Boolean
         Dim Packet As CCommHartPacket = TryCast(aRequestObj, CCommHartPacket)
         Dim Address As CHartAddress = TryCast(Command.Address, CHartAddress)
@@ -50,35 +27,14 @@ Public Class CHartDtmCommand
             CommError = CRTCommPacket.RTCommErrorCode.cecInternal
             Return False
         End If
-        Dim bWrite As Boolean = IsWrite(aDownload)
-        Dim Data As New List(Of Byte)
-        For i As Integer = 0 To Command.RequestCount(bWrite) - 1
-            Dim Parameter As CCommandParameter = Command.GetRequest(bWrite, i)
-            Dim Value As Object = GetRequestValue(Parameter)
-            If Value Is Nothing Then
-                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueEmpty
-                CommError = CRTCommPacket.RTCommErrorCode.cecInternal
-                Return False
-            End If
-            Try
-                Data.AddRange(CHartValueCoder.Encode(Parameter.DataType, Value))
-                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
-            Catch ex As OverflowException
-                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueTooLarge
-                CommError = CRTCommPacket.RTCommErrorCode.cecInternal
-                Return False
-            Catch ex As Exception
-                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueException
-                CommError = CRTCommPacket.RTCommErrorCode.cecInternal
-                Return False
-            End Try
-        Next
+        Dim Data() As Byte = EncodeRequest(IsWrite(aDownload), AddressOf CHartValueCoder.Encode)
+        If Data Is Nothing Then Return False
         Packet.CommandNumber = Address.CommandNumber
         ' A command without request data sends no communication data element.
         Packet.CommData = Nothing
-        If Data.Count > 0 Then
+        If Data.Length > 0 Then
             Packet.CommData = New CRTByteStream()
-            Packet.CommData.Bytes = Data.ToArray()
+            Packet.CommData.Bytes = Data
         End If
         CommError = CRTCommPacket.RTCommErrorCode.cecNone
         Return True
@@ -119,32 +75,7 @@ Public Class CHartDtmCommand
             Return True
         End If
 
-        Dim bWrite As Boolean = IsWrite(aDownload)
-        Dim nOffset As Integer = 0
-        For i As Integer = 0 To Command.ResponseCount(bWrite) - 1
-            Dim Parameter As CCommandParameter = Command.GetResponse(bWrite, i)
-            Dim nSize As Integer = Parameter.SizeOf
-            If nSize < 0 Then nSize = Data.Length - nOffset
-            If nOffset + nSize > Data.Length Then
-                ' A shorter answer that ends at a block boundary leaves out optional blocks.
-                If Command.IsValidSize(bWrite, nOffset) Then
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadNoOptionalValue
-                Else
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadStreamTooShort
-                End If
-            ElseIf Parameter.IsConstant Then
-                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
-            Else
-                Try
-                    ' A new value each time, so no value object the caller holds is changed.
-                    Parameter.Value = New CProcessValue(CHartValueCoder.Decode(Parameter.DataType, Data, nOffset), Parameter.DataType.MirrorType)
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
-                Catch ex As Exception
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadValueException
-                End Try
-            End If
-            nOffset += nSize
-        Next
+        DecodeResponse(IsWrite(aDownload), Data, AddressOf CHartValueCoder.Decode)
         Return True
     End Function
 

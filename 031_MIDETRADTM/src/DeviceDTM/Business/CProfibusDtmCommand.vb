@@ -21,29 +21,6 @@ Public Class CProfibusDtmCommand
         MyBase.New(aCommand, abDownload, aRTContext, aSuspendedCommandList)
     End Sub
 
-    ''' <summary>True when the exchange writes: the transfer writes and the command can write.</summary>
-    Public Function IsWrite(ByVal aDownload As Boolean) As Boolean
-        Return aDownload AndAlso Command.IsTypeOf(CCommand.eType.ctWrite)
-    End Function
-
-    ''' <summary>
-    ''' The value sent for a request parameter: a constant's own value, for a parameter nobody
-    ''' asked to write the value the suspended commands read just before, else the parameter's.
-    ''' </summary>
-    Private Function GetRequestValue(ByVal aParameter As CCommandParameter) As Object
-        If aParameter.IsConstant Then Return aParameter.ConstantValue
-        If aParameter.NotRequested AndAlso SuspendedCommandList IsNot Nothing Then
-            For i As Integer = 0 To SuspendedCommandList.Count - 1
-                Dim Suspended As CCommand = SuspendedCommandList.Me(i)
-                Dim nIndex As Integer = Suspended.FindServerKey(aParameter.ServerKey)
-                If nIndex <> -1 AndAlso Not Suspended.GetValue(nIndex).IsEmpty Then
-                    Return Suspended.GetParameter(nIndex).DeviceValue
-                End If
-            Next
-        End If
-        Return aParameter.DeviceValue
-    End Function
-
     ''' <summary>
     ''' Fills the DPV1 request: API (the device's API key, else 0), slot and index of the command,
     ''' and for a write the request parameters' bytes.
@@ -63,32 +40,11 @@ Public Class CProfibusDtmCommand
         Packet.Slot = CByte(Address.Slot)
         Packet.Index = CByte(Address.AbsIndex)
         Packet.CommData = Nothing
-        Dim bWrite As Boolean = IsWrite(aDownload)
-        If bWrite Then
-            Dim Data As New List(Of Byte)
-            For i As Integer = 0 To Command.RequestCount(True) - 1
-                Dim Parameter As CCommandParameter = Command.GetRequest(True, i)
-                Dim Value As Object = GetRequestValue(Parameter)
-                If Value Is Nothing Then
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueEmpty
-                    CommError = CRTCommPacket.RTCommErrorCode.cecInternal
-                    Return False
-                End If
-                Try
-                    Data.AddRange(CProfibusValueCoder.Encode(Parameter.DataType, Value))
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
-                Catch ex As OverflowException
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueTooLarge
-                    CommError = CRTCommPacket.RTCommErrorCode.cecInternal
-                    Return False
-                Catch ex As Exception
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetWriteValueException
-                    CommError = CRTCommPacket.RTCommErrorCode.cecInternal
-                    Return False
-                End Try
-            Next
+        If IsWrite(aDownload) Then
+            Dim Data() As Byte = EncodeRequest(True, AddressOf CProfibusValueCoder.Encode)
+            If Data Is Nothing Then Return False
             Packet.CommData = New CRTByteStream()
-            Packet.CommData.Bytes = Data.ToArray()
+            Packet.CommData.Bytes = Data
         End If
         CommError = CRTCommPacket.RTCommErrorCode.cecNone
         Return True
@@ -120,30 +76,7 @@ Public Class CProfibusDtmCommand
         If RetryWhenBusy(Command.ResponseCode.Class = CProcessTagErrorCode.eClass.DeviceBusy) Then Return False
         If bError Then Return True
 
-        Dim bWrite As Boolean = IsWrite(aDownload)
-        Dim nOffset As Integer = 0
-        For i As Integer = 0 To Command.ResponseCount(bWrite) - 1
-            Dim Parameter As CCommandParameter = Command.GetResponse(bWrite, i)
-            Dim nSize As Integer = Parameter.SizeOf
-            If nSize < 0 Then nSize = Data.Length - nOffset
-            If nOffset + nSize > Data.Length Then
-                If Command.IsValidSize(bWrite, nOffset) Then
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadNoOptionalValue
-                Else
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadStreamTooShort
-                End If
-            ElseIf Parameter.IsConstant Then
-                Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
-            Else
-                Try
-                    Parameter.Value = New CProcessValue(CProfibusValueCoder.Decode(Parameter.DataType, Data, nOffset), Parameter.DataType.MirrorType)
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetNoError
-                Catch ex As Exception
-                    Parameter.ConversionError = CCommandParameter.ConvertErrorType.cetReadValueException
-                End Try
-            End If
-            nOffset += nSize
-        Next
+        DecodeResponse(IsWrite(aDownload), Data, AddressOf CProfibusValueCoder.Decode)
         Return True
     End Function
 
