@@ -650,6 +650,12 @@ Public Class CDtmServer
         bDatasetChanged = MyBase.ExecuteCompleted(aAsyncCommandList, aResult)
         ' The order's transaction ends with its command list: its client is told, the connection released.
         If CCommunicationProgress.TryCast(aOrder.Progress) IsNot Nothing Then IDeviceProvider_OnTransactionDone(CCommunicationProgress.TryCast(aOrder.Progress))
+        ' A group read or write that a GUI asked for under its own invoke id ends for that GUI.
+        If m_GuiObserver IsNot Nothing AndAlso Not aAsyncCommandList.IsComplete AndAlso aAsyncCommandList.Phase <> CCommunicationProgress.ePhase.cpValidate Then
+            For Each Gui As IGUIObserver In m_GuiObserver.RegisteredGuis
+                If Gui.InvokeId <> String.Empty AndAlso Gui.InvokeId = aAsyncCommandList.ClientInvokeId Then Gui.GUIEvent(If(aOrder.Write, IGUIObserver.GuiManEventType.DoneWriteNodeParameter, IGUIObserver.GuiManEventType.DoneReadNodeParameter), aAsyncCommandList.ClientInvokeId)
+            Next
+        End If
 
         ' Reports a change only when the base class committed one, the transfer ended eOK, and
         ' the order shows communication status 0.

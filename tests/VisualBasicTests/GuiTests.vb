@@ -271,14 +271,15 @@ Public Class GuiTests
     End Sub
 
     ''' <summary>The HART device behind the frame's channel, connected, with the range of the group "Range and output".</summary>
-    Private Shared Sub ConnectDevice(ByVal aGui As COpenGui)
+    Private Shared Function ConnectDevice(ByVal aGui As COpenGui) As HartChannel.CHartDevice
         Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
         Device.SetValue("PV_URV", 250.0)
         Assert.True(CType(aGui.Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(Device)))
         Assert.True(aGui.DataServer.Communicator.OpenConnection())
         Dim Connection As StatusBarPanel = aGui.Find(Of StatusBar)().Panels(0)
         WaitFor(Function() Connection.Text = aGui.Text("GuiSbCnsValidConnectedTxt"))
-    End Sub
+        Return Device
+    End Function
 
     ''' <summary>
     ''' Picks an entry of a tool bar button's drop-down menu as the user does: the button's
@@ -305,13 +306,11 @@ Public Class GuiTests
     End Sub
 
     <Fact>
-    Public Sub ToolBarReadsTheSelectedGroupFromTheDevice()
-        ' The data server does not tell the GUI yet that the read ended (DoneReadNodeParameter):
-        ' the read button stays pushed, and closing asks whether to cancel the communication.
+    Public Sub ToolBarReadsAndWritesTheSelectedGroup()
         Using Box As New CMessageBoxAnswer(DialogResult.OK)
             Using Gui As New COpenGui(ONLINE_PARAMETER)
-                ConnectDevice(Gui)
-                RangeAndOutputGrid(Gui)
+                Dim Device As HartChannel.CHartDevice = ConnectDevice(Gui)
+                Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
                 Dim Upper As IGUIParameter = Gui.DataServer.Mirror.GetParameter("PV_URV")
                 Assert.Equal("100.000", Upper.Value)
 
@@ -321,6 +320,13 @@ Public Class GuiTests
                 Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
                 WaitFor(Function() Upper.Value = "250.000")
                 Assert.Equal("250.000", Upper.Value)
+
+                ' The read ends for the GUI: the button is released and Write can be picked.
+                WaitFor(Function() Not Read.Pushed)
+                EditCell(Grid, Grid.Rows.Count - 1, "5")
+                Assert.True(PickToolBarEntry(Gui, ToolBarButtons.WriteParameter, 1))
+                WaitFor(Function() Convert.ToDouble(Device.GetValue("DAMPING")) = 5.0)
+                Assert.Equal(5.0, Convert.ToDouble(Device.GetValue("DAMPING")))
             End Using
         End Using
     End Sub

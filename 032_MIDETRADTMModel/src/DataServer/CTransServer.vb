@@ -250,8 +250,9 @@ Namespace DataServer
         anRes = CancelCommandOrder(aOrder, apCallback, CCommandOrder.eResponseCode.coValidateFailed)
         Return Nothing
       End If
-      ' Once validation passes, the list is always built as read commands.
-      Return CreateAsyncCommandList(CCommand.eType.ctRead, aOrder, apCallback, anRes)
+      ' Once validation passes, the list is built in the order's own direction.
+      If aOrder.IsRead Then Return CreateAsyncCommandList(CCommand.eType.ctRead, aOrder, apCallback, anRes)
+      Return CreateAsyncCommandList(CCommand.eType.ctWrite, aOrder, apCallback, anRes)
 
     End Function
 

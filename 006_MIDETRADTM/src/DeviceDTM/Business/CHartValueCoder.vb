@@ -18,19 +18,11 @@ Public NotInheritable Class CHartValueCoder
     Private Sub New()
     End Sub
 
-    Private Shared Function IsLittleEndian(ByVal aDataType As CCommandDataType) As Boolean
-        Return aDataType.ByteOrder = CCommandDataType.eByteOrder.boIntel OrElse aDataType.ByteOrder = CCommandDataType.eByteOrder.boIntelMSB0
-    End Function
-
     ''' <summary>The parameter's value as the bytes the device expects; SizeOf bytes long.</summary>
     Public Shared Function Encode(ByVal aDataType As CCommandDataType, ByVal aValue As Object) As Byte()
         Dim nSize As Integer = aDataType.SizeOf
         If aValue Is Nothing Then Throw New ArgumentNullException("aValue")
         Select Case aDataType.DeviceType
-            Case CCommandDataType.eDataType.FLOAT
-                Return Order(aDataType, BitConverter.GetBytes(Convert.ToSingle(aValue, CultureInfo.InvariantCulture)))
-            Case CCommandDataType.eDataType.DOUBLE
-                Return Order(aDataType, BitConverter.GetBytes(Convert.ToDouble(aValue, CultureInfo.InvariantCulture)))
             Case CCommandDataType.eDataType.STRING
                 Dim Text As String = Convert.ToString(aValue, CultureInfo.InvariantCulture)
                 If aDataType.Encoding = CCommandDataType.eStringEncoding.sePACKEDASCII Then
@@ -51,22 +43,8 @@ Public NotInheritable Class CHartValueCoder
                     DateValue = Date.ParseExact(Convert.ToString(aValue, CultureInfo.InvariantCulture).Trim(), DATE_FORMAT, CultureInfo.InvariantCulture)
                 End If
                 Return New Byte() {CByte(DateValue.Day), CByte(DateValue.Month), CByte(DateValue.Year - 1900)}
-            Case CCommandDataType.eDataType.RAW
-                Dim Raw() As Byte = MIDETRA.DTM.FDT.Runtime.CRTConvStr.HexStrToByteArray(Convert.ToString(aValue, CultureInfo.InvariantCulture), False)
-                If nSize <= 0 Then Return Raw
-                Dim Bytes(nSize - 1) As Byte
-                Array.Copy(Raw, Bytes, Math.Min(Raw.Length, nSize))
-                Return Bytes
             Case Else
-                ' Integers (and bit-coded values) of SizeOf bytes. Negative values keep their
-                ' two's complement.
-                Dim Value As Long = Convert.ToInt64(aValue, CultureInfo.InvariantCulture)
-                Dim Bytes(nSize - 1) As Byte
-                For i As Integer = 0 To nSize - 1
-                    Bytes(nSize - 1 - i) = CByte((Value >> (8 * i)) And &HFF)
-                Next
-                If IsLittleEndian(aDataType) Then Array.Reverse(Bytes)
-                Return Bytes
+                Return CDtmValueCoder.Encode(aDataType, aValue)
         End Select
     End Function
 
@@ -80,10 +58,6 @@ Public NotInheritable Class CHartValueCoder
         Dim Bytes(nSize - 1) As Byte
         Array.Copy(aBytes, anOffset, Bytes, 0, nSize)
         Select Case aDataType.DeviceType
-            Case CCommandDataType.eDataType.FLOAT
-                Return BitConverter.ToSingle(Order(aDataType, Bytes), 0)
-            Case CCommandDataType.eDataType.DOUBLE
-                Return BitConverter.ToDouble(Order(aDataType, Bytes), 0)
             Case CCommandDataType.eDataType.STRING
                 If aDataType.Encoding = CCommandDataType.eStringEncoding.sePACKEDASCII Then
                     Return UnpackAscii(Bytes).TrimEnd(" "c)
@@ -91,26 +65,9 @@ Public NotInheritable Class CHartValueCoder
                 Return Encoding.ASCII.GetString(Bytes).TrimEnd(" "c, Chr(0))
             Case CCommandDataType.eDataType.DATE
                 Return New Date(1900 + Bytes(2), Math.Max(CInt(Bytes(1)), 1), Math.Max(CInt(Bytes(0)), 1)).ToString(DATE_FORMAT, CultureInfo.InvariantCulture)
-            Case CCommandDataType.eDataType.RAW
-                Return MIDETRA.DTM.FDT.Runtime.CRTConvStr.ByteArrayToHexStr(Bytes)
             Case Else
-                If IsLittleEndian(aDataType) Then Array.Reverse(Bytes)
-                Dim Value As Long = 0
-                For i As Integer = 0 To nSize - 1
-                    Value = (Value << 8) Or Bytes(i)
-                Next
-                Select Case aDataType.DeviceType
-                    Case CCommandDataType.eDataType.INT1, CCommandDataType.eDataType.INT2, CCommandDataType.eDataType.INT3, CCommandDataType.eDataType.INT4
-                        If nSize > 0 AndAlso nSize < 8 AndAlso (Value And (1L << (nSize * 8 - 1))) <> 0 Then Value -= 1L << (nSize * 8)
-                End Select
-                Return Value
+                Return CDtmValueCoder.Decode(aDataType, Bytes)
         End Select
-    End Function
-
-    ''' <summary>IEEE bytes between the machine's order and the parameter's.</summary>
-    Private Shared Function Order(ByVal aDataType As CCommandDataType, ByVal aBytes() As Byte) As Byte()
-        If IsLittleEndian(aDataType) <> BitConverter.IsLittleEndian Then Array.Reverse(aBytes)
-        Return aBytes
     End Function
 
     Private Shared Function PackAscii(ByVal aText As String, ByVal anSize As Integer) As Byte()
