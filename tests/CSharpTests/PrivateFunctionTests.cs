@@ -220,34 +220,6 @@ namespace CSharpTests
         }
 
         /// <summary>
-        /// The frame's container of the DTM on the data server.
-        /// </summary>
-        private sealed class FrameContainer : IFdtContainer
-        {
-            public void OnErrorMessage(string systemTag, string errorMessage) { }
-            public bool SaveRequest(string systemTag) { return true; }
-            public bool LockDataSet(string systemTag) { return true; }
-            public bool UnlockDataSet(string systemTag) { return true; }
-            public void OnFunctionChanged(string systemTag) { }
-            public bool CloseActiveXControlRequest(string invokeId) { return true; }
-            public void OnApplicationClosed(string invokeId) { }
-            public void OnInvokedFunctionFinished(string invokeId, bool success) { }
-            public void OnUploadFinished(string invokeId, bool success) { }
-            public void OnDownloadFinished(string invokeId, bool success) { }
-            public void OnProgress(string systemTag, string title, short percent, bool show) { }
-            public object GetDtmForSystemTag(string systemTag) { return null; }
-            public bool ReleaseDtmForSystemTag(string systemTag) { return false; }
-            public void OnAuditTrailEvent(string systemTag, string auditTrailEvent) { }
-            public bool OnStartTransaction(string systemTag) { return true; }
-            public bool OnEndTransaction(string systemTag) { return true; }
-            public void OnItemListResponse(string invokeId, string response) { }
-            public void OnReadResponse(string invokeId, string response) { }
-            public void OnWriteResponse(string invokeId, string response) { }
-            public void OnDeviceItemListChanged(string systemTag) { }
-            public void OnInstanceItemListChanged(string systemTag) { }
-        }
-
-        /// <summary>
         /// The DTM (016) on the framework's data server, below the licence gate, connected through
         /// the HART channel to a device that answers the shipped command database.
         /// </summary>
@@ -259,7 +231,7 @@ namespace CSharpTests
             {
                 Device = new HartChannel.CHartDevice(Path.Combine(ShippedAppPath(), "XMLData", "DTMCommands.xml"));
                 IDtm dtm = this;
-                Assert.True(dtm.Environment("DTM_1", new FrameContainer()));
+                Assert.True(dtm.Environment("DTM_1", new DtmTests.TestContainer()));
                 Assert.True(dtm.Config("<FDT><UserInformation userLevel=\"planningEngineer\" name=\"Tester\"/></FDT>"));
                 Assert.True(dtm.SetLanguage(1033));
                 XmlDocument information = new XmlDocument();

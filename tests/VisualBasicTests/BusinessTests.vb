@@ -50,28 +50,7 @@ Public Class BusinessTests
 
 #End Region
 
-    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
-
-    ''' <summary>The generic HART device type the DTM publishes (DTMInformation).</summary>
-    Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
-        "<fdt:DtmDeviceType subDeviceType="""" classificationId=""generic"">" &
-        "<fdt:VersionInformation name=""Generic HART Device"" vendor=""RENLENIX"" version=""1.0""/>" &
-        "<fdt:BusCategories><fdt:BusCategory busCategory=""" & HART & """ busCategoryName=""HART"">" &
-        "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
-        "</fdt:DtmDeviceType></FDT>"
-
     Private Const USER As String = "<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"
-
-    ''' <summary>The folder of the DTM (016) that holds the shipped XMLData.</summary>
-    Private Shared Function InstallationPath() As String
-        Dim Dir As DirectoryInfo = New FileInfo(GetType(BusinessTests).Assembly.Location).Directory
-        While Dir IsNot Nothing
-            Dim Candidate As String = Path.Combine(Dir.FullName, "016_PrinovelGenericHART")
-            If Directory.Exists(Path.Combine(Candidate, "XMLData")) Then Return Candidate
-            Dir = Dir.Parent
-        End While
-        Throw New DirectoryNotFoundException("016_PrinovelGenericHART/XMLData")
-    End Function
 
     ''' <summary>A DTM in the container under the tag, configured for a planning engineer.</summary>
     Private Shared Function NewDtm(ByVal aContainer As CTestContainer, ByVal astrTag As String, ByVal abInitNew As Boolean) As CTestDeviceDtm

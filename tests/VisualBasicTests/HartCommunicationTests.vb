@@ -20,7 +20,6 @@ Imports Xunit
 ''' </summary>
 Public Class HartCommunicationTests
 
-    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
     Private Const PROFIBUS_DP As String = "036D1499-387B-11D4-86E1-00E0987270B9"
 
     ''' <summary>Commands in the order and direction given, as the runtime walks them.</summary>
@@ -55,14 +54,14 @@ Public Class HartCommunicationTests
         Public Sub New(aDevice As CHartDevice)
             Device = aDevice
             Factory = CDtmDefaultProtocolFactory.CreateMatchingProtocolFactory(HART)
-            Dim ModelBase As New CZenvitecModelBase(DtmRoot(), "XMLData/DTMDataModel.xml", New CVersionDesc("1.0", 0, 0, String.Empty), 1033, Nothing, Factory.GetDatabaseCreators())
+            Dim ModelBase As New CZenvitecModelBase(InstallationPath(), "XMLData/DTMDataModel.xml", New CVersionDesc("1.0", 0, 0, String.Empty), 1033, Nothing, Factory.GetDatabaseCreators())
             Assert.True(ModelBase.Open())
             Dim ComBase As CCommunicationBase = ModelBase.CreateCommunicationBase()
             ComModule = ModelBase.CreateCommunicationModule()
             Assert.True(ComModule.Create(ComBase))
             Context = New CRTContext
-            Context.XmlHelpers.XMLFormPath = Path.Combine(DtmRoot(), "XMLData")
-            Context.XmlHelpers.SharedXMLFormPath = Path.Combine(DtmRoot(), "XMLData", "Runtime")
+            Context.XmlHelpers.XMLFormPath = Path.Combine(InstallationPath(), "XMLData")
+            Context.XmlHelpers.SharedXMLFormPath = Path.Combine(InstallationPath(), "XMLData", "Runtime")
             Context.Communicator.CommProtocolObject = Factory.CreateCommProtocolObject()
             Context.Communicator.FdtCommunication = New CHartChannel(aDevice)
         End Sub
@@ -93,20 +92,9 @@ Public Class HartCommunicationTests
         Return List
     End Function
 
-    ''' <summary>The DTM's folder (016), which holds the shipped XMLData.</summary>
-    Private Shared Function DtmRoot() As String
-        Dim Dir As DirectoryInfo = New FileInfo(GetType(HartCommunicationTests).Assembly.Location).Directory
-        While Dir IsNot Nothing
-            Dim Candidate As String = Path.Combine(Dir.FullName, "016_PrinovelGenericHART")
-            If Directory.Exists(Path.Combine(Candidate, "XMLData")) Then Return Candidate
-            Dir = Dir.Parent
-        End While
-        Throw New DirectoryNotFoundException("016_PrinovelGenericHART")
-    End Function
-
     ''' <summary>A simulated device answering the shipped command database, with its values.</summary>
     Private Shared Function NewDevice() As CHartDevice
-        Dim Device As New CHartDevice(Path.Combine(DtmRoot(), "XMLData", "DTMCommands.xml"))
+        Dim Device As New CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
         Device.SetValue("MANUFACTURER_ID", 38)
         Device.SetValue("DEVICE_TYPE", 7)
         Device.SetValue("DEVICE_ID", &H123456)
@@ -239,7 +227,7 @@ Public Class HartCommunicationTests
         Dim Protocol As CRTCommProtocol = Factory.CreateCommProtocolObject()
         Assert.Equal(PROFIBUS_DP, Protocol.ProtocolGUID)
         Dim Ctx As New CRTContext
-        Ctx.XmlHelpers.SharedXMLFormPath = Path.Combine(DtmRoot(), "XMLData", "Runtime")
+        Ctx.XmlHelpers.SharedXMLFormPath = Path.Combine(InstallationPath(), "XMLData", "Runtime")
         Dim Request As New XmlDocument
         Request.LoadXml(Protocol.CreateRequestXML(Ctx, CRTCommPacket.RTCommSchemaType.cstConnectRequest, Nothing))
         Assert.NotNull(Request.DocumentElement.SelectSingleNode("ConnectRequest[@busAddress='0']"))
@@ -249,7 +237,7 @@ Public Class HartCommunicationTests
     Private Class CHartDtm
         Inherits CDeviceDtm
         Public Sub New(aContext As CRTContext)
-            MyBase.New(aContext, DtmRoot())
+            MyBase.New(aContext, InstallationPath())
         End Sub
         Protected Overrides Function CreateDataModel(aRtContext As CRTContext) As CDtmDataModel
             Return CDtmDefaultProtocolFactory.CreateMatchingProtocolFactory(HART).CreateDataModelObject(aRtContext)
@@ -316,16 +304,8 @@ Public Class HartCommunicationTests
         End Function
     End Class
 
-    ''' <summary>The generic HART device type the DTM publishes (DTMInformation).</summary>
-    Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
-        "<fdt:DtmDeviceType subDeviceType="""" classificationId=""generic"">" &
-        "<fdt:VersionInformation name=""Generic HART Device"" vendor=""RENLENIX"" version=""1.0""/>" &
-        "<fdt:BusCategories><fdt:BusCategory busCategory=""" & HART & """ busCategoryName=""HART"">" &
-        "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
-        "</fdt:DtmDeviceType></FDT>"
-
     Private Shared Function OnlineDtm(aDevice As CHartDevice, Optional aContainer As CTestContainer = Nothing) As COnlineDtm
-        Dim Dtm As New COnlineDtm(New CDtmContext(), DtmRoot())
+        Dim Dtm As New COnlineDtm(New CDtmContext(), InstallationPath())
         Dim FdtDtm As Jigfdt.Fdt100.IDtm = Dtm
         Dim Container As CTestContainer = If(aContainer, New CTestContainer)
         Container.Dtms("DTM_1") = Dtm

@@ -15,30 +15,10 @@ Imports Xunit
 ''' </summary>
 Public Class MethodWizardOnlineTests
 
-    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
-
-    Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
-        "<fdt:DtmDeviceType subDeviceType="""" classificationId=""generic"">" &
-        "<fdt:VersionInformation name=""Generic HART Device"" vendor=""RENLENIX"" version=""1.0""/>" &
-        "<fdt:BusCategories><fdt:BusCategory busCategory=""" & HART & """ busCategoryName=""HART"">" &
-        "<fdt:CommunicationTypeEntry communicationType=""required""/></fdt:BusCategory></fdt:BusCategories>" &
-        "</fdt:DtmDeviceType></FDT>"
-
-    ''' <summary>The DTM's folder (016), which holds the shipped XMLData.</summary>
-    Private Shared Function DtmRoot() As String
-        Dim Dir As DirectoryInfo = New FileInfo(GetType(MethodWizardOnlineTests).Assembly.Location).Directory
-        While Dir IsNot Nothing
-            Dim Candidate As String = Path.Combine(Dir.FullName, "016_PrinovelGenericHART")
-            If Directory.Exists(Path.Combine(Candidate, "XMLData")) Then Return Candidate
-            Dir = Dir.Parent
-        End While
-        Throw New DirectoryNotFoundException("016_PrinovelGenericHART")
-    End Function
-
     Private Class COnlineDtm
         Inherits CDeviceDtm
         Public Sub New()
-            MyBase.New(New CDtmContext(), DtmRoot())
+            MyBase.New(New CDtmContext(), InstallationPath())
         End Sub
     End Class
 
@@ -51,7 +31,7 @@ Public Class MethodWizardOnlineTests
         Public ReadOnly Window As New Form
 
         Public Sub New()
-            Device = New CHartDevice(Path.Combine(DtmRoot(), "XMLData", "DTMCommands.xml"))
+            Device = New CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
             Device.SetValue("MANUFACTURER_ID", 38)
             Device.SetValue("DEVICE_TYPE", 7)
             Device.SetValue("DEVICE_ID", &H123456)
