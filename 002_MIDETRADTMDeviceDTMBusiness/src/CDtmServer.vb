@@ -647,13 +647,18 @@ Public Class CDtmServer
         Dim commStatus As CCommandStatus = New CCommErrorCommandStatus(101, strMsg)
         aAsyncCommandList.SetUnassignedStatus(commStatus)
         aOrder = aAsyncCommandList.Order
+        ' The order's client may release it (progress and direction) as soon as the base class has committed.
+        Dim aProgress As CCommunicationProgress = CCommunicationProgress.TryCast(aOrder.Progress)
+        Dim bGuiGroup As Boolean = Not aAsyncCommandList.IsComplete
+        Dim strClientInvokeId As String = aAsyncCommandList.ClientInvokeId
+        Dim bWrite As Boolean = aOrder.Write
         bDatasetChanged = MyBase.ExecuteCompleted(aAsyncCommandList, aResult)
         ' The order's transaction ends with its command list: its client is told, the connection released.
-        If CCommunicationProgress.TryCast(aOrder.Progress) IsNot Nothing Then IDeviceProvider_OnTransactionDone(CCommunicationProgress.TryCast(aOrder.Progress))
+        If aProgress IsNot Nothing Then IDeviceProvider_OnTransactionDone(aProgress)
         ' A group read or write that a GUI asked for under its own invoke id ends for that GUI.
-        If m_GuiObserver IsNot Nothing AndAlso Not aAsyncCommandList.IsComplete AndAlso aAsyncCommandList.Phase <> CCommunicationProgress.ePhase.cpValidate Then
+        If m_GuiObserver IsNot Nothing AndAlso bGuiGroup Then
             For Each Gui As IGUIObserver In m_GuiObserver.RegisteredGuis
-                If Gui.InvokeId <> String.Empty AndAlso Gui.InvokeId = aAsyncCommandList.ClientInvokeId Then Gui.GUIEvent(If(aOrder.Write, IGUIObserver.GuiManEventType.DoneWriteNodeParameter, IGUIObserver.GuiManEventType.DoneReadNodeParameter), aAsyncCommandList.ClientInvokeId)
+                If Gui.InvokeId <> String.Empty AndAlso Gui.InvokeId = strClientInvokeId Then Gui.GUIEvent(If(bWrite, IGUIObserver.GuiManEventType.DoneWriteNodeParameter, IGUIObserver.GuiManEventType.DoneReadNodeParameter), strClientInvokeId)
             Next
         End If
 

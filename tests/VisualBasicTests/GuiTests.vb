@@ -251,14 +251,15 @@ Public Class GuiTests
     End Sub
 
     ''' <summary>The HART device behind the frame's channel, connected, with the range of the group "Range and output".</summary>
-    Private Shared Sub ConnectDevice(ByVal aGui As COpenGui)
+    Private Shared Function ConnectDevice(ByVal aGui As COpenGui) As HartChannel.CHartDevice
         Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
         Device.SetValue("PV_URV", 250.0)
         Assert.True(CType(aGui.Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(Device)))
         Assert.True(aGui.DataServer.Communicator.OpenConnection())
         Dim Connection As StatusBarPanel = aGui.Find(Of StatusBar)().Panels(0)
         WaitFor(Function() Connection.Text = aGui.Text("GuiSbCnsValidConnectedTxt"))
-    End Sub
+        Return Device
+    End Function
 
     ''' <summary>
     ''' Picks an entry of a tool bar button's drop-down menu as the user does: the button's
@@ -285,23 +286,27 @@ Public Class GuiTests
     End Sub
 
     <Fact>
-    Public Sub ToolBarReadsTheSelectedGroupFromTheDevice()
-        ' The end of the read (DoneReadNodeParameter) does not always reach the GUI yet: the read
-        ' button may stay pushed, and closing then asks whether to cancel the communication.
-        Using Box As New CMessageBoxAnswer(DialogResult.OK)
-            Using Gui As New COpenGui(ONLINE_PARAMETER)
-                ConnectDevice(Gui)
-                RangeAndOutputGrid(Gui)
-                Dim Upper As IGUIParameter = Gui.DataServer.Mirror.GetParameter("PV_URV")
-                Assert.Equal("100.000", Upper.Value)
+    Public Sub ToolBarReadsAndWritesTheSelectedGroup()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Device As HartChannel.CHartDevice = ConnectDevice(Gui)
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
+            Dim Upper As IGUIParameter = Gui.DataServer.Mirror.GetParameter("PV_URV")
+            Assert.Equal("100.000", Upper.Value)
 
-                ' The entry's text comes from the device's dictionary (DTMDataModel_eng).
-                Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
-                Assert.Equal("Read parameters of this group", Read.DropDownMenu.MenuItems(1).Text)
-                Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
-                WaitFor(Function() Upper.Value = "250.000")
-                Assert.Equal("250.000", Upper.Value)
-            End Using
+            ' The entry's text comes from the device's dictionary (DTMDataModel_eng).
+            Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
+            Assert.Equal("Read parameters of this group", Read.DropDownMenu.MenuItems(1).Text)
+            Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
+            WaitFor(Function() Upper.Value = "250.000" AndAlso Not Read.Pushed)
+            Assert.Equal("250.000", Upper.Value)
+            Assert.False(Read.Pushed)
+
+            EditCell(Grid, Grid.Rows.Count - 1, "5")
+            Dim Write As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.WriteParameter.ToString())
+            Assert.True(PickToolBarEntry(Gui, ToolBarButtons.WriteParameter, 1))
+            WaitFor(Function() Not Write.Pushed)
+            Assert.False(Write.Pushed)
+            Assert.Equal(5.0F, CSng(Device.GetValue("DAMPING")))
         End Using
     End Sub
 
