@@ -1,5 +1,8 @@
 Imports System.IO
 
+' Windows Forms under Mono keeps one message queue per thread: every test runs on one thread.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>The shipped generic HART DTM as the tests meet it: its folder and the device type it publishes.</summary>
 Friend Module CShippedDtm
 

@@ -129,4 +129,27 @@ Public Class MethodWizardOnlineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LoopTestFixesTheDevicesLoopCurrentAndRestoresIt()
+        Using Online As New COnline
+            Online.Device.SetValue("Cmd040_FixedPVCurrentLevel", 0)
+            Dim Screen As Control = Online.Show(Online.Node("Loop test"), "View")
+            Dim Prompt As Label = FindControl(Of Label)(Screen, "lblAcknowledgeMessage")
+            Click(Screen, "cmdStart")
+            Click(Screen, "cmdNext")
+            Assert.True(WaitFor(Function() Prompt.Text = "Choose the analog output level.", 5000), Prompt.Text)
+            Dim Levels As ComboBox = FindControl(Of ComboBox)(Screen, "cboSelection")
+            Levels.SelectedIndex = 1        ' 20 mA
+            Click(Screen, "cmdNext")
+            ' Command 40 reaches the device, which holds its loop current fixed.
+            Assert.True(WaitFor(Function() CSng(Online.Device.GetValue("Cmd040_FixedPVCurrentLevel")) = 20, 20000), Prompt.Text)
+            Assert.True(WaitFor(Function() Prompt.Text = "The field device output is fixed at 20 mA.", 5000), Prompt.Text)
+            Click(Screen, "cmdNext")        ' back to the choice of the level
+            Levels.SelectedIndex = 3        ' end: leave the fixed current mode
+            Click(Screen, "cmdNext")
+            Assert.True(WaitFor(Function() CSng(Online.Device.GetValue("Cmd040_FixedPVCurrentLevel")) = 0, 20000), Prompt.Text)
+            Assert.True(WaitFor(Function() Prompt.Text = "The loop may be returned to automatic control.", 10000), Prompt.Text)
+        End Using
+    End Sub
+
 End Class
