@@ -196,13 +196,16 @@ namespace LANTAVIA.Libraries.ProcessModel
                 Suspend(i, false);
         }
 
-        /// <summary>Turns a read order into a write order of the values read.</summary>
+        /// <summary>
+        /// Turns a read order into a write order; readBack: the values read are the values
+        /// written back. It is no read any more, so its values go out with it.
+        /// </summary>
         public bool ConvertToWrite(bool readBack)
         {
             if (Count == 0)
                 return false;
             m_Flags.Set((int)eFlag.ofWrite);
-            m_Flags.Set((int)eFlag.ofRead, readBack);
+            m_Flags.Reset((int)eFlag.ofRead);
             m_Flags.Reset((int)eFlag.ofCyclic);
             return true;
         }

@@ -234,6 +234,8 @@ namespace RENLENIX.PrivateFunction.Mirror
                         m_ConnectState = eConnectState.csKeepOpen;
                     }
 			}
+			// waiting before the request: an answer that comes at once completes the order
+			order.SetWaitProcessed();
 			if (readTypes == null)
 			{
 				m_ComModule.readAsyncGroup(startAddresses);
@@ -242,7 +244,6 @@ namespace RENLENIX.PrivateFunction.Mirror
 			{
 				m_ComModule.readAsyncGroup(startAddresses, readTypes, null);
 			}
-			order.SetWaitProcessed();
 			return CProcessOrder.eState.ProcWaiting;
 		}
 		protected override CProcessOrder.eState WriteProcessOrder(CProcessOrder order, CProcessOrder.ProcessCallbackDelegate pCallback)
@@ -272,8 +273,8 @@ namespace RENLENIX.PrivateFunction.Mirror
                         m_ConnectState = eConnectState.csKeepOpen;
                     }
             }
-            m_ComModule.writeAsyncGroup(startAddresses, values);
             order.SetWaitProcessed();
+            m_ComModule.writeAsyncGroup(startAddresses, values);
 			return CProcessOrder.eState.ProcWaiting;
 		}
 		protected override bool CancelTransaction(string transId)

@@ -152,4 +152,15 @@ Public Class MethodWizardOnlineTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub IdentAreaReadsItsParametersThroughTheMirror()
+        Using Online As New COnline
+            ' The identification node names the device-specific ident area (_FUNCTION row 2).
+            Dim Screen As Control = Online.Show(Online.Node("Identification"), "ViewIdentAreaSpecific")
+            Dim PV As Label = FindControl(Of Label)(Screen, "lblValue")
+            Assert.True(WaitFor(Function() PV.Text = "42.250", 10000), PV.Text)
+            Assert.Equal("Primary variable", FindControl(Of Label)(Screen, "lblLabel").Text)
+        End Using
+    End Sub
+
 End Class
