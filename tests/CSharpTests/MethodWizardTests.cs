@@ -132,7 +132,7 @@ namespace CSharpTests
             env.Communication = device;
             IFunctionArgument[] args = { new TestArgument("class", typeof(AcknowledgeMethod).AssemblyQualifiedName), new TestArgument("source", string.Empty) };
             IExternGUIControl wizard = CMethodWizardEntry.InitMethodWizard(args, env);
-            Form form = Show(wizard);
+            Form form = Show(wizard.ExternControl);
             device.invokeControl = form;
             Control control = wizard.ExternControl;
             Label prompt = Find<Label>(control, "lblPrompt");
@@ -180,7 +180,7 @@ namespace CSharpTests
             IFunctionArgument[] args = { new TestArgument("constant", "1"), pv, tag };
 
             IExternGUIControl commands = CMethodWizardEntry.SendCommandButton(args, env);
-            Form form = Show(commands);
+            Form form = Show(commands.ExternControl);
             device.invokeControl = form;
             try
             {
@@ -212,7 +212,7 @@ namespace CSharpTests
             WriteCommunication device = new WriteCommunication();
             env.Communication = device;
             IExternGUIControl wizard = CAsyncWizardEntry.InitMethodWizard(MethodArguments(1, "Cmd040_FixedPVCurrentLevel"), env);
-            Form form = Show(wizard);
+            Form form = Show(wizard.ExternControl);
             device.invokeControl = form;
             Control control = wizard.ExternControl;
             try
@@ -254,7 +254,7 @@ namespace CSharpTests
             env.Communication = device;
             IFunctionArgument[] args = MethodArguments(3, "Cmd040_FixedPVCurrentLevel", "Cmd045_MeasuredCurrentLevelZero", "Cmd046_MeasuredCurrentLevelFullScale");
             IExternGUIControl wizard = CAsyncWizardEntry.InitMethodWizard(args, env);
-            Form form = Show(wizard);
+            Form form = Show(wizard.ExternControl);
             device.invokeControl = form;
             Control control = wizard.ExternControl;
             try
@@ -282,7 +282,7 @@ namespace CSharpTests
             WriteCommunication device = new WriteCommunication();
             env.Communication = device;
             IExternGUIControl wizard = CAsyncWizardEntry.InitMethodWizard(MethodArguments(1, "Cmd040_FixedPVCurrentLevel"), env);
-            Form form = Show(wizard);
+            Form form = Show(wizard.ExternControl);
             device.invokeControl = form;
             Control control = wizard.ExternControl;
             try

@@ -182,12 +182,13 @@ namespace CSharpTests
             return arg;
         }
 
-        private static Form Show(IExternGUIControl aControl)
+        /// <summary>The control of a private function in a shown window.</summary>
+        private static Form Show(Control aControl)
         {
             Form form = new Form();
             form.Size = new Size(800, 600);
-            aControl.ExternControl.Dock = DockStyle.Fill;
-            form.Controls.Add(aControl.ExternControl);
+            aControl.Dock = DockStyle.Fill;
+            form.Controls.Add(aControl);
             form.Show();
             Application.DoEvents();
             return form;
@@ -285,17 +286,6 @@ namespace CSharpTests
                 return control;
             }
         }
-
-        private static Form Show(CExternalControl aControl)
-        {
-            Form form = new Form();
-            form.Size = new Size(800, 600);
-            aControl.FormControl.Dock = DockStyle.Fill;
-            form.Controls.Add(aControl.FormControl);
-            form.Show();
-            Application.DoEvents();
-            return form;
-        }
         #endregion
 
         #region 019 core
@@ -392,7 +382,7 @@ namespace CSharpTests
             dtm.Read("4", "PV_URV", "90");
 
             CExternalControl bars = dtm.Open("23");
-            using (Form form = Show(bars))
+            using (Form form = Show(bars.FormControl))
             {
                 // the data of the device reach the bar as the GUI updates its screen online
                 Assert.True(bars.UpdateData(CCallContext.eAction.acWriteToOnline));

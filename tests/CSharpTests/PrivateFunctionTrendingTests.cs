@@ -28,7 +28,7 @@ namespace CSharpTests
 
             CExternalControl trend = dtm.Open("21");
             ctl_DtmTrend control = Assert.IsType<ctl_DtmTrend>(trend.FormControl);
-            using (Form form = Show(trend))
+            using (Form form = Show(trend.FormControl))
             {
                 TalneFen.TVData pvData = (TalneFen.TVData)((TalneFen.TVCurve)control.TrendViewer.get_Curve(0)).Data;
                 TalneFen.TVData currentData = (TalneFen.TVData)((TalneFen.TVCurve)control.TrendViewer.get_Curve(1)).Data;
@@ -54,7 +54,7 @@ namespace CSharpTests
 
             CExternalControl trend = dtm.Open("22");
             ctl_DtmTrend control = Assert.IsType<ctl_DtmTrend>(trend.FormControl);
-            using (Form form = Show(trend))
+            using (Form form = Show(trend.FormControl))
             {
                 TalneFen.TVData data = (TalneFen.TVData)((TalneFen.TVCurve)control.TrendViewer.get_Curve(0)).Data;
                 Assert.Equal(0, ((TalneFen.TVCurve)control.TrendViewer.get_Curve(1)).Visible);

@@ -22,14 +22,6 @@ Public Class BusinessTests
 
 #Region "Test doubles"
 
-    ''' <summary>The device DTM without licence layer, installed beside the shipped XMLData.</summary>
-    Private Class CTestDeviceDtm
-        Inherits CDeviceDtm
-        Public Sub New()
-            MyBase.New(New CDtmContext(), InstallationPath())
-        End Sub
-    End Class
-
     ''' <summary>A GUI open on the DTM.</summary>
     Private Class CTestGui
         Implements IGUIObserver
@@ -53,8 +45,8 @@ Public Class BusinessTests
     Private Const USER As String = "<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"
 
     ''' <summary>A DTM in the container under the tag, configured for a planning engineer.</summary>
-    Private Shared Function NewDtm(ByVal aContainer As CTestContainer, ByVal astrTag As String, ByVal abInitNew As Boolean) As CTestDeviceDtm
-        Dim Dtm As New CTestDeviceDtm
+    Private Shared Function NewDtm(ByVal aContainer As CTestContainer, ByVal astrTag As String, ByVal abInitNew As Boolean) As CShippedDeviceDtm
+        Dim Dtm As New CShippedDeviceDtm
         Dim FdtDtm As IDtm = Dtm
         Assert.True(FdtDtm.Environment(astrTag, aContainer))
         Assert.True(FdtDtm.Config(USER))
@@ -63,7 +55,7 @@ Public Class BusinessTests
         Return Dtm
     End Function
 
-    Private Shared Function FunctionCall(ByVal aDtm As CTestDeviceDtm, ByVal anFunctionId As Integer) As String
+    Private Shared Function FunctionCall(ByVal aDtm As CShippedDeviceDtm, ByVal anFunctionId As Integer) As String
         Dim Call_ As New CRTFunctionCall
         Call_.FunctionId = anFunctionId
         Call_.OperationPhase = CRTOperationPhase.RTDtmOperationPhase.dopEngineering
@@ -72,7 +64,7 @@ Public Class BusinessTests
 
     <Fact>
     Public Sub InitNewCreatesTheDataModelOfTheShippedHartDevice()
-        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Dtm As CShippedDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
         Dim Model As CDtmDataModel = Assert.IsType(Of CDtmDataModel)(Dtm.RTContext.DataModel)
         Assert.Same(Dtm.DataServer, Model.GetDataServer(CProcessTransServer.MainServerId))
         Assert.NotNull(Dtm.GetInstanceParameter("TAG"))
@@ -81,7 +73,7 @@ Public Class BusinessTests
 
     <Fact>
     Public Sub FunctionListHoldsTheShippedFunctions()
-        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Dtm As CShippedDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
         Dim Functions As New XmlDocument
         Functions.LoadXml(CType(Dtm, IDtm).GetFunctions("<FDT xmlns:ops=""x-schema:FDTOperationPhaseSchema.xml"" ops:operationPhase=""engineering""/>"))
         Assert.NotNull(Functions.SelectSingleNode("//*[@functionId='1']"))
@@ -90,7 +82,7 @@ Public Class BusinessTests
 
     <Fact>
     Public Sub DocumentationOfAFunctionListsTheParametersOfItsTree()
-        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Dtm As CShippedDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
         Dtm.GetInstanceParameter("TAG").ValueFromString("PT-100")
         Dim Doc As String = CType(Dtm, IDtmDocumentation).GetDocumentation(FunctionCall(Dtm, 5))
         Assert.Contains("DocumentVariable", Doc)
@@ -99,12 +91,12 @@ Public Class BusinessTests
 
     <Fact>
     Public Sub InstanceDataIsSavedAndLoadedThroughThePropertyBag()
-        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Dtm As CShippedDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
         Dtm.GetInstanceParameter("TAG").ValueFromString("PT-100")
         Dim Bag As New CRTPropertyBag
         Dtm.RTContext.DtmDataState.WriteToPropBag(Bag)
 
-        Dim Other As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_2", True)
+        Dim Other As CShippedDeviceDtm = NewDtm(New CTestContainer, "DTM_2", True)
         Other.RTContext.DtmDataState.ReadFromPropBag(Bag)
         Assert.Equal("PT-100", CStr(Other.GetInstanceParameter("TAG").Value).Trim())
     End Sub
@@ -112,8 +104,8 @@ Public Class BusinessTests
     <Fact>
     Public Sub OfflineCompareOfTwoInstancesFindsAChangedParameter()
         Dim Container As New CTestContainer
-        Dim Dtm As CTestDeviceDtm = NewDtm(Container, "DTM_1", True)
-        Dim Other As CTestDeviceDtm = NewDtm(Container, "DTM_2", True)
+        Dim Dtm As CShippedDeviceDtm = NewDtm(Container, "DTM_1", True)
+        Dim Other As CShippedDeviceDtm = NewDtm(Container, "DTM_2", True)
         Dim Diagnosis As IDtmDiagnosis = Dtm
         Assert.True(Diagnosis.InitCompare("DTM_2"))
         Assert.True(Diagnosis.Compare())
@@ -123,9 +115,9 @@ Public Class BusinessTests
     End Sub
 
     ''' <summary>A DTM on the HART channel to the device that has read group 3 ($DIR_PROCESS: PV and PV_UNIT).</summary>
-    Private Shared Function ReadProcessGroup(ByVal aDevice As HartChannel.CHartDevice) As CTestDeviceDtm
+    Private Shared Function ReadProcessGroup(ByVal aDevice As HartChannel.CHartDevice) As CShippedDeviceDtm
         ' The frame's language selects the command database's dictionary.
-        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", False)
+        Dim Dtm As CShippedDeviceDtm = NewDtm(New CTestContainer, "DTM_1", False)
         Assert.True(CType(Dtm, IDtm).SetLanguage(1033))
         Assert.True(CType(Dtm, IDtm).InitNew(DEVICE_TYPE))
         Assert.True(CType(Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(aDevice)))
@@ -152,7 +144,7 @@ Public Class BusinessTests
         Device.SetValue("PV", 42.25)
         ' A busy device gets the commands again (DEVICE_BUSY_RETRIES of the database's _SDC_HART).
         Device.BusyAnswers = 2
-        Dim Dtm As CTestDeviceDtm = ReadProcessGroup(Device)
+        Dim Dtm As CShippedDeviceDtm = ReadProcessGroup(Device)
         Assert.Equal(42.25F, CSng(Dtm.GetInstanceParameter("PV").Value))
         Assert.Equal("12", CStr(Dtm.GetInstanceParameter("PV_UNIT").Value))
     End Sub
@@ -160,7 +152,7 @@ Public Class BusinessTests
     <Fact>
     Public Sub RangeValuesFollowTheUnitParameterTheyDependOnWhenItChanges()
         ' PV_URV's unit is the depend "&PV_UNIT"; PV_URV is not in the group read.
-        Dim Dtm As CTestDeviceDtm = ReadProcessGroup(NewDevice())
+        Dim Dtm As CShippedDeviceDtm = ReadProcessGroup(NewDevice())
         Assert.Equal("12", CStr(Dtm.GetInstanceParameter("PV_UNIT").Value))
         Assert.Equal("12", Dtm.GetInstanceParameter("PV_URV").Unit)
         Assert.Equal("12", Dtm.GetInstanceParameter("PV_LRV").Unit)
@@ -168,7 +160,7 @@ Public Class BusinessTests
 
     <Fact>
     Public Sub PrepareToDeleteIsRefusedWhileAGuiIsRegistered()
-        Dim Dtm As CTestDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
+        Dim Dtm As CShippedDeviceDtm = NewDtm(New CTestContainer, "DTM_1", True)
         Dim Gui As New CTestGui
         Dim DataServer As IGUIDataServer = Dtm.DataServer
         Assert.True(DataServer.RegisterGuiObserver(IGUIObserver.eControlingContext.ccDataModel, Gui))

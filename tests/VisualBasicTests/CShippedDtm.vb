@@ -1,4 +1,6 @@
 Imports System.IO
+Imports MIDETRA.DTM.DeviceDTM.Business
+Imports Xunit
 
 ' Windows Forms under Mono keeps one message queue per thread: every test runs on one thread.
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
@@ -27,4 +29,20 @@ Friend Module CShippedDtm
         Throw New DirectoryNotFoundException("016_PrinovelGenericHART/XMLData")
     End Function
 
+    ''' <summary>Configures the DTM as the frame does: environment (as DTM_1 of aContainer), user, English, the shipped device type.</summary>
+    Public Sub ConfigureAsFrame(ByVal aDtm As Jigfdt.Fdt100.IDtm, ByVal aContainer As CTestContainer)
+        Assert.True(aDtm.Environment("DTM_1", aContainer))
+        Assert.True(aDtm.Config("<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"))
+        Assert.True(aDtm.SetLanguage(1033))
+        Assert.True(aDtm.InitNew(DEVICE_TYPE))
+    End Sub
+
 End Module
+
+''' <summary>The device DTM without licence layer, installed beside the shipped XMLData.</summary>
+Friend Class CShippedDeviceDtm
+    Inherits CDeviceDtm
+    Public Sub New()
+        MyBase.New(New CDtmContext(), InstallationPath())
+    End Sub
+End Class

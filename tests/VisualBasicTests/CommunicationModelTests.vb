@@ -1,4 +1,3 @@
-Imports System.IO
 Imports LANTAVIA.Libraries.EventLog
 Imports LANTAVIA.Libraries.ProcessModel
 Imports MIDETRA.DTM.DeviceDTM.Business
@@ -82,21 +81,8 @@ Public Class CommunicationModelTests
         End Property
     End Class
 
-    ''' <summary>
-    ''' The folder of the DTM that ships the XMLData.
-    ''' </summary>
-    Private Shared Function DtmFolder() As String
-        Dim aDir As New DirectoryInfo(Path.GetDirectoryName(GetType(CommunicationModelTests).Assembly.Location))
-        While aDir IsNot Nothing
-            Dim strCandidate As String = Path.Combine(aDir.FullName, "016_PrinovelGenericHART")
-            If Directory.Exists(Path.Combine(strCandidate, "XMLData")) Then Return strCandidate
-            aDir = aDir.Parent
-        End While
-        Throw New DirectoryNotFoundException("016_PrinovelGenericHART/XMLData")
-    End Function
-
     Private Shared Function OpenModelDatabase(ByVal astrVersion As String, ByVal aLog As IEventLog) As CZenvitecModelDatabase
-        Dim aModelDatabase As New CZenvitecModelDatabase(DtmFolder(), "XMLData/DTMDataModel.xml", _
+        Dim aModelDatabase As New CZenvitecModelDatabase(InstallationPath(), "XMLData/DTMDataModel.xml", _
             New CVersionDesc(astrVersion, 0, 0, String.Empty), New CDictionaryDesc("DTMDataModel", "DTMCommon", 1033), aLog)
         aModelDatabase.Open()
         Return aModelDatabase
@@ -187,7 +173,7 @@ Public Class CommunicationModelTests
         Dim aCreators As New CZenvitecModelBase.TCreators("HART", _
             Function(aDatabase As CZenvitecModelDatabase, astrFileName As String, astrProtocol As String) New CTestCommunicationBase(aDatabase, astrFileName, astrProtocol), _
             AddressOf CZenvitecCommunicationModule.Create, Nothing, Nothing)
-        Return New CZenvitecModelBase(DtmFolder(), "XMLData/DTMDataModel.xml", New CVersionDesc(astrVersion, 0, 0, String.Empty), _
+        Return New CZenvitecModelBase(InstallationPath(), "XMLData/DTMDataModel.xml", New CVersionDesc(astrVersion, 0, 0, String.Empty), _
                                       anLCID, New CListEventLog, aCreators)
     End Function
 
@@ -229,7 +215,7 @@ Public Class CommunicationModelTests
     ''' <summary>The HART plug-in's factory and the command module it opens on the shipped database.</summary>
     Private Shared Function HartModule(ByRef aFactory As CDtmProtocolFactory) As CCommunicationModule
         aFactory = CDtmDefaultProtocolFactory.CreateMatchingProtocolFactory("036D1498-387B-11D4-86E1-00E0987270B9")
-        Dim aModelBase As New CZenvitecModelBase(DtmFolder(), "XMLData/DTMDataModel.xml", New CVersionDesc("1.0", 0, 0, String.Empty), 1033, New CListEventLog, aFactory.GetDatabaseCreators())
+        Dim aModelBase As New CZenvitecModelBase(InstallationPath(), "XMLData/DTMDataModel.xml", New CVersionDesc("1.0", 0, 0, String.Empty), 1033, New CListEventLog, aFactory.GetDatabaseCreators())
         Assert.True(aModelBase.Open())
         Dim aModule As CCommunicationModule = aModelBase.CreateCommunicationModule()
         Assert.True(aModule.Create(aModelBase.CreateCommunicationBase()))

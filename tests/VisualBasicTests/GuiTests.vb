@@ -19,18 +19,10 @@ Public Class GuiTests
 
 #Region "Test doubles"
 
-    ''' <summary>The device DTM without licence layer, installed beside the shipped XMLData.</summary>
-    Private Class CTestDeviceDtm
-        Inherits CDeviceDtm
-        Public Sub New()
-            MyBase.New(New CDtmContext(), InstallationPath())
-        End Sub
-    End Class
-
     ''' <summary>A GUI control of a DTM function, open in a window of the frame.</summary>
     Private Class COpenGui
         Implements IDisposable
-        Public ReadOnly Dtm As New CTestDeviceDtm
+        Public ReadOnly Dtm As New CShippedDeviceDtm
         Public ReadOnly Control As New CDtmActiveXInterface
         Public ReadOnly Window As New Form
         Public DataServer As IGUIDataServer
@@ -38,12 +30,8 @@ Public Class GuiTests
 
         ''' <summary>Configures the DTM as the frame does and opens the control of the function.</summary>
         Public Sub New(ByVal anFunctionId As Integer, Optional ByVal aDevice As HartChannel.CHartDevice = Nothing)
-            Dim FdtDtm As IDtm = Dtm
-            Assert.True(FdtDtm.Environment("DTM_1", New CTestContainer))
-            Assert.True(FdtDtm.Config(USER))
-            Assert.True(FdtDtm.SetLanguage(ENGLISH))
-            Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
-            If aDevice IsNot Nothing Then Assert.True(FdtDtm.SetCommunication(New HartChannel.CHartChannel(aDevice)))
+            ConfigureAsFrame(Dtm, New CTestContainer)
+            If aDevice IsNot Nothing Then Assert.True(CType(Dtm, IDtm).SetCommunication(New HartChannel.CHartChannel(aDevice)))
             Window.Width = 1000 : Window.Height = 700
             Control.Dock = DockStyle.Fill
             Window.Controls.Add(Control)
@@ -121,10 +109,7 @@ Public Class GuiTests
 
 #End Region
 
-    Private Const ENGLISH As Integer = 1033
     Private Const ONLINE_PARAMETER As Integer = 1
-
-    Private Const USER As String = "<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"
 
     <Fact>
     Public Sub GuiControlOfADeviceFunctionOpensAndCloses()

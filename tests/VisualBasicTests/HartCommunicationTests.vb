@@ -306,14 +306,10 @@ Public Class HartCommunicationTests
 
     Private Shared Function OnlineDtm(aDevice As CHartDevice, Optional aContainer As CTestContainer = Nothing) As COnlineDtm
         Dim Dtm As New COnlineDtm(New CDtmContext(), InstallationPath())
-        Dim FdtDtm As Jigfdt.Fdt100.IDtm = Dtm
         Dim Container As CTestContainer = If(aContainer, New CTestContainer)
         Container.Dtms("DTM_1") = Dtm
-        Assert.True(FdtDtm.Environment("DTM_1", Container))
-        Assert.True(FdtDtm.Config("<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"))
-        Assert.True(FdtDtm.SetLanguage(1033))
-        Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
-        Assert.True(FdtDtm.SetCommunication(New CHartChannel(aDevice)))
+        ConfigureAsFrame(Dtm, Container)
+        Assert.True(CType(Dtm, Jigfdt.Fdt100.IDtm).SetCommunication(New CHartChannel(aDevice)))
         Return Dtm
     End Function
 

@@ -15,18 +15,11 @@ Imports Xunit
 ''' </summary>
 Public Class MethodWizardOnlineTests
 
-    Private Class COnlineDtm
-        Inherits CDeviceDtm
-        Public Sub New()
-            MyBase.New(New CDtmContext(), InstallationPath())
-        End Sub
-    End Class
-
     ''' <summary>A DTM configured by the frame, talking to aDevice through its HART channel.</summary>
     Private Class COnline
         Implements IDisposable
         Public ReadOnly Device As CHartDevice
-        Public ReadOnly Dtm As New COnlineDtm
+        Public ReadOnly Dtm As New CShippedDeviceDtm
         Public ReadOnly DataServer As IGUIDataServer
         Public ReadOnly Window As New Form
 
@@ -38,14 +31,10 @@ Public Class MethodWizardOnlineTests
             Device.SetValue("TAG", "PT-101")
             Device.SetValue("PV", 42.25)
             Device.SetValue("PV_UNIT", 12)
-            Dim FdtDtm As Jigfdt.Fdt100.IDtm = Dtm
             Dim Container As New CTestContainer
             Container.Dtms("DTM_1") = Dtm
-            Assert.True(FdtDtm.Environment("DTM_1", Container))
-            Assert.True(FdtDtm.Config("<FDT><UserInformation userLevel=""planningEngineer"" name=""Tester""/></FDT>"))
-            Assert.True(FdtDtm.SetLanguage(1033))
-            Assert.True(FdtDtm.InitNew(DEVICE_TYPE))
-            Assert.True(FdtDtm.SetCommunication(New CHartChannel(Device)))
+            ConfigureAsFrame(Dtm, Container)
+            Assert.True(CType(Dtm, Jigfdt.Fdt100.IDtm).SetCommunication(New CHartChannel(Device)))
             Dim Root As MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot = CType(CType(Dtm, MIDETRA.DTM.FDT.Runtime.IRTRemotingProvider).GetRemotingRoot(), MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot)
             ' The frame opens the DTM's loop test function (DTMFunctions 7, a calibration: online).
             Dim Call_ As New MIDETRA.DTM.FDT.Runtime.CRTFunctionCall
