@@ -236,7 +236,8 @@ Namespace DataServer
       Return aReadList
     End Function
 
-    Private Function CreateValidateCommandList(ByVal aOrder As CProcessOrder, _
+    Private Function CreateValidateCommandList(ByVal aCmdType As CCommand.eType, _
+                                               ByVal aOrder As CProcessOrder, _
                                                ByVal apCallback As CProcessOrder.ProcessCallbackDelegate, _
                                                ByRef anRes As CProcessOrder.eState) As CAsyncCommandList
 
@@ -250,9 +251,8 @@ Namespace DataServer
         anRes = CancelCommandOrder(aOrder, apCallback, CCommandOrder.eResponseCode.coValidateFailed)
         Return Nothing
       End If
-      ' Once validation passes, the list is built in the order's own direction.
-      If aOrder.IsRead Then Return CreateAsyncCommandList(CCommand.eType.ctRead, aOrder, apCallback, anRes)
-      Return CreateAsyncCommandList(CCommand.eType.ctWrite, aOrder, apCallback, anRes)
+      ' Once validation passes, the list is built in the direction of the request.
+      Return CreateAsyncCommandList(aCmdType, aOrder, apCallback, anRes)
 
     End Function
 
@@ -363,7 +363,7 @@ Namespace DataServer
       If aCommandOrder.ValidateType = COrder.eValidateType.vtNone Then
         aCommandList = CreateAsyncCommandList(aCmdType, aOrder, apCallback, eState)
       Else
-        aCommandList = CreateValidateCommandList(aOrder, apCallback, eState)
+        aCommandList = CreateValidateCommandList(aCmdType, aOrder, apCallback, eState)
       End If
       If aCommandList Is Nothing Then
         Return eState
@@ -750,7 +750,7 @@ Namespace DataServer
       If aOrder.ValidateType = COrder.eValidateType.vtNone Then
         Return CreateAsyncCommandList(CCommand.eType.ctRead, aOrder, Nothing, aResult)
       Else
-        Return CreateValidateCommandList(aOrder, Nothing, aResult)
+        Return CreateValidateCommandList(CCommand.eType.ctRead, aOrder, Nothing, aResult)
       End If
     End Function
 
@@ -768,7 +768,7 @@ Namespace DataServer
       If aOrder.ValidateType = COrder.eValidateType.vtNone Then
         Return CreateAsyncCommandList(CCommand.eType.ctWrite, aOrder, Nothing, aResult)
       Else
-        Return CreateValidateCommandList(aOrder, Nothing, aResult)
+        Return CreateValidateCommandList(CCommand.eType.ctWrite, aOrder, Nothing, aResult)
       End If
     End Function
 
