@@ -147,8 +147,9 @@ Public Class MethodWizardOnlineTests
             ' The identification node names the device-specific ident area (_FUNCTION row 2).
             Dim Screen As Control = Online.Show(Online.Node("Identification"), "ViewIdentAreaSpecific")
             Dim PV As Label = FindControl(Of Label)(Screen, "lblValue")
-            Assert.True(WaitFor(Function() PV.Text = "42.250", 10000), PV.Text)
-            Assert.Equal("Primary variable", FindControl(Of Label)(Screen, "lblLabel").Text)
+            Dim Caption As Label = FindControl(Of Label)(Screen, "lblLabel")
+            ' The read's answer and the language's labels reach the area in either order.
+            Assert.True(WaitFor(Function() PV.Text = "42.250" AndAlso Caption.Text = "Primary variable", 10000), PV.Text & " " & Caption.Text)
         End Using
     End Sub
 
