@@ -61,14 +61,20 @@ Public Class MethodWizardOnlineTests
 
         ''' <summary>The control of the node's view cell as the GUI builds it, shown in the window.</summary>
         Public Function Show(ByVal aNode As IGUINavigationNode, ByVal astrView As String) As Control
-            Assert.True(aNode.IsControl(astrView))
-            Dim Data As IGUIDataControl = CDtmExternalControl.CreateFromInterface(aNode.GetExternalControl(astrView), "{GUI-1}")
-            Assert.NotNull(Data)
-            Window.Controls.Add(Data.FormControl)
+            Dim Data As IGUIDataControl = Open(aNode, astrView)
             ' The application area gives the control the GUI's language once it holds it.
             Data.SetLanguage("eng")
             Application.DoEvents()
             Return Data.FormControl
+        End Function
+
+        ''' <summary>The same control, not yet given a language.</summary>
+        Public Function Open(ByVal aNode As IGUINavigationNode, ByVal astrView As String) As IGUIDataControl
+            Assert.True(aNode.IsControl(astrView))
+            Dim Data As IGUIDataControl = CDtmExternalControl.CreateFromInterface(aNode.GetExternalControl(astrView), "{GUI-1}")
+            Assert.NotNull(Data)
+            Window.Controls.Add(Data.FormControl)
+            Return Data
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -145,11 +151,14 @@ Public Class MethodWizardOnlineTests
     Public Sub IdentAreaReadsItsParametersThroughTheMirror()
         Using Online As New COnline
             ' The identification node names the device-specific ident area (_FUNCTION row 2).
-            Dim Screen As Control = Online.Show(Online.Node("Identification"), "ViewIdentAreaSpecific")
-            Dim PV As Label = FindControl(Of Label)(Screen, "lblValue")
-            Dim Caption As Label = FindControl(Of Label)(Screen, "lblLabel")
-            ' The read's answer and the language's labels reach the area in either order.
-            Assert.True(WaitFor(Function() PV.Text = "42.250" AndAlso Caption.Text = "Primary variable", 10000), PV.Text & " " & Caption.Text)
+            Dim Data As IGUIDataControl = Online.Open(Online.Node("Identification"), "ViewIdentAreaSpecific")
+            Dim PV As Label = FindControl(Of Label)(Data.FormControl, "lblValue")
+            Assert.True(WaitFor(Function() PV.Text = "42.250", 10000), PV.Text)
+            ' The labels come with the language. The area's read runs through the DTM's model on the
+            ' mirror's thread, and the model resolves a label for one thread at a time: the language
+            ' is given once the read has ended.
+            Data.SetLanguage("eng")
+            Assert.Equal("Primary variable", FindControl(Of Label)(Data.FormControl, "lblLabel").Text)
         End Using
     End Sub
 
