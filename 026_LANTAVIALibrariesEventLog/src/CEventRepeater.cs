@@ -17,7 +17,7 @@ namespace LANTAVIA.Libraries.EventLog {
       }
       EventFilterAction action = EventFilterAction.Report;
       if (m_Count > 0) {
-        string repeat = String.Format("Last Message repeated {0} times", m_Count - 1);
+        string repeat = String.Format("Last Message repeated {0} times", m_Count);
         additional = new CEventMessage[] { 
           new CEventMessage(m_LastMsg.Level, repeat)
         };

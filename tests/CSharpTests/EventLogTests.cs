@@ -31,7 +31,7 @@ public class EventLogTests {
     CTraceLog.AddLevel(EventLogLevel.lgInfo);
     CTraceLog.Trace("info {0}", 2);
     CTraceLog.DetachLog();
-    Assert.Equal(new[] { "Warning:warn 1", "Error:same", "Error:Last Message repeated 1 times", "Information:info 2" }, Entries(source));
+    Assert.Equal(new[] { "Warning:warn 1", "Error:same", "Error:Last Message repeated 2 times", "Information:info 2" }, Entries(source));
   }
 
   [Fact]
