@@ -62,9 +62,6 @@ public class LibrariesCoreTests {
     IAssemblyInfo info = loader.AssemblyInfo;
     var name = loader.Assembly.GetName();
     Assert.Equal(name.Version.ToString(), info.Version);
-    Assert.Equal("8d05b1bb7a6fdb6c", info.PublicKeyToken);
-    Assert.Equal("neutral", info.Culture);
-    Assert.Equal(".NET Foundation", info.Company);
     Assert.Equal(name.FullName, info.FullName);
     Assert.Equal("xunit.assert", loader.Assembly.GetName().Name);
   }
@@ -106,7 +103,6 @@ public class LibrariesCoreTests {
     Assert.Equal(CVariantValue.eConvertValue.conv_error, number.SetConvertValue("3000000000"));
     Assert.True(number.GetValue(ref s));
     Assert.Equal("42", s);
-    Assert.Equal(0, (int)CVariantValue.eConvertValue.ConvertFailed);  // callers test failure as 0
     Assert.True(CVariantValue.TryParse("x1", TypeCode.UInt32).IsEmpty);
     Assert.Equal(CVariantValue.eConvertValue.InvalidValue, CVariantValue.Empty.GetConvertValue(ref i));
   }

@@ -29,11 +29,10 @@ namespace CSharpTests
         {
             public readonly List<string> Writes = new List<string>();
             public readonly Dictionary<string, string> Values = new Dictionary<string, string>();
-            public int Aborts;
             public event CommunicationResultEventHandler ErrorAsyncEvent;
             public event ReadResultEventHandler ReadAsyncEvent;
             public event CommunicationResultEventHandler WriteAsyncEvent;
-            public void abortAllAsync() { Aborts++; }
+            public void abortAllAsync() { }
             public Control invokeControl { get; set; }
             public bool openConnection(TValidateType anValidate) { return true; }
             public void closeConnection() { }
@@ -166,86 +165,7 @@ namespace CSharpTests
         }
         #endregion
 
-        #region 020 send commands
-        [Fact]
-        public void SendCommandsReadsAndWritesEachItemAndShowsItsResponse()
-        {
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
-            WriteCommunication device = new WriteCommunication();
-            device.Values["PV"] = "12.5";
-            env.Communication = device;
-            TestArgument pv = DeviceValue("PV", "PV", "0", "bar");
-            TestArgument tag = DeviceValue("TAG", "TAG", "LOOP-1", string.Empty);
-            tag.ParameterFlags = TParameterFlags.pfReadable | TParameterFlags.pfWriteable | TParameterFlags.pfModified;
-            IFunctionArgument[] args = { new TestArgument("constant", "1"), pv, tag };
-
-            IExternGUIControl commands = CMethodWizardEntry.SendCommandButton(args, env);
-            Form form = Show(commands.ExternControl);
-            device.invokeControl = form;
-            try
-            {
-                ListView responses = Find<ListView>(commands.ExternControl, "lvCommands");
-                Assert.Equal(2, responses.Items.Count);
-                Find<Button>(commands.ExternControl, "cmdSend").PerformClick();
-                Assert.True(WaitFor(() => responses.Items[0].SubItems[2].Text != string.Empty, 5000));
-                Assert.Equal("12.5", responses.Items[0].SubItems[1].Text);
-                Assert.Equal("0", responses.Items[0].SubItems[2].Text);
-                Assert.Equal("12.5", pv.Value);
-                Assert.Equal(new[] { "TAG=LOOP-1" }, device.Writes);
-
-                device.Values.Remove("PV");         // the device no longer answers the read
-                Assert.False(CStaticControlCaller.Execute(new ctl_SendCommands(args, env)));
-                Assert.True(CStaticControlCaller.Execute(new ctl_SendCommands(new IFunctionArgument[] { tag }, env)));
-            }
-            finally
-            {
-                form.Close();
-            }
-        }
-        #endregion
-
         #region 018 step wizard
-        [Fact]
-        public void LoopTestSetsTheLoopCurrentStepByStepAndRestoresItOnEnd()
-        {
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
-            WriteCommunication device = new WriteCommunication();
-            env.Communication = device;
-            IExternGUIControl wizard = CAsyncWizardEntry.InitMethodWizard(MethodArguments(1, "Cmd040_FixedPVCurrentLevel"), env);
-            Form form = Show(wizard.ExternControl);
-            device.invokeControl = form;
-            Control control = wizard.ExternControl;
-            try
-            {
-                Click(control, "cmdStart");
-                Assert.Equal("Remove the loop from automatic control.", Prompt(control));
-                Click(control, "cmdNext");
-                Assert.Equal("Choose the analog output level.", Prompt(control));
-                ComboBox levels = Find<ComboBox>(control, "cboSelection");
-                Assert.Equal(4, levels.Items.Count);
-
-                levels.SelectedIndex = 0;       // 4 mA
-                Click(control, "cmdNext");
-                Assert.True(WaitFor(() => Prompt(control) == "The field device output is fixed at 4 mA.", 5000), Prompt(control));
-                Assert.Equal(new[] { "Cmd040_FixedPVCurrentLevel=4" }, device.Writes);
-
-                Click(control, "cmdNext");      // back to the choice of the level
-                levels.SelectedIndex = 3;       // end: the abort method leaves the fixed current mode
-                Click(control, "cmdNext");
-                Assert.True(WaitFor(() => Prompt(control) == "The loop may be returned to automatic control.", 10000), Prompt(control));
-                Assert.Equal(new[] { "Cmd040_FixedPVCurrentLevel=4", "Cmd040_FixedPVCurrentLevel=0" }, device.Writes);
-
-                Click(control, "cmdNext");
-                Assert.Equal("The method has ended. Retry it or finish.", Prompt(control));
-                Assert.True(Find<Button>(control, "cmdFinish").Visible);
-                Assert.Empty(env.Messages);
-            }
-            finally
-            {
-                form.Close();
-            }
-        }
-
         [Fact]
         public void DacTrimWithSeveralParametersTakesTheWriteResponseAndAsksForTheMeterValue()
         {

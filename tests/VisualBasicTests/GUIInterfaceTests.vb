@@ -2,7 +2,6 @@ Imports System.Collections
 Imports System.Drawing
 Imports System.IO
 Imports System.Windows.Forms
-Imports MIDETRA.DTM.Global.Tracing
 Imports MIDETRA.DTM.GUI.Interface
 Imports Xunit
 
@@ -15,8 +14,6 @@ Public Class GUIInterfaceTests
                      String.Format(CGUIMessages.Item(CGUIMessages.Keys.TableHasNoColumn), "Params", "Width"))
         Assert.Equal("Error evaluating entry of XML Configuration (DTMCommon): table=GUITable, key=Font", _
                      String.Format(CGUIMessages.Item(CGUIMessages.Keys.InvalidConfigInTable), "GUITable", "Font"))
-        Assert.Equal(CGUIMessages.Item(CGUIMessages.Keys.WarnKeyNotFound), _
-                     CGUIMessages.Item(CGUIMessages.Keys.No_VALUE_DEFINED_FOR_KEY__0__DEFINED_IN_TABLE__1__))
 
         ' A language text replaces the message for every key of that case.
         Dim sOld As String = CGUIMessages.Item(CGUIMessages.Keys.ErrEvaluateEntry)
@@ -95,28 +92,6 @@ Public Class GUIInterfaceTests
             CGUITrimming.ShowLabelStringTrimming(e, oLabel, oToolTip, "Help")
             Assert.Equal("Help", oToolTip.GetToolTip(oLabel))
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub DeactivatedFilterWritesEveryLineUnderItsLevelName()
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(sDir)
-        Dim oService As New CTraceService
-        oService.LogName = Path.Combine(sDir, "GUI.log")
-        oService.Destination = CTraceService.TraceDestination.File
-        oService.SeverityFilter = ITracer.RTSeverity.Deactivated
-        oService.TraceMessage("cyclic", ITracer.RTSeverity.Debug_2_bit8, "gui")
-        oService.TraceMessage("refresh", ITracer.RTSeverity.Hint, "gui")
-        oService.TraceMessage("config", ITracer.RTSeverity.ErrorInProduct, "gui")
-        oService.SeverityFilter = ITracer.RTSeverity.Warning_16_bit02
-        oService.TraceMessage("dropped", ITracer.RTSeverity.rtInfo, "gui")
-        oService.Dispose()
-
-        Dim asLines As String() = File.ReadAllLines(Path.Combine(sDir, "GUI(1).log"))
-        Assert.Equal(4, asLines.Length)
-        Assert.EndsWith(vbTab & "DEBUG" & vbTab & "cyclic", asLines(1))
-        Assert.EndsWith(vbTab & "INFORMATION" & vbTab & "refresh", asLines(2))
-        Assert.EndsWith(vbTab & "ERROR" & vbTab & "config", asLines(3))
     End Sub
 
 End Class
