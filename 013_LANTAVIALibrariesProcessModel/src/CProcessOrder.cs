@@ -807,8 +807,9 @@ namespace LANTAVIA.Libraries.ProcessModel
                 {
                     result = trigger.DoProcess(m_BlockLists[i].ToString());
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    EventLog.CTraceLog.TraceErrorException(ex);
                 }
                 if (result == CProcessTrigger.eResult.Error)
                 {

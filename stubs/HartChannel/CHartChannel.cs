@@ -37,12 +37,6 @@ namespace HartChannel
 			get { return m_Device; }
 		}
 
-		/// <summary>The open connections (their communication references).</summary>
-		public int ConnectionCount
-		{
-			get { lock (m_Lock) return m_Connections.Count; }
-		}
-
 		/// <summary>Runs the answer after the answers before it, on another thread.</summary>
 		private void Later(Action aAnswer)
 		{

@@ -80,12 +80,6 @@ namespace HartChannel
 		/// <summary>How many of the next commands the device answers busy, without doing them.</summary>
 		public int BusyAnswers { get; set; }
 
-		/// <summary>The command numbers the device answers.</summary>
-		public ICollection<byte> CommandNumbers
-		{
-			get { return m_Commands.Keys; }
-		}
-
 		public byte ManufacturerId
 		{
 			get { return (byte)ValueOrZero("MANUFACTURER_ID"); }
