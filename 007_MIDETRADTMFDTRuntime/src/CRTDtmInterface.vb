@@ -266,7 +266,7 @@ Public Class CRTDtmInterface
 
     Protected Overridable Function IDtm_SetCommunication(ByVal communication As IFdtCommunication) As Boolean
         If m_FdtState < RTDtmFdtState.dfsConfigured OrElse m_FdtState >= RTDtmFdtState.dfsAborting Then
-            RTContext.LogErrorMessage(RTContext.GetRuntimeDictionaryMessage("operation_invalid_fdt_state"))
+            RTContext.LogErrorMessage(String.Format(RTContext.GetRuntimeDictionaryMessage("operation_invalid_fdt_state"), "SetCommunication"))
             Return False
         End If
         RTContext.Communicator.FdtCommunication = communication
