@@ -240,6 +240,23 @@ namespace CSharpTests
             Assert.Equal(2, ReadTable(table).Count);
             Directory.Delete(appPath, true);
         }
+
+        [Fact]
+        public void ArchiveSettingsDialogTakesItsLabelsFromTheShippedDictionaryOfTheLanguage()
+        {
+            List<string> errors = new List<string>();
+            using (ctl_Archive archive = StartArchive(ShippedAppPath(), new TestEnvironment(ShippedAppPath()), errors))
+            {
+                archive.SetLanguage("deu");
+                Form settings = (Form)typeof(ctl_Archive).GetField("m_FrmSettings", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(archive);
+                Assert.Equal("Trennzeichen", Find<Label>(settings, "lb_Separator").Text);
+                Assert.Equal("Abbrechen", Find<Button>(settings, "bt_Cancel").Text);
+                Assert.Equal("MS Access", Find<GroupBox>(settings, "gbArchiveAccess").Text);
+                Assert.Equal("Pfad der Datenbank", Find<Label>(settings, "lb_DatabasePath").Text);
+                Assert.Equal("Verbindungszeichenfolge", Find<Label>(settings, "lb_ConString").Text);
+            }
+            Assert.Empty(errors);
+        }
         #endregion
     }
 }
