@@ -655,8 +655,10 @@ Public Class CDtmServer
         bDatasetChanged = MyBase.ExecuteCompleted(aAsyncCommandList, aResult)
         ' The order's transaction ends with its command list: its client is told, the connection released.
         If aProgress IsNot Nothing Then IDeviceProvider_OnTransactionDone(aProgress)
-        ' A group read or write that a GUI asked for under its own invoke id ends for that GUI.
+        ' A group read or write that a GUI asked for under its own invoke id ends for that GUI,
+        ' after the GUIs have taken up the values read.
         If m_GuiObserver IsNot Nothing AndAlso bGuiGroup Then
+            If Not bWrite Then GUIEvent(IGUIObserver.GuiManEventType.DataArrived)
             For Each Gui As IGUIObserver In m_GuiObserver.RegisteredGuis
                 If Gui.InvokeId <> String.Empty AndAlso Gui.InvokeId = strClientInvokeId Then Gui.GUIEvent(If(bWrite, IGUIObserver.GuiManEventType.DoneWriteNodeParameter, IGUIObserver.GuiManEventType.DoneReadNodeParameter), strClientInvokeId)
             Next

@@ -295,4 +295,27 @@ Public Class GuiTests
         End Using
     End Sub
 
+    ''' <summary>The values in the grid's value column, row by row.</summary>
+    Private Shared Function ShownValues(ByVal aGrid As C1.Win.C1FlexGrid.C1FlexGrid) As String()
+        Dim Shown As New List(Of String)
+        For Row As Integer = aGrid.Rows.Fixed To aGrid.Rows.Count - 1
+            Shown.Add(Convert.ToString(aGrid(Row, "Value")))
+        Next
+        Return Shown.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub TheGridShowsTheValuesReadAsSoonAsTheReadEnds()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Device As HartChannel.CHartDevice = ConnectDevice(Gui)
+            Device.SetValue("PV_URV", 222.5) : Device.SetValue("PV_LRV", -7.5) : Device.SetValue("DAMPING", 4.0)
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
+            EditCell(Grid, Grid.Rows.Count - 1, "5")
+            Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
+            Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
+            WaitFor(Function() Not Read.Pushed)
+            Assert.Equal(New String() {"222.500", "-7.500", "4.00"}, ShownValues(Grid))
+        End Using
+    End Sub
+
 End Class
