@@ -389,6 +389,9 @@ namespace LANTAVIA.Libraries.ProcessModel
                 isSaved = provider.SaveValue(this, newValue);
             }
 
+            // a value without a unit of its own (an edit, a value from text) keeps the tag's unit
+            if (newValue.RefUnit.Length == 0)
+                newValue.SetRefUnit(m_Value.RefUnit);
             m_Value = newValue;
 
             if (notifyChange)

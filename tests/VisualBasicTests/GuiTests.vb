@@ -318,4 +318,16 @@ Public Class GuiTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AValueEditedInTheGridKeepsItsUnit()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
+            Dim Row As Integer = Grid.Rows.Count - 1
+            Assert.Equal("s", Convert.ToString(Grid(Row, "Unit")))
+            EditCell(Grid, Row, "5")
+            Assert.Equal("s", Gui.DataServer.Mirror.GetParameter("DAMPING").Unit)
+            Assert.Equal("s", Convert.ToString(Grid(Row, "Unit")))
+        End Using
+    End Sub
+
 End Class
