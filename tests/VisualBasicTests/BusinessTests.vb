@@ -151,11 +151,11 @@ Public Class BusinessTests
 
     <Fact>
     Public Sub RangeValuesFollowTheUnitParameterTheyDependOnWhenItChanges()
-        ' PV_URV's unit is the depend "&PV_UNIT"; PV_URV is not in the group read.
+        ' PV_URV's unit is the depend "&PV_UNIT.proc" (the name of the unit code); PV_URV is not in the group read.
         Dim Dtm As CShippedDeviceDtm = ReadProcessGroup(NewDevice())
         Assert.Equal("12", CStr(Dtm.GetInstanceParameter("PV_UNIT").Value))
-        Assert.Equal("12", Dtm.GetInstanceParameter("PV_URV").Unit)
-        Assert.Equal("12", Dtm.GetInstanceParameter("PV_LRV").Unit)
+        Assert.Equal("kPa", Dtm.GetInstanceParameter("PV_URV").Unit)
+        Assert.Equal("kPa", Dtm.GetInstanceParameter("PV_LRV").Unit)
     End Sub
 
     <Fact>

@@ -330,4 +330,22 @@ Public Class GuiTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UnitsShowByTheirNames()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            ' 7 is the HART unit code of bar.
+            ConnectDevice(Gui).SetValue("PV_UNIT", 7)
+            Dim Tree As TreeView = Gui.Find(Of TreeView)()
+            Tree.SelectedNode = Tree.Nodes(0).Nodes(1)
+            Application.DoEvents()
+            Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
+            Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
+            WaitFor(Function() Not Read.Pushed)
+            ' The group "Process value": PV, whose unit is the depend "&PV_UNIT.proc", then PV_UNIT.
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = Gui.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)()
+            Assert.Equal("bar", Convert.ToString(Grid(Grid.Rows.Fixed + 1, "Value")))
+            Assert.Equal("bar", Convert.ToString(Grid(Grid.Rows.Fixed, "Unit")))
+        End Using
+    End Sub
+
 End Class
