@@ -472,18 +472,38 @@ Public Class CRTXmlHelpers
     End Function
 
     ''' <summary>
+    ''' The prefixes of a document. A prefix that the document does not declare stands for a
+    ''' namespace of its own that no node of the document is in, so a path through it selects
+    ''' nothing: an optional element that the writer left out together with its prefix, as the
+    ''' application id of a function call.
+    ''' </summary>
+    Private Class CDocumentNamespaceManager
+        Inherits XmlNamespaceManager
+
+        Public Sub New(ByVal aNameTable As XmlNameTable)
+            MyBase.New(aNameTable)
+        End Sub
+
+        Public Overrides Function LookupNamespace(ByVal aPrefix As String) As String
+            Dim strNamespace As String = MyBase.LookupNamespace(aPrefix)
+            If strNamespace Is Nothing Then Return "undeclared:" & aPrefix
+            Return strNamespace
+        End Function
+    End Class
+
+    ''' <summary>
     ''' A namespace manager knowing every prefix declared in the node's document.
     ''' </summary>
     Private Shared Function CreateNamespaceManager(ByVal aNode As XmlNode) As XmlNamespaceManager
         Dim Doc As XmlDocument = If(TypeOf aNode Is XmlDocument, CType(aNode, XmlDocument), aNode.OwnerDocument)
-        Dim Mgr As New XmlNamespaceManager(Doc.NameTable)
+        Dim Mgr As New CDocumentNamespaceManager(Doc.NameTable)
         If Doc Is Nothing OrElse Doc.DocumentElement Is Nothing Then Return Mgr
         Dim Elements As New ArrayList
         Elements.Add(Doc.DocumentElement)
         Elements.AddRange(Doc.DocumentElement.GetElementsByTagName("*").Cast(Of Object)().ToArray())
         For Each Element As XmlElement In Elements
             For Each Attr As XmlAttribute In Element.Attributes
-                If Attr.Prefix = "xmlns" AndAlso Mgr.LookupNamespace(Attr.LocalName) Is Nothing Then
+                If Attr.Prefix = "xmlns" AndAlso Not Mgr.HasNamespace(Attr.LocalName) Then
                     Mgr.AddNamespace(Attr.LocalName, Attr.Value)
                 End If
             Next

@@ -348,4 +348,24 @@ Public Class GuiTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheGuiOpensOnTheFunctionCallAsTheStartWritesIt()
+        ' examples/FdtFrame names no application id, so it declares no appId prefix.
+        Const FUNCTION_CALL As String = "<FDT xmlns:func=""x-schema:DTMFunctionCallSchema.xml"" xmlns:ops=""x-schema:FDTOperationPhaseSchema.xml"">" &
+            "<FDTFunctionCall func:functionId=""1"" ops:operationPhase=""engineering""/></FDT>"
+        Dim Dtm As New CShippedDeviceDtm
+        ConfigureAsFrame(Dtm, New CTestContainer)
+        Dim FunctionCall As New CRTFunctionCall
+        Assert.True(FunctionCall.ReadXML(FUNCTION_CALL, Dtm.RTContext))
+        Assert.Equal(ONLINE_PARAMETER, FunctionCall.FunctionId)
+        Dim Control As New CDtmActiveXInterface
+        Using Window As New Form
+            Window.Controls.Add(Control)
+            Window.Show()
+            Assert.True(CType(Control, IDtmActiveXControl).Init("{GUI-1}", FUNCTION_CALL, Dtm))
+            Application.DoEvents()
+            Assert.True(Control.PrepareToRelease())
+        End Using
+    End Sub
+
 End Class
