@@ -295,4 +295,77 @@ Public Class GuiTests
         End Using
     End Sub
 
+    ''' <summary>The values in the grid's value column, row by row.</summary>
+    Private Shared Function ShownValues(ByVal aGrid As C1.Win.C1FlexGrid.C1FlexGrid) As String()
+        Dim Shown As New List(Of String)
+        For Row As Integer = aGrid.Rows.Fixed To aGrid.Rows.Count - 1
+            Shown.Add(Convert.ToString(aGrid(Row, "Value")))
+        Next
+        Return Shown.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub TheGridShowsTheValuesReadAsSoonAsTheReadEnds()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Device As HartChannel.CHartDevice = ConnectDevice(Gui)
+            Device.SetValue("PV_URV", 222.5) : Device.SetValue("PV_LRV", -7.5) : Device.SetValue("DAMPING", 4.0)
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
+            EditCell(Grid, Grid.Rows.Count - 1, "5")
+            Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
+            Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
+            WaitFor(Function() Not Read.Pushed)
+            Assert.Equal(New String() {"222.500", "-7.500", "4.00"}, ShownValues(Grid))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AValueEditedInTheGridKeepsItsUnit()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = RangeAndOutputGrid(Gui)
+            Dim Row As Integer = Grid.Rows.Count - 1
+            Assert.Equal("s", Convert.ToString(Grid(Row, "Unit")))
+            EditCell(Grid, Row, "5")
+            Assert.Equal("s", Gui.DataServer.Mirror.GetParameter("DAMPING").Unit)
+            Assert.Equal("s", Convert.ToString(Grid(Row, "Unit")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnitsShowByTheirNames()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            ' 7 is the HART unit code of bar.
+            ConnectDevice(Gui).SetValue("PV_UNIT", 7)
+            Dim Tree As TreeView = Gui.Find(Of TreeView)()
+            Tree.SelectedNode = Tree.Nodes(0).Nodes(1)
+            Application.DoEvents()
+            Dim Read As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.ReadParameter.ToString())
+            Assert.True(PickToolBarEntry(Gui, ToolBarButtons.ReadParameter, 1))
+            WaitFor(Function() Not Read.Pushed)
+            ' The group "Process value": PV, whose unit is the depend "&PV_UNIT.proc", then PV_UNIT.
+            Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = Gui.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)()
+            Assert.Equal("bar", Convert.ToString(Grid(Grid.Rows.Fixed + 1, "Value")))
+            Assert.Equal("bar", Convert.ToString(Grid(Grid.Rows.Fixed, "Unit")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheGuiOpensOnTheFunctionCallAsTheStartWritesIt()
+        ' examples/FdtFrame names no application id, so it declares no appId prefix.
+        Const FUNCTION_CALL As String = "<FDT xmlns:func=""x-schema:DTMFunctionCallSchema.xml"" xmlns:ops=""x-schema:FDTOperationPhaseSchema.xml"">" &
+            "<FDTFunctionCall func:functionId=""1"" ops:operationPhase=""engineering""/></FDT>"
+        Dim Dtm As New CShippedDeviceDtm
+        ConfigureAsFrame(Dtm, New CTestContainer)
+        Dim FunctionCall As New CRTFunctionCall
+        Assert.True(FunctionCall.ReadXML(FUNCTION_CALL, Dtm.RTContext))
+        Assert.Equal(ONLINE_PARAMETER, FunctionCall.FunctionId)
+        Dim Control As New CDtmActiveXInterface
+        Using Window As New Form
+            Window.Controls.Add(Control)
+            Window.Show()
+            Assert.True(CType(Control, IDtmActiveXControl).Init("{GUI-1}", FUNCTION_CALL, Dtm))
+            Application.DoEvents()
+            Assert.True(Control.PrepareToRelease())
+        End Using
+    End Sub
+
 End Class
