@@ -191,13 +191,14 @@ Public Class CZenvitecGroupDesc
     End Function
 
     ''' <summary>
-    ''' The position of the parameter among the items, which orders its upload; Nothing when the
-    ''' parameter is no item of this group.
+    ''' The key that orders the parameter's upload, unique over the tree: the group's row in the
+    ''' tree, the parameter's position among the items and 0 (the parameters it pulls in follow it
+    ''' with 1, 2, ...); Nothing when the parameter is no item of this group.
     ''' </summary>
     Public Function UploadOrder(ByVal astrName As String) As Integer()
         Dim lnIndex As Integer = FindParameterItem(astrName)
         If lnIndex = -1 Then Return Nothing
-        Return New Integer() {lnIndex}
+        Return New Integer() {m_nRow, lnIndex, 0}
     End Function
 
     ''' <summary>

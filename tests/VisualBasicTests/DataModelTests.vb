@@ -166,7 +166,8 @@ Public Class DataModelTests
         Assert.Equal("2", oGroup.GetItemAccessClass(1, "LOCKED"))
         Assert.Equal("3", oGroup.GetAccessClass("LOCKED"))
         Assert.Equal("5", oGroup.GetGroupID(0))
-        Assert.Equal(New Integer() {1}, oGroup.UploadOrder("P1"))
+        ' the group's row in the tree, the position among the items, 0
+        Assert.Equal(New Integer() {0, 1, 0}, oGroup.UploadOrder("P1"))
         ' a parameter row is no group
         Assert.False(oGroup.Open("2"))
     End Sub
