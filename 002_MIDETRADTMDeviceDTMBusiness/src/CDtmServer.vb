@@ -1108,9 +1108,9 @@ Public Class CDtmServer
     Public Function TriggerUpDownload(ByVal astrInvokeId As String, ByVal astrParameterPath As String, ByVal abDownload As Boolean) As Boolean
         Dim aCommandList As CAsyncCommandList = Nothing
         If abDownload Then
-            aCommandList = GetWriteValidatedCommandList(astrInvokeId, String.Empty, True)
+            aCommandList = GetWriteValidatedCommandList(astrInvokeId, astrParameterPath, True)
         Else
-            aCommandList = GetReadValidatedCommandList(astrInvokeId, String.Empty, True)
+            aCommandList = GetReadValidatedCommandList(astrInvokeId, astrParameterPath, True)
         End If
         If aCommandList Is Nothing Then Return False
 

@@ -283,11 +283,12 @@ Namespace DataModel
 
         ''' <summary>
         ''' A read (upload) or write (download) order over the parameters of a group path, with the
-        ''' validation of its direction and the progress reported under the invoke id. Nothing when
-        ''' the path gives no parameters.
+        ''' validation of its direction and the progress reported under the invoke id; a frame's
+        ''' up- or download (abUpDownload) is complete and without validation. Nothing when the path
+        ''' gives no parameters.
         ''' </summary>
         Private Function CreateGroupOrder(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abChilds As Boolean, _
-                                         ByVal abWrite As Boolean, ByVal aProgress As IWorkProgress) As COrder
+                                         ByVal abWrite As Boolean, ByVal aProgress As IWorkProgress, Optional ByVal abUpDownload As Boolean = False) As COrder
             Dim aTags As CProcessTagList
             If abWrite Then
                 aTags = BuildLoadList(astrGroupPath, CGroup.eTransDirection.otDownload, abChilds)
@@ -306,8 +307,8 @@ Namespace DataModel
             If aProgress Is Nothing Then aProgress = New CCommunicationProgress(astrInvokeId)
             Dim nValidate As COrder.eValidateType = COrder.eValidateType.voRead
             If abWrite Then nValidate = COrder.eValidateType.voWrite
-            If ValidationSuppressed Then nValidate = COrder.eValidateType.voNone
-            aOrder.TransArguments = COrder.PackTransArgs(nValidate, astrGroupPath = String.Empty, False, aProgress)
+            If ValidationSuppressed OrElse abUpDownload Then nValidate = COrder.eValidateType.voNone
+            aOrder.TransArguments = COrder.PackTransArgs(nValidate, abUpDownload OrElse astrGroupPath = String.Empty, False, aProgress)
             Return aOrder
         End Function
 
@@ -320,12 +321,32 @@ Namespace DataModel
             End Get
         End Property
 
+        ''' <summary>
+        ''' The order of a frame's upload or download of a group path, which the data server runs
+        ''' itself as the frame's transaction (the online parameters, for complete orders). It has
+        ''' no validation phase, so that the frame's transaction ends with it. Done, it comes back
+        ''' to the mirror as an asynchronous order does, which takes over its values, and then ends
+        ''' the data server's pending transaction.
+        ''' </summary>
+        Private Function CreateUpDownloadOrder(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abChilds As Boolean, _
+                                               ByVal abWrite As Boolean) As COrder
+            Dim aOrder As COrder = CreateGroupOrder(astrInvokeId, astrGroupPath, abChilds, abWrite, Nothing, True)
+            If aOrder Is Nothing Then Return Nothing
+            aOrder.ServerCallback = AddressOf AsyncCallbackProcessOrder
+            Dim aDeviceProvider As IDeviceProvider = TryCast(m_Provider, IDeviceProvider)
+            aOrder.Client = New CProcessOrderClient(Nothing, _
+                Sub(aDone As CProcessOrder, aClient As IProcessObject)
+                    If aDeviceProvider IsNot Nothing Then aDeviceProvider.CancelPendingTransaction(CType(aDone, COrder))
+                End Sub)
+            Return aOrder
+        End Function
+
         Public Function GetReadGroupValidatedOrder(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abReadChilds As Boolean) As COrder
-            Return CreateGroupOrder(astrInvokeId, astrGroupPath, abReadChilds, False, Nothing)
+            Return CreateUpDownloadOrder(astrInvokeId, astrGroupPath, abReadChilds, False)
         End Function
 
         Public Function GetWriteGroupValidatedOrder(ByVal astrInvokeId As String, ByVal astrGroupPath As String, ByVal abWriteChilds As Boolean) As COrder
-            Return CreateGroupOrder(astrInvokeId, astrGroupPath, abWriteChilds, True, Nothing)
+            Return CreateUpDownloadOrder(astrInvokeId, astrGroupPath, abWriteChilds, True)
         End Function
 
         ''' <summary>

@@ -1,0 +1,91 @@
+Imports System.IO
+Imports System.Threading
+Imports Jigfdt.Fdt100
+Imports HartChannel
+Imports Xunit
+
+''' <summary>
+''' Upload of the device DTM as a frame runs it, through
+''' IDtmOnlineParameter, on the shipped XMLData and the frame's HART
+''' channel stand-in.
+''' </summary>
+Public Class OnlineParameterTests
+
+    ''' <summary>The frame's container, keeping the progress, audit trail, errors and ends it is told of.</summary>
+    Private Class COnlineContainer
+        Inherits CTestContainer
+        Implements IFdtContainer
+        Public ReadOnly Events As New System.Collections.Concurrent.ConcurrentQueue(Of String)
+        Private Sub KeepProgress(systemTag As String, title As String, percent As Short, show As Boolean) Implements IFdtContainer.OnProgress
+            Events.Enqueue("progress " & percent)
+        End Sub
+        Private Sub KeepAuditTrailEvent(systemTag As String, auditTrailEvent As String) Implements IFdtContainer.OnAuditTrailEvent
+            Events.Enqueue("audit " & auditTrailEvent)
+        End Sub
+        Private Sub KeepUploadEnd(invokeId As String, success As Boolean) Implements IFdtContainer.OnUploadFinished
+            Events.Enqueue("upload " & invokeId & "=" & success.ToString())
+        End Sub
+        Private Sub KeepDownloadEnd(invokeId As String, success As Boolean) Implements IFdtContainer.OnDownloadFinished
+            Events.Enqueue("download " & invokeId & "=" & success.ToString())
+        End Sub
+        Private Sub KeepError(systemTag As String, errorMessage As String) Implements IFdtContainer.OnErrorMessage
+            Events.Enqueue("error " & errorMessage)
+        End Sub
+        ''' <summary>The end of the up- or download under the invoke id, waited for.</summary>
+        Public Function Finished(astrInvokeId As String) As String
+            Dim Until As Date = Date.Now.AddSeconds(20)
+            While Date.Now < Until
+                For Each strEvent As String In Events
+                    If strEvent.EndsWith(" " & astrInvokeId & "=True") OrElse strEvent.EndsWith(" " & astrInvokeId & "=False") Then Return strEvent
+                Next
+                Thread.Sleep(10)
+            End While
+            Return String.Empty
+        End Function
+    End Class
+
+    ''' <summary>The device of the frame's HART channel with the values of the issue.</summary>
+    Private Shared Function NewDevice() As CHartDevice
+        Dim Device As New CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+        Device.SetValue("TAG", "LT-552")
+        Device.SetValue("PV", 3.875)
+        Device.SetValue("PV_UNIT", 45)
+        Device.SetValue("PV_URV", 7.5)
+        Device.SetValue("DAMPING", 1.5)
+        Return Device
+    End Function
+
+    Private Shared Function OnlineDtm(aDevice As CHartDevice, aContainer As COnlineContainer) As CShippedDeviceDtm
+        Dim Dtm As New CShippedDeviceDtm
+        aContainer.Dtms("DTM_1") = Dtm
+        ConfigureAsFrame(Dtm, aContainer)
+        Assert.True(CType(Dtm, IDtm).SetCommunication(New CHartChannel(aDevice)))
+        Return Dtm
+    End Function
+
+    <Fact>
+    Public Sub UploadReadsTheDeviceOrOneGroupIntoTheInstance()
+        Dim Device As CHartDevice = NewDevice()
+        Dim Container As New COnlineContainer
+        Dim Dtm As CShippedDeviceDtm = OnlineDtm(Device, Container)
+        Dim Online As IDtmOnlineParameter = Dtm
+        Assert.True(Online.Upload("{UP-1}", ""))
+        Assert.Equal("upload {UP-1}=True", Container.Finished("{UP-1}"))
+        Assert.Equal("LT-552", CStr(Dtm.GetInstanceParameter("TAG").Value).Trim())
+        Assert.Equal(3.875, CDbl(Dtm.GetInstanceParameter("PV").Value))
+        Assert.Equal(7.5, CDbl(Dtm.GetInstanceParameter("PV_URV").Value))
+        Assert.Equal(1.5, CDbl(Dtm.GetInstanceParameter("DAMPING").Value))
+        Assert.Contains("progress 100", Container.Events)
+        ' The audit trail records the start and the end of the upload.
+        Assert.Equal(2, Container.Events.Where(Function(e) e.StartsWith("audit ") AndAlso e.Contains("eventDescriptor=""Upload""")).Count())
+
+        ' One group ($DIR_PROCESS): its parameters only.
+        Device.SetValue("PV", 4.25)
+        Device.SetValue("TAG", "LT-553")
+        Assert.True(Online.Upload("{UP-2}", "/3"))
+        Assert.Equal("upload {UP-2}=True", Container.Finished("{UP-2}"))
+        Assert.Equal(4.25, CDbl(Dtm.GetInstanceParameter("PV").Value))
+        Assert.Equal("LT-552", CStr(Dtm.GetInstanceParameter("TAG").Value).Trim())
+    End Sub
+
+End Class
