@@ -212,10 +212,14 @@ Public MustInherit Class CDtmCommand
     ''' <summary>
     ''' The status of the finished transaction. A transaction the channel did not answer
     ''' (any code but cecNone) gives the command a communication error status with the text of
-    ''' the device dictionary; an answered one keeps the status its response gave.
+    ''' the device dictionary; an answered one keeps the status its response gave, and one the
+    ''' device refused (cecDtmSpecific) is told to the frame with the text of its response.
     ''' </summary>
     Public Overridable Sub EvaluateTransactionStatusCode(ByVal aStatusCode As CRTCommPacket.RTCommErrorCode)
-        If aStatusCode = CRTCommPacket.RTCommErrorCode.cecNone Then Return
+        If aStatusCode = CRTCommPacket.RTCommErrorCode.cecNone Then
+            If m_CommError = CRTCommPacket.RTCommErrorCode.cecDtmSpecific Then m_RTContext.LogErrorMessage(m_Command.ResponseCode.ErrorText)
+            Return
+        End If
         m_CommError = aStatusCode
         Dim ErrorText As String = String.Empty
         Dim DataModel As CDtmDataModel = TryCast(m_RTContext.DataModel, CDtmDataModel)

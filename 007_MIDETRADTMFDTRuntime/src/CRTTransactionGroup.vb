@@ -130,7 +130,8 @@ Public Class CRTTransactionGroup
 
     ''' <summary>
     ''' Sends the requests. aLockDataSet holds the data set lock and aOpenConnection a connection
-    ''' for the execution; aAbortOnError drops the remaining commands after the first failure;
+    ''' for the execution; aAbortOnError drops the remaining commands after the first failure or
+    ''' refusal (a command answered with a CommError) and ends with tgsError;
     ''' a non-empty audit trail text records the execution as one audit sequence. Without aAsync
     ''' the call returns after the end.
     ''' </summary>
@@ -218,6 +219,9 @@ Public Class CRTTransactionGroup
                     If Transaction.StatusCode <> CRTCommPacket.RTCommErrorCode.cecNone Then
                         bAnyError = True
                         If Transaction.IsConnectionError Then bDisturbed = True
+                    ElseIf m_bAbortOnError AndAlso Transaction.Command.CommError <> CRTCommPacket.RTCommErrorCode.cecNone Then
+                        ' The device answered and refused the command.
+                        bAnyError = True
                     End If
                 End If
             Next

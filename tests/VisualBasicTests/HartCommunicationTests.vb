@@ -182,8 +182,9 @@ Public Class HartCommunicationTests
         Dim Setup As New CSetup(Device)
         Dim Write As CCommand = Setup.CommandFor("MESSAGE", CCommand.eType.ctWrite)
         Write.SetValue(Write.FindServerKey("MESSAGE"), New CProcessValue("NEW MESSAGE", TypeCode.String))
-        ' The device answered: the exchange succeeds, the command carries the device's refusal.
-        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute(Setup.Factory.CreateCommandObject(Write, True, Setup.Context, Nothing)))
+        ' The device answered and refused: the execution, which stops at a refusal, fails; the
+        ' command carries the device's refusal.
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsError, Setup.Execute(Setup.Factory.CreateCommandObject(Write, True, Setup.Context, Nothing)))
         Assert.True(Write.ResponseCode.IsFailed)
         Assert.Equal(CByte(7), Write.Status.ResponseCodes(0))
         Assert.Equal("", CStr(Device.GetValue("MESSAGE")))
@@ -205,7 +206,7 @@ Public Class HartCommunicationTests
         Assert.Equal(42.25F, CSng(ValueOf(Process, "PV")))
         ' One busy answer more than retries: the busy answer is the command's response.
         Device.BusyAnswers = 3
-        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsOK, Setup.Execute(Command))
+        Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsError, Setup.Execute(Command))
         Assert.Equal(CByte(CHartDevice.RC_BUSY), Process.Status.ResponseCodes(0))
         Assert.Equal(0, Device.BusyAnswers)
     End Sub

@@ -5,9 +5,8 @@ Imports HartChannel
 Imports Xunit
 
 ''' <summary>
-''' Upload of the device DTM as a frame runs it, through
-''' IDtmOnlineParameter, on the shipped XMLData and the frame's HART
-''' channel stand-in.
+''' Upload and download of the device DTM as a frame runs them, through IDtmOnlineParameter,
+''' on the shipped XMLData and the frame's HART channel stand-in.
 ''' </summary>
 Public Class OnlineParameterTests
 
@@ -86,6 +85,41 @@ Public Class OnlineParameterTests
         Assert.Equal("upload {UP-2}=True", Container.Finished("{UP-2}"))
         Assert.Equal(4.25, CDbl(Dtm.GetInstanceParameter("PV").Value))
         Assert.Equal("LT-552", CStr(Dtm.GetInstanceParameter("TAG").Value).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub DownloadWritesTheInstanceOrOneGroupIntoTheDeviceUnlessItIsWriteProtected()
+        Dim Device As CHartDevice = NewDevice()
+        Dim Container As New COnlineContainer
+        Dim Dtm As CShippedDeviceDtm = OnlineDtm(Device, Container)
+        Dim Online As IDtmOnlineParameter = Dtm
+        Assert.True(Online.Upload("{UP-1}", ""))
+        Assert.Equal("upload {UP-1}=True", Container.Finished("{UP-1}"))
+        Dtm.GetInstanceParameter("TAG").ValueFromString("FT-7")
+        Dtm.GetInstanceParameter("DAMPING").ValueFromString("2.5")
+        Assert.True(Online.Download("{DOWN-1}", ""))
+        Assert.Equal("download {DOWN-1}=True", Container.Finished("{DOWN-1}"))
+        Assert.Equal("FT-7", CStr(Device.GetValue("TAG")))
+        Assert.Equal(2.5F, CSng(Device.GetValue("DAMPING")))
+        Assert.Equal(2, Container.Events.Where(Function(e) e.StartsWith("audit ") AndAlso e.Contains("eventDescriptor=""Download""")).Count())
+
+        ' One group ($DIR_RANGE): its parameters only.
+        Dtm.GetInstanceParameter("TAG").ValueFromString("FT-8")
+        Dtm.GetInstanceParameter("DAMPING").ValueFromString("3")
+        Assert.True(Online.Download("{DOWN-2}", "/4"))
+        Assert.Equal("download {DOWN-2}=True", Container.Finished("{DOWN-2}"))
+        Assert.Equal(3.0F, CSng(Device.GetValue("DAMPING")))
+        Assert.Equal("FT-7", CStr(Device.GetValue("TAG")))
+
+        ' A write-protected device refuses the write: the download fails and the frame is told
+        ' why. (Errors go to the frame only, not into a message box.)
+        Dtm.RTContext.FDTContainer.LogErrorsMode = MIDETRA.DTM.FDT.Runtime.CRTFdtContainerInterface.RTLogErrorsMode.lemLogAll
+        Device.SetValue("WRITE_PROTECT", 1)
+        Dtm.GetInstanceParameter("DAMPING").ValueFromString("4")
+        Assert.True(Online.Download("{DOWN-3}", "/4"))
+        Assert.Equal("download {DOWN-3}=False", Container.Finished("{DOWN-3}"))
+        Assert.Contains("error In write protect mode", Container.Events)
+        Assert.Equal(3.0F, CSng(Device.GetValue("DAMPING")))
     End Sub
 
 End Class

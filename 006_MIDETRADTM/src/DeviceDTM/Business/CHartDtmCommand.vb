@@ -42,7 +42,8 @@ Public Class CHartDtmCommand
 
     ''' <summary>
     ''' True when the device answered this command, whatever its command response: that one
-    ''' reaches the caller through the command's status (a busy answer to be sent again gives False
+    ''' reaches the caller through the command's status, and a refusal (a failed command response)
+    ''' leaves cecDtmSpecific as the command's CommError (a busy answer to be sent again gives False
     ''' with cecBusy). The response data are read only when the command response is not a failure
     ''' (a warning still carries them); missing bytes of an optional block mark the parameters as
     ''' not sent.
@@ -69,9 +70,8 @@ Public Class CHartDtmCommand
         Dim Code As CResponseCode = Command.ResponseCode
         ' A busy device (the database's DEVICE_BUSY class) gets the command again.
         If RetryWhenBusy(Code.Class = CProcessTagErrorCode.eClass.DeviceBusy) Then Return False
-        If Code Is CResponseCode.Empty Then
-            If Packet.CommandResponse <> 0 Then Return True
-        ElseIf Code.IsFailed Then
+        If (Code Is CResponseCode.Empty AndAlso Packet.CommandResponse <> 0) OrElse (Code IsNot CResponseCode.Empty AndAlso Code.IsFailed) Then
+            CommError = CRTCommPacket.RTCommErrorCode.cecDtmSpecific
             Return True
         End If
 
