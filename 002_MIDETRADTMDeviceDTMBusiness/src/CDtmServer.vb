@@ -768,9 +768,9 @@ Public Class CDtmServer
 
         With RtContext.DtmInterface.InQueue
             If m_ClientTransactions.ContainsKey(aProgress.InvokeId) Then
-                ' bDone is False only when the transfer was aborted during the Down phase; the client
-                ' reads its extra data as 'interrupted'.
-                Dim bDone As Boolean = ((aProgress.State = CCommunicationProgress.eState.Aborting AndAlso aProgress.Phase = CCommunicationProgress.ePhase.Down) = False)
+                ' bDone is False when the transfer did not succeed (no device, lost connection); the
+                ' client reads its extra data as 'interrupted'.
+                Dim bDone As Boolean = (aProgress.State = CCommunicationProgress.eState.cpSucceeded)
                 Dim clientTransaction As CClientTransaction = DirectCast(m_ClientTransactions.Item(aProgress.InvokeId), CClientTransaction)
                 ' The client entry is removed before the client is notified, so the same
                 ' invoke id can be reused from inside OnProcessFinished.

@@ -76,6 +76,9 @@ namespace LANTAVIA.Libraries.ProcessModel
 					CTraceLog.TraceErrorCC(EventLog, "The process does not support any asynchronous communication");				
 				else if (state==CProcessOrder.eState.osFailed)
 					CTraceLog.TraceErrorCC(EventLog, "Unknown error at DoProcessOrder");								
+				// an order reported done before it was refused is not waited for
+				if (isSync)
+					m_SyncQueue.TryWaitObject();
 				return false;	
 			}
 
@@ -101,12 +104,9 @@ namespace LANTAVIA.Libraries.ProcessModel
 			if (order.State==CProcessOrder.eState.osProcFailed)
 				CTraceLog.TraceErrorCC(EventLog, "Error reading process data");
 			
+			// a failed or canceled order ends the wait too
 			if (order.IsSynchron)
-			{
-				bool isError=order.IsCanceled || order.IsFailed;
-				if (!isError)
-					m_SyncQueue.AddOrder(order);
-			}
+				m_SyncQueue.AddOrder(order);
 			else
 			{
 				order.Invoke();				

@@ -1,12 +1,15 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Threading.Tasks
+Imports System.Xml
 Imports Jigfdt.Fdt100
 Imports HartChannel
 Imports Xunit
 
 ''' <summary>
-''' Upload and download of the device DTM as a frame runs them, through IDtmOnlineParameter,
-''' on the shipped XMLData and the frame's HART channel stand-in.
+''' Upload, download and online compare of the device DTM as a frame runs them, through
+''' IDtmOnlineParameter and IDtmOnlineDiagnosis, on the shipped XMLData and the frame's HART
+''' channel stand-in.
 ''' </summary>
 Public Class OnlineParameterTests
 
@@ -120,6 +123,20 @@ Public Class OnlineParameterTests
         Assert.Equal("download {DOWN-3}=False", Container.Finished("{DOWN-3}"))
         Assert.Contains("error In write protect mode", Container.Events)
         Assert.Equal(3.0F, CSng(Device.GetValue("DAMPING")))
+    End Sub
+
+    <Fact>
+    Public Sub OnlineCompareOfADeviceThatDoesNotAnswerEndsWithACommunicationError()
+        Dim Device As CHartDevice = NewDevice()
+        Device.PollingAddress = 5
+        Dim Dtm As CShippedDeviceDtm = OnlineDtm(Device, New COnlineContainer)
+        ' The compare returns with its answer, not only when a wait runs out.
+        Dim Compare As Task(Of String) = Task.Run(Function() CType(Dtm, IDtmOnlineDiagnosis).OnlineCompare())
+        Assert.True(Compare.Wait(20000))
+        Dim Result As New XmlDocument
+        Result.LoadXml(Compare.Result)
+        Assert.NotNull(Result.SelectSingleNode("/FDT/*[local-name()='CommunicationError']"))
+        Assert.Null(Result.SelectSingleNode("//CompareResult"))
     End Sub
 
 End Class
