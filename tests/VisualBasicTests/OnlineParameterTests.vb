@@ -96,8 +96,7 @@ Public Class OnlineParameterTests
         Dim Container As New COnlineContainer
         Dim Dtm As CShippedDeviceDtm = OnlineDtm(Device, Container)
         Dim Online As IDtmOnlineParameter = Dtm
-        Assert.True(Online.Upload("{UP-1}", ""))
-        Assert.Equal("upload {UP-1}=True", Container.Finished("{UP-1}"))
+        ' A new instance, its date not set.
         Dtm.GetInstanceParameter("TAG").ValueFromString("FT-7")
         Dtm.GetInstanceParameter("DAMPING").ValueFromString("2.5")
         Assert.True(Online.Download("{DOWN-1}", ""))

@@ -39,6 +39,8 @@ Public NotInheritable Class CHartValueCoder
                 Dim DateValue As Date
                 If TypeOf aValue Is Date Then
                     DateValue = CDate(aValue)
+                ElseIf Convert.ToString(aValue, CultureInfo.InvariantCulture).Trim() = String.Empty Then
+                    Return New Byte(2) {}       ' no date set: day, month and year 0
                 Else
                     DateValue = Date.ParseExact(Convert.ToString(aValue, CultureInfo.InvariantCulture).Trim(), DATE_FORMAT, CultureInfo.InvariantCulture)
                 End If
