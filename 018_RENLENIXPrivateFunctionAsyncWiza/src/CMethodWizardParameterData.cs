@@ -125,9 +125,7 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 		/// </summary>
 		public void ApplyReadItemDatas( IReadItemEventArgs a_args )
 		{
-			int[] responseCode = a_args.ResponseCode;
-			m_LastResponseCode = ( responseCode != null && responseCode.Length > 0 ) ? (byte)responseCode[0] : (byte)0;
-			m_strLastResponseCodeText = ( a_args.ResponseCodeText != null ) ? a_args.ResponseCodeText : string.Empty;
+			ApplyResponse( a_args );
 
 			int index = 0;
 			if ( !FindIndex( a_args.Item, ref index ) )
@@ -137,6 +135,16 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 
 			if ( a_args.Item == m_strCmd048CommunicationItem )
 				m_Cmd048ByteArray = ParseByteArray( a_args.Value );
+		}
+
+		/// <summary>
+		/// Takes the response of a communication item: read, written or refused
+		/// </summary>
+		public void ApplyResponse( ICommunicationItemEventArgs a_args )
+		{
+			int[] responseCode = a_args.ResponseCode;
+			m_LastResponseCode = ( responseCode != null && responseCode.Length > 0 ) ? (byte)responseCode[0] : (byte)0;
+			m_strLastResponseCodeText = ( a_args.ResponseCodeText != null ) ? a_args.ResponseCodeText : string.Empty;
 		}
 
 		/// <summary>

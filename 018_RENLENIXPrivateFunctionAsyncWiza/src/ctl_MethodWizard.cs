@@ -315,6 +315,7 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 			m_StateCollection.Remove( a_args.Item );
 
 			m_Communication.abortAllAsync();
+			m_MethodWizardParameterData.ApplyResponse( a_args );
 			CommunicationResponse( a_args ); // report error to UserMethod interface
 		}
 
@@ -349,6 +350,7 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 				return;
 
 			m_StateCollection.Remove( a_args.Item );
+			m_MethodWizardParameterData.ApplyResponse( a_args );
 			CommunicationResponse( a_args );
 		}
 

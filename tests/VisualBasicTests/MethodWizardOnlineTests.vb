@@ -125,18 +125,35 @@ Public Class MethodWizardOnlineTests
     End Sub
 
     <Fact>
-    Public Sub LoopTestFixesTheDevicesLoopCurrentAndRestoresIt()
+    Public Sub LoopTestShowsTheRefusalOfAWriteProtectedDeviceAndFixesTheLoopCurrentOnceWritesAreTaken()
         Using Online As New COnline
             Online.Device.SetValue("Cmd040_FixedPVCurrentLevel", 0)
+            Online.Device.SetValue("WRITE_PROTECT", 1)
             Dim Screen As Control = Online.Show(Online.Node("Loop test"), "View")
             Dim Prompt As Label = FindControl(Of Label)(Screen, "lblAcknowledgeMessage")
+            Dim Output As Label = FindControl(Of Label)(Screen, "lblOutputField")
+            Dim Levels As ComboBox = FindControl(Of ComboBox)(Screen, "cboSelection")
+            Dim NextButton As Button = FindControl(Of Button)(Screen, "cmdNext")
             Click(Screen, "cmdStart")
             Click(Screen, "cmdNext")
             Assert.True(WaitFor(Function() Prompt.Text = "Choose the analog output level.", 5000), Prompt.Text)
-            Dim Levels As ComboBox = FindControl(Of ComboBox)(Screen, "cboSelection")
             Levels.SelectedIndex = 1        ' 20 mA
             Click(Screen, "cmdNext")
-            ' Command 40 reaches the device, which holds its loop current fixed.
+            ' The device refuses command 40: the wizard shows its response and goes the abort path.
+            Assert.True(WaitFor(Function() Prompt.Text = "Response code of command 40" AndAlso NextButton.Visible, 20000), Prompt.Text & " / " & Output.Text)
+            Assert.Equal("7 - In write protect mode", Output.Text)
+            Assert.Equal(0.0F, CSng(Online.Device.GetValue("Cmd040_FixedPVCurrentLevel")))
+            Click(Screen, "cmdNext")
+            Assert.True(WaitFor(Function() Prompt.Text = "The loop may be returned to automatic control." AndAlso NextButton.Visible, 10000), Prompt.Text)
+            Click(Screen, "cmdNext")
+            Assert.Equal("The method has ended. Retry it or finish.", Prompt.Text)
+            ' Once the device takes writes, a new run fixes its loop current and restores it.
+            Online.Device.SetValue("WRITE_PROTECT", 0)
+            Click(Screen, "cmdRetry")
+            Click(Screen, "cmdNext")
+            Assert.True(WaitFor(Function() Prompt.Text = "Choose the analog output level.", 5000), Prompt.Text)
+            Levels.SelectedIndex = 1        ' 20 mA
+            Click(Screen, "cmdNext")
             Assert.True(WaitFor(Function() CSng(Online.Device.GetValue("Cmd040_FixedPVCurrentLevel")) = 20, 20000), Prompt.Text)
             Assert.True(WaitFor(Function() Prompt.Text = "The field device output is fixed at 20 mA.", 5000), Prompt.Text)
             Click(Screen, "cmdNext")        ' back to the choice of the level

@@ -354,13 +354,13 @@ Namespace DataModel
 
         ''' <summary>
         ''' The parameters of an order whose values are invalid, so that the order must not go to
-        ''' the device.
+        ''' the device. A transfer that the device refused before does not make a value invalid.
         ''' </summary>
         Public Function GetValidateFailedParams(ByVal aOrder As CProcessOrder) As CProcessTagList
             Dim aFailed As New CProcessTagList
             For nIndex As Integer = 0 To aOrder.Count - 1
                 Dim aParameter As CParameter = TryCast(Blocks.GetTag(aOrder.GetTransId(nIndex)), CParameter)
-                If aParameter IsNot Nothing AndAlso aParameter.IsInvalid Then aFailed.Add(aParameter)
+                If aParameter IsNot Nothing AndAlso aParameter.IsInvalidModified Then aFailed.Add(aParameter)
             Next nIndex
             Return aFailed
         End Function
