@@ -158,10 +158,11 @@ namespace RENLENIX.Core
 				CLicenseModule module= server.GetLicenseModule("General");
 				CAssemblyInfoReader assemblyReder= new CAssemblyInfoReader(m_RtContext.DtmInterface.GetType().Assembly);
 				
-				bool isStandard= module.IsAtLeastGranted("Standard");
+				// without a licence module the DTM is unlicensed
+				bool isStandard= (module != null) && module.IsAtLeastGranted("Standard");
 				string product= provider.Product;
 				string version= assemblyReder.Version;
-				string right= module.Right;
+				string right= (module != null) ? module.Right : CDeviceTypeModule.cUnlicensed;
 				string licensee= ((CLicense)licensor.Licensee).Name;
 				string copyright= assemblyReder.Copyright;
 				string company= provider.Company;

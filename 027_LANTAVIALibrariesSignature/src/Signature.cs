@@ -1134,6 +1134,10 @@ namespace LANTAVIA.Libraries.Signature
 			if (name == string.Empty)
 				name = CLicenseModule.cGeneral;
 
+			// a licence that was never read has no modules
+			if (m_Modules == null)
+				return null;
+
 			if (m_Modules.Count == 1 && name == CLicenseModule.cGeneral)
 			{
 				System.Collections.IEnumerator iter = m_Modules.Values.GetEnumerator();

@@ -131,17 +131,13 @@ namespace CSharpTests
         private class TestEnvironment : IAppEnvironment
         {
             public readonly List<string> Messages = new List<string>();
-            public string[] LicenseInformation;
             public TestEnvironment(string aAppPath) { AppPath = aAppPath; Language = "eng"; }
             public string AppPath { get; set; }
             public string AppropriateGuiLabel { get { return "Generic HART"; } }
             public IApplicationRemoteControl ApplicationRemoteControl { get { return null; } }
             public ICommunication Communication { get; set; }
             public TCurrentAction CurrentAction { get; set; }
-            public object GetObjectFromToken(string a_strToken)
-            {
-                return a_strToken == "PrivateFunction.Core.LicenseInformation" ? LicenseInformation : null;
-            }
+            public object GetObjectFromToken(string a_strToken) { return null; }
             public object GetConfigValue(string astrKey, object aDefaultValue) { return aDefaultValue; }
             public string Language { get; set; }
             public TOperationPhase OperationPhase { get { return TOperationPhase.opNone; } }
@@ -255,7 +251,7 @@ namespace CSharpTests
             }
 
             /// <summary>A row of the shipped function table, loaded as the data model loads it.</summary>
-            public CPrivateFunction Function(string aId, TypeCode aReturnType)
+            public static CPrivateFunction Function(string aId, TypeCode aReturnType)
             {
                 XmlDocument database = new XmlDocument();
                 database.Load(Path.Combine(Path.Combine(ShippedAppPath(), "XMLData"), "DTMDataModel.xml"));
@@ -292,28 +288,32 @@ namespace CSharpTests
         [Fact]
         public void AboutShowsTheLicenceInformationOfAnUnlicensedDtm()
         {
-            // the licence data as the DTM's environment gives them for a trial licence (015
-            // RENLENIX.Core.CAppEnvironment), on the communication of the data server
-            DtmOnTheDataServer dtm = new DtmOnTheDataServer();
-            TestEnvironment env = new TestEnvironment(ShippedAppPath());
-            env.Communication = (ICommunication)dtm.DataServer;
-            env.LicenseInformation = new string[] { "Generic HART DTM", "1.0.0", "Trial", "", "(c) RENLENIX",
-                "RENLENIX", "Berlin", "Germany", "www.renlenix.example", bool.FalseString, "30" };
+            // the DTM as the frame creates it: no licence, the start ends at the gate
+            RENLENIX.PrinovelGenericHART.CDtmMain dtm = new RENLENIX.PrinovelGenericHART.CDtmMain();
+            IDtm fdt = dtm;
+            DtmTests.TestContainer container = new DtmTests.TestContainer();
+            Assert.True(fdt.Environment("DTM_1", container));
+            Assert.True(fdt.SetLanguage(1033));
+            Assert.False(fdt.InitNew(DtmTests.ShippedDeviceType(fdt)));
+            // the DTM's own environment (015) gives the licence information; all of it, or the
+            // screen would stop at a message box
+            IAppEnvironment env = (IAppEnvironment)((RENLENIX.Core.CTransServer)dtm.DataServer).Environment;
+            Assert.Equal(11, ((string[])env.GetObjectFromToken("PrivateFunction.Core.LicenseInformation")).Length);
 
             object result = null;
-            Assert.True(dtm.Function("10", TypeCode.Object).Execute(new IFunctionArgument[0], env).GetValue(ref result));
+            Assert.True(DtmOnTheDataServer.Function("10", TypeCode.Object).Execute(new IFunctionArgument[0], env).GetValue(ref result));
             IExternGUIControl about = (IExternGUIControl)result;
             about.SetLanguage("eng");
 
             Control control = about.ExternControl;
             Assert.Equal("Unregistered", Find<Label>(control, "lblRegisteredValue").Text);
-            Assert.Equal("Trial, 30 days left", Find<Label>(control, "lblLicenseValue").Text);
-            Assert.Equal("Generic HART DTM", Find<Label>(control, "lblProductValue").Text);
+            // no licence module: unlicensed, and no trial registered on this machine
+            Assert.Equal("Unlicensed, 0 days left", Find<Label>(control, "lblLicenseValue").Text);
+            Assert.Equal(typeof(RENLENIX.PrinovelGenericHART.CDtmMain).Assembly.GetName().Version.ToString(), Find<Label>(control, "lblVersionValue").Text);
             Assert.Equal("License:", Find<Label>(control, "lblRegistered").Text);
 
             about.SetLanguage("deu");
             Assert.Equal("Nicht registriert", Find<Label>(control, "lblRegisteredValue").Text);
-            Assert.Empty(env.Messages);
             about.Close();
         }
 
@@ -339,7 +339,7 @@ namespace CSharpTests
         public void UnitConversionConvertsThroughTheShippedUnitTable()
         {
             DtmOnTheDataServer dtm = new DtmOnTheDataServer();
-            CPrivateFunction conversion = dtm.Function("13", TypeCode.Boolean);
+            CPrivateFunction conversion = DtmOnTheDataServer.Function("13", TypeCode.Boolean);
             TestArgument temperature = new TestArgument("temperature", "100");
             temperature.Unit = "°C";
             // online: the loop current read from the device, in the unit of its parameter
