@@ -197,8 +197,9 @@ namespace LANTAVIA.Libraries.ProcessModel
         }
 
         /// <summary>
-        /// Turns a read order into a write order; readBack: the values read are the values
-        /// written back. It is no read any more, so its values go out with it.
+        /// Turns a read order into a write order of its values. readBack: the values read are
+        /// written back into the mirror's own process, a synchronization that the server does at
+        /// once (nobody is called back), not a transfer to the device.
         /// </summary>
         public bool ConvertToWrite(bool readBack)
         {
@@ -207,6 +208,11 @@ namespace LANTAVIA.Libraries.ProcessModel
             m_Flags.Set((int)eFlag.ofWrite);
             m_Flags.Reset((int)eFlag.ofRead);
             m_Flags.Reset((int)eFlag.ofCyclic);
+            if (readBack)
+            {
+                SyncAcquired = true;
+                m_ServerCallback = null;
+            }
             return true;
         }
         #endregion

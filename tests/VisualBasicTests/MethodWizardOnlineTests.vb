@@ -165,7 +165,7 @@ Public Class MethodWizardOnlineTests
     End Sub
 
     <Fact>
-    Public Sub IdentAreaReadsItsParametersThroughTheMirror()
+    Public Sub IdentAreaFollowsTheDeviceAndLeavesTheDtmItsOwnReads()
         Using Online As New COnline
             ' The identification node names the device-specific ident area (_FUNCTION row 2).
             Dim Data As IGUIDataControl = Online.Open(Online.Node("Identification"), "ViewIdentAreaSpecific")
@@ -176,6 +176,13 @@ Public Class MethodWizardOnlineTests
             ' is given once the read has ended.
             Data.SetLanguage("eng")
             Assert.Equal("Primary variable", FindControl(Of Label)(Data.FormControl, "lblLabel").Text)
+            ' Its refresh (every 5 s) follows a change of the device.
+            Online.Device.SetValue("PV", 43.5)
+            Assert.True(WaitFor(Function() PV.Text = "43.500", 20000), PV.Text)
+            ' A group read of the DTM still takes the device's PV while the area is open.
+            Online.Device.SetValue("PV", 44.75)
+            Assert.True(Online.Dtm.DataServer.DtmMirror.ReadGroup("{READ-3}", "3", False, Nothing))
+            Assert.True(WaitFor(Function() CStr(Online.Dtm.GetInstanceParameter("PV").Value) = "44.75", 20000), CStr(Online.Dtm.GetInstanceParameter("PV").Value))
         End Using
     End Sub
 
