@@ -128,6 +128,9 @@ namespace RENLENIX.PrivateFunction.Mirror.PrivateControls
     {
       InitializeComponent();
       InitializeDynamicComponents(a_args, a_env);
+      // Initialize starts the first read: its answer is invoked on this control, which needs
+      // its window on this thread before then
+      CreateHandle();
       Initialize(a_args, a_env);
       UpdateDynamicComponents(a_args, a_env, false, true);
     }
