@@ -151,11 +151,7 @@ Public MustInherit Class CDeviceDtm
         Tracer.EnterMethod(MethodInfo.GetCurrentMethod, deviceType)
         Dim RetValue As Boolean = False
         Try
-            RetValue = MyBase.IDtm_InitNew(deviceType)
-            If RetValue Then
-                m_DataServer.SetConfig(DTMConfigFile)
-                IDtm_SetLanguage(m_CurrentFrameLanguageId)
-            End If
+            RetValue = Configure(MyBase.IDtm_InitNew(deviceType))
         Catch Exc As Exception
             Tracer.ReportException(Exc)
             RetValue = False
@@ -163,6 +159,23 @@ Public MustInherit Class CDeviceDtm
             Tracer.LeaveMethod(RetValue)
         End Try
         Return RetValue
+    End Function
+
+    ''' <summary>A stored instance the frame loads in place of InitNew is configured as after InitNew.</summary>
+    Protected Overrides Function IDtm_Load(ByVal aPropBag As CRTPropertyBag) As Boolean
+        Return Configure(MyBase.IDtm_Load(aPropBag))
+    End Function
+
+    ''' <summary>
+    ''' Once the data model is created (abCreated), applies the DTM configuration to the data
+    ''' server and restores the DTM language; returns abCreated.
+    ''' </summary>
+    Private Function Configure(ByVal abCreated As Boolean) As Boolean
+        If abCreated Then
+            m_DataServer.SetConfig(DTMConfigFile)
+            IDtm_SetLanguage(m_CurrentFrameLanguageId)
+        End If
+        Return abCreated
     End Function
 
     ''' <summary>

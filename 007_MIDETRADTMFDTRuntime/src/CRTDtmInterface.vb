@@ -16,7 +16,7 @@ Public Class CRTDtmInterface
     Inherits CRTInterfaceWrapper
     Implements IDtm, IDtmParameter, IDtmOnlineParameter, IDtmDocumentation, IDtmChannel, _
                IDtmDiagnosis, IDtmOnlineDiagnosis, IDtmSingleDeviceDataAccess, IDtmSingleInstanceDataAccess, _
-               IFdtCommunicationEvents, IDtmEvents
+               IFdtCommunicationEvents, IDtmEvents, IPersistPropertyBag
 
 #Region "Sub types"
 
@@ -88,6 +88,8 @@ Public Class CRTDtmInterface
 #End Region
 
     Private Const GENERIC_DATASET_ID As String = "{7A0F5BB4-3E61-4D0C-9F3B-2B51F6D7D0C1}"
+    ''' <summary>Name under which the instance's data set lies in the frame's property bag.</summary>
+    Private Const DATASET_PROPERTY_NAME As String = "DTMSpecificStorage"
 
     Private Shared ReadOnly m_GenericDataSetFormat As New CRTDtmInit.RTDataSetFormat(GENERIC_DATASET_ID, "Runtime data set")
     Private Shared ReadOnly m_SupportedGenericDataSetFormats As CRTDtmInit.RTDataSetFormat() = _
@@ -230,6 +232,27 @@ Public Class CRTDtmInterface
         If Not DtmInit.ReadXML(deviceType, RTContext) Then Return False
         RTContext.DtmDataState.InitNew(DtmInit)
         If RTContext.DataModel IsNot Nothing Then RTContext.DataModel.CreateDataModel(RTContext.DtmDeviceInfo)
+        SetFdtState(RTDtmFdtState.dfsConfigured)
+        DtmEvent(RTDtmEventType.FDTEventRequestAfterLoad, Nothing)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Loads a stored instance in place of InitNew: the bag's device type, one the DTM publishes
+    ''' (DTMInformation), creates the data model, which the bag's data set then fills.
+    ''' </summary>
+    Protected Overridable Function IDtm_Load(ByVal aPropBag As CRTPropertyBag) As Boolean
+        Dim lDtmInit As New CRTDtmInit
+        lDtmInit.ReadFromPropBag(aPropBag)
+        Dim lInformation As New CRTDtmInformation
+        If Not lInformation.LoadDtmInformation(RTContext) OrElse _
+           Not Array.Exists(lInformation.DtmDeviceTypes, Function(aType) aType.MatchesWithDtmInit(lDtmInit) = CRTDtmInit.DtmDeviceMatch.ddmOK) Then
+            RTContext.LogErrorMessage(String.Format(RTContext.GetRuntimeDictionaryMessage("devtype_x_y_z_not_supported"), lDtmInit.ManufacturerId, lDtmInit.DeviceTypeId, lDtmInit.SubDeviceType))
+            Return False
+        End If
+        RTContext.DtmDeviceInfo.InitNew(lDtmInit)
+        If RTContext.DataModel IsNot Nothing Then RTContext.DataModel.CreateDataModel(RTContext.DtmDeviceInfo)
+        RTContext.DtmDataState.ReadFromPropBag(aPropBag)
         SetFdtState(RTDtmFdtState.dfsConfigured)
         DtmEvent(RTDtmEventType.FDTEventRequestAfterLoad, Nothing)
         Return True
@@ -564,6 +587,32 @@ Public Class CRTDtmInterface
 
     Private Function Write(ByVal itemList As String) As String Implements IDtmSingleInstanceDataAccess.Write
         Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), String.Empty, Function() m_SingleData.WriteInstanceData(itemList), itemList)
+    End Function
+
+#End Region
+
+#Region "IPersistPropertyBag"
+
+    Private Function Load(ByVal propBag As IPropertyBag, ByVal errorLog As Object) As Boolean Implements IPersistPropertyBag.Load
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function()
+                                                                                     Dim lContents As Object = Nothing
+                                                                                     propBag.Read(DATASET_PROPERTY_NAME, lContents, errorLog)
+                                                                                     Dim lBag As New CRTPropertyBag
+                                                                                     lBag.Contents = CType(lContents, Byte())
+                                                                                     Return IDtm_Load(lBag)
+                                                                                 End Function)
+    End Function
+
+    ''' <summary>Writes the instance's data set into the frame's bag; clearDirty: it counts as saved.</summary>
+    Private Function Save(ByVal propBag As IPropertyBag, ByVal clearDirty As Boolean, ByVal saveAllProperties As Boolean) As Boolean Implements IPersistPropertyBag.Save
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function()
+                                                                                     Dim lBag As New CRTPropertyBag
+                                                                                     RTContext.DtmDataState.WriteToPropBag(lBag)
+                                                                                     Dim lContents As Object = lBag.Contents
+                                                                                     propBag.Write(DATASET_PROPERTY_NAME, lContents)
+                                                                                     If clearDirty Then RTContext.DtmDataState.DataPersistState = IRTPersist.RTDataPersistState.dpsPersistent
+                                                                                     Return True
+                                                                                 End Function, clearDirty)
     End Function
 
 #End Region

@@ -1,7 +1,8 @@
 // Stand-in for the FDT 1.2 interop assembly Jigfdt.Fdt100 (no registry serves it).
 // It holds only the interfaces and the enum that the DTM uses or implements, each with the
-// members that the code calls or implements. The frame side (IFdtContainer, IFdtCommunication)
-// is implemented by the host; the DTM side (IDtm ... IDtmEvents) by MIDETRA.DTM.FDT.Runtime.CRTDtmInterface.
+// members that the code calls or implements. The frame side (IFdtContainer, IFdtCommunication,
+// IPropertyBag) is implemented by the host; the DTM side (IDtm ... IDtmEvents,
+// IPersistPropertyBag) by MIDETRA.DTM.FDT.Runtime.CRTDtmInterface.
 using System.Collections;
 using System.ComponentModel;
 
@@ -145,6 +146,24 @@ namespace Jigfdt.Fdt100
 		string GetItemList();
 		string Read(string itemSelectionList);
 		string Write(string itemList);
+	}
+
+	/// <summary>The frame's store of one DTM instance in its project: values by name.</summary>
+	public interface IPropertyBag
+	{
+		void Read(string propName, out object value, object errorLog);
+		void Write(string propName, ref object value);
+	}
+
+	/// <summary>
+	/// The persistence a frame calls on a DTM instance: Save puts the instance into the frame's
+	/// bag; Load restores a stored instance in place of IDtm.InitNew. Both answer whether they
+	/// succeeded.
+	/// </summary>
+	public interface IPersistPropertyBag
+	{
+		bool Load(IPropertyBag propBag, object errorLog);
+		bool Save(IPropertyBag propBag, bool clearDirty, bool saveAllProperties);
 	}
 
 	/// <summary>Answers of the frame's communication channel to the DTM.</summary>
