@@ -16,7 +16,7 @@ Public Class CRTDtmInterface
     Inherits CRTInterfaceWrapper
     Implements IDtm, IDtmParameter, IDtmOnlineParameter, IDtmDocumentation, IDtmChannel, _
                IDtmDiagnosis, IDtmOnlineDiagnosis, IDtmSingleDeviceDataAccess, IDtmSingleInstanceDataAccess, _
-               IFdtCommunicationEvents, IDtmEvents, IPersistPropertyBag
+               IFdtCommunicationEvents, IDtmEvents, IDtmInformation2, IPersistPropertyBag
 
 #Region "Sub types"
 
@@ -591,7 +591,19 @@ Public Class CRTDtmInterface
 
 #End Region
 
-#Region "IPersistPropertyBag"
+#Region "IDtmInformation2, IPersistPropertyBag"
+
+    ''' <summary>The identification of the requested device type (fdt:DtmDeviceType) for the protocol.</summary>
+    Private Function GetDeviceIdentificationInformation(ByVal deviceTypeId As String, ByVal protocolId As String) As String Implements IDtmInformation2.GetDeviceIdentificationInformation
+        Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), String.Empty, Function()
+                                                                                          Dim lRequest As New CRTDtmDeviceTypeIdent.CRTTypeRequest
+                                                                                          If Not lRequest.ReadXML(deviceTypeId, RTContext) Then Return String.Empty
+                                                                                          Dim lIdent As New CRTDtmDeviceTypeIdent
+                                                                                          lIdent.DtmDeviceType = lRequest.DtmDeviceType
+                                                                                          lIdent.ProtocolId = protocolId
+                                                                                          Return lIdent.CreateXML(RTContext)
+                                                                                      End Function, deviceTypeId, protocolId)
+    End Function
 
     Private Function Load(ByVal propBag As IPropertyBag, ByVal errorLog As Object) As Boolean Implements IPersistPropertyBag.Load
         Return FdtCall(System.Reflection.MethodBase.GetCurrentMethod(), False, Function()

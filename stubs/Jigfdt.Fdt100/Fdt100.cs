@@ -1,7 +1,7 @@
 // Stand-in for the FDT 1.2 interop assembly Jigfdt.Fdt100 (no registry serves it).
 // It holds only the interfaces and the enum that the DTM uses or implements, each with the
 // members that the code calls or implements. The frame side (IFdtContainer, IFdtCommunication,
-// IPropertyBag) is implemented by the host; the DTM side (IDtm ... IDtmEvents,
+// IPropertyBag) is implemented by the host; the DTM side (IDtm ... IDtmEvents, IDtmInformation2,
 // IPersistPropertyBag) by MIDETRA.DTM.FDT.Runtime.CRTDtmInterface.
 using System.Collections;
 using System.ComponentModel;
@@ -146,6 +146,12 @@ namespace Jigfdt.Fdt100
 		string GetItemList();
 		string Read(string itemSelectionList);
 		string Write(string itemList);
+	}
+
+	/// <summary>Device type identification of a DTM (FDT 1.2.1): the identification of one of its device types for a protocol.</summary>
+	public interface IDtmInformation2
+	{
+		string GetDeviceIdentificationInformation(string deviceTypeId, string protocolId);
 	}
 
 	/// <summary>The frame's store of one DTM instance in its project: values by name.</summary>

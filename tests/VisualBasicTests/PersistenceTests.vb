@@ -6,8 +6,9 @@ Imports MIDETRA.DTM.FDT.Runtime
 Imports Xunit
 
 ''' <summary>
-''' A DTM instance in the frame's project (IPersistPropertyBag) and the main parameters tag and
-''' address (IDtmParameter), through the calls a frame makes.
+''' A DTM instance in the frame's project (IPersistPropertyBag), the main parameters tag and address
+''' (IDtmParameter) and the device type identification (IDtmInformation2), each through the calls a
+''' frame makes.
 ''' </summary>
 Public Class PersistenceTests
 
@@ -120,6 +121,25 @@ Public Class PersistenceTests
             lDevice = CType(lDoc.DocumentElement.SelectSingleNode("DtmDevice"), XmlElement)
             Assert.Equal("FT-17", lDevice.GetAttribute("tag", FDT_NAMESPACE))
             Assert.Equal("5", CType(lDevice.SelectSingleNode("BusInformation/SlaveAddress"), XmlElement).GetAttribute("slaveAddress"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub DeviceTypeIdentificationIsAnsweredForTheShippedTypeOnly()
+        Dim lContainer As New CTestContainer
+        Dim lDtm As New CShippedDeviceDtm
+        ConfigureAsFrame(lDtm, lContainer)
+        Dim lInformation As IDtmInformation2 = lDtm
+        Dim lDoc As New XmlDocument
+        lDoc.LoadXml(lInformation.GetDeviceIdentificationInformation(DEVICE_TYPE, "hart"))
+        Dim lIdent As XmlElement = CType(lDoc.DocumentElement.SelectSingleNode("DeviceTypeIdent"), XmlElement)
+        Assert.Equal(HART, lIdent.GetAttribute("busCategory"))
+
+        ' A protocol, or a device type, the DTM does not have.
+        For Each lRequest As String() In {New String() {DEVICE_TYPE, "profibus"}, New String() {DEVICE_TYPE.Replace("subDeviceType=""""", "manufacturerId=""38"" subDeviceType="""""), "hart"}}
+            lContainer.Errors.Clear()
+            Assert.Equal("", lInformation.GetDeviceIdentificationInformation(lRequest(0), lRequest(1)))
+            Assert.Contains(lContainer.Errors, Function(strError) strError.Contains("devtype"))
         Next
     End Sub
 
