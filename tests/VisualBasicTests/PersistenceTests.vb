@@ -7,8 +7,8 @@ Imports Xunit
 
 ''' <summary>
 ''' A DTM instance in the frame's project (IPersistPropertyBag), the main parameters tag and address
-''' (IDtmParameter) and the device type identification (IDtmInformation2), each through the calls a
-''' frame makes.
+''' (IDtmParameter), the device type identification (IDtmInformation2) and the device status
+''' (IDtmOnlineDiagnosis), each through the calls a frame makes.
 ''' </summary>
 Public Class PersistenceTests
 
@@ -141,6 +141,41 @@ Public Class PersistenceTests
             Assert.Equal("", lInformation.GetDeviceIdentificationInformation(lRequest(0), lRequest(1)))
             Assert.Contains(lContainer.Errors, Function(strError) strError.Contains("devtype"))
         Next
+    End Sub
+
+    ''' <summary>The statusFlag GetDeviceStatus answers for the device on the frame's HART channel.</summary>
+    Private Shared Function StatusFlagOf(ByVal aDtm As CShippedDeviceDtm) As String
+        Dim lDoc As New XmlDocument
+        lDoc.LoadXml(CType(aDtm, IDtmOnlineDiagnosis).GetDeviceStatus())
+        Return CType(lDoc.DocumentElement.SelectSingleNode("//@statusFlag"), XmlAttribute).Value
+    End Function
+
+    Private Shared Function DtmOnChannelTo(ByVal aDevice As HartChannel.CHartDevice) As CShippedDeviceDtm
+        Dim lDtm As New CShippedDeviceDtm
+        ConfigureAsFrame(lDtm, New CTestContainer)
+        Assert.True(CType(lDtm, IDtm).SetCommunication(New HartChannel.CHartChannel(aDevice)))
+        Return lDtm
+    End Function
+
+    <Fact>
+    Public Sub DeviceStatusIsTheStatusOfTheDevicesLastAnswer()
+        Dim lDevice As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+        Dim lDtm As CShippedDeviceDtm = DtmOnChannelTo(lDevice)
+        Assert.Equal("ok", StatusFlagOf(lDtm))
+        ' Device malfunction.
+        lDevice.DeviceStatus = &H80
+        Assert.Equal("error", StatusFlagOf(lDtm))
+        ' More status available.
+        lDevice.DeviceStatus = &H10
+        Assert.Equal("warning", StatusFlagOf(lDtm))
+    End Sub
+
+    <Fact>
+    Public Sub DeviceStatusOfADeviceThatDoesNotAnswerIsInvalid()
+        Dim lDevice As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+        lDevice.PollingAddress = 5
+        Dim lDtm As CShippedDeviceDtm = DtmOnChannelTo(lDevice)
+        Assert.Equal("invalid", StatusFlagOf(lDtm))
     End Sub
 
 End Class

@@ -64,6 +64,15 @@ Public Class CHartDtmCommand
             Return True
         End If
         Command.Status = New CHartCmdStatus(Packet.CommunicationStatus, Packet.CommandResponse, CByte(Packet.DeviceStatus), Data.Length > 0)
+        ' The device status of this answer is the one the frame asks for (IDtmOnlineDiagnosis.GetDeviceStatus):
+        ' a malfunction is an error, any other status bit a warning.
+        Dim lFdtStatus As Jigfdt.Fdt100.FdtDeviceStatus = Jigfdt.Fdt100.FdtDeviceStatus.FDT_OK
+        If (Packet.DeviceStatus And CCommHartPacket.HARTCommDeviceStatus.hcdsDeviceMalfunction) <> 0 Then
+            lFdtStatus = Jigfdt.Fdt100.FdtDeviceStatus.FDT_ERROR
+        ElseIf Packet.DeviceStatus <> 0 Then
+            lFdtStatus = Jigfdt.Fdt100.FdtDeviceStatus.FDT_WARNING
+        End If
+        If aRTContext.DataModel IsNot Nothing Then aRTContext.DataModel.DeviceData(IRTDataModel.RTDeviceDataKey.FDTDeviceStatus) = CInt(lFdtStatus)
         ' The database's class of the command response decides; a command without response
         ' codes in the database takes only 0 as success.
         Dim Code As CResponseCode = Command.ResponseCode
