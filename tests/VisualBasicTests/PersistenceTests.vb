@@ -139,7 +139,7 @@ Public Class PersistenceTests
         For Each lRequest As String() In {New String() {DEVICE_TYPE, "profibus"}, New String() {DEVICE_TYPE.Replace("subDeviceType=""""", "manufacturerId=""38"" subDeviceType="""""), "hart"}}
             lContainer.Errors.Clear()
             Assert.Equal("", lInformation.GetDeviceIdentificationInformation(lRequest(0), lRequest(1)))
-            Assert.Contains(lContainer.Errors, Function(strError) strError.Contains("devtype"))
+            Assert.Contains(lContainer.Errors, Function(strError) strError.Contains("The device type is not supported"))
         Next
     End Sub
 
