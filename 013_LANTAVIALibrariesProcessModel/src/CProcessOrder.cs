@@ -311,13 +311,13 @@ namespace LANTAVIA.Libraries.ProcessModel
 
         public bool IsSucceeded { get { return m_State == eState.osProcSucceeded; } }
 
-        /// <summary>
-        /// Not taken on by the server. An order the server processed without success
-        /// (osProcFailed) is completed, not failed: its synchronous caller gets it back.
-        /// </summary>
         public bool IsFailed
         {
-            get { return (m_State == eState.osFailed) || (m_State == eState.osAsyncNotSupported); }
+            get
+            {
+                return (m_State == eState.osFailed) || (m_State == eState.osProcFailed)
+                    || (m_State == eState.osAsyncNotSupported);
+            }
         }
 
         public bool IsCanceled
