@@ -801,6 +801,17 @@ Public Class CDtmBlock
            Return New CDtmAppEnvironment(Me, aServer)
        End Function
 
+       ''' <summary>
+       ''' The data server's communication while the frame has given the DTM a channel; Nothing
+       ''' without one, so a private function knows the DTM is offline.
+       ''' </summary>
+       Public Overrides ReadOnly Property Communication() As ICommunication
+           Get
+               If m_RtContext.Communicator.FdtCommunication Is Nothing Then Return Nothing
+               Return MyBase.Communication
+           End Get
+       End Property
+
 		Public Overrides Function ShowMessage(ByVal aMsgText As String, ByVal aTitle As String, ByVal aButtons As MessageBoxButtons, ByVal aIcon As MessageBoxIcon, ByVal aDefButton As MessageBoxDefaultButton) As DialogResult
 			' Messages pass through DisplayMessage without a help file or context, so they are
 			' also logged instead of shown when there is no container.

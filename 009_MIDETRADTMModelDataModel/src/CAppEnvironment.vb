@@ -123,7 +123,7 @@ Public MustInherit Class CAppEnvironment
         End Get
     End Property
 
-    Public ReadOnly Property Communication() As ICommunication Implements IAppEnvironment.Communication
+    Public Overridable ReadOnly Property Communication() As ICommunication Implements IAppEnvironment.Communication
         Get
             Return m_Communication
         End Get

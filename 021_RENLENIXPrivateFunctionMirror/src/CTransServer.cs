@@ -339,7 +339,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 			m_ComModule.ReadAsyncEvent += new MIDETRA.DTM.PrivateFunctions.ReadResultEventHandler(m_ComModule_ReadAsyncEvent);
 			m_ComModule.WriteAsyncEvent += new MIDETRA.DTM.PrivateFunctions.CommunicationResultEventHandler(m_ComModule_WriteAsyncEvent);
 
-            m_Context.AttachArguments(args, true);
+            Exchange(args, false);
 
 			CMirror mirror = (CMirror)this.Mirror;
 			mirror.OpenCommunication();

@@ -104,8 +104,11 @@ namespace RENLENIX.PrivateFunction.Mirror
 		}
 		void IMirrorExchange.Trigger(int wait)
 		{
-			TriggerExternal();
-			if (wait == 0) return;
+			if (wait == 0)
+			{
+				TriggerExternal();
+				return;
+			}
 
 			try
 			{
@@ -114,8 +117,10 @@ namespace RENLENIX.PrivateFunction.Mirror
 					m_WaitEvent = new CSyncEvent();
 					m_WaitEvent.Create();
 				}
+				// armed before the trigger: the host may answer while it takes the data
 				m_WaitFromBase = true;
 				m_WaitEvent.Reset();
+				TriggerExternal();
 				m_WaitEvent.Wait(wait);
 			}
 			catch(Exception)

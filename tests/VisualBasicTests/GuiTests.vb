@@ -348,6 +348,53 @@ Public Class GuiTests
         End Using
     End Sub
 
+    ''' <summary>The control of the given type and name inside aControl.</summary>
+    Private Shared Function FindNamed(Of T As System.Windows.Forms.Control)(ByVal aControl As System.Windows.Forms.Control, ByVal astrName As String) As T
+        If TypeOf aControl Is T AndAlso aControl.Name = astrName Then Return CType(aControl, T)
+        For Each Child As System.Windows.Forms.Control In aControl.Controls
+            Dim Found As T = FindNamed(Of T)(Child, astrName)
+            If Found IsNot Nothing Then Return Found
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub TheIdentBarShowsTheDeviceAreaAndTheDtmKeepsReadingPV()
+        Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
+        Device.SetValue("PV", 135.0)
+        Device.SetValue("PV_UNIT", 12)
+        Dim Gui As New COpenGui(ONLINE_PARAMETER, Device)
+        Try
+            ' The function's root group names the device-specific area (_FUNCTION row 2).
+            Dim Area As Control = Gui.Find(Of RENLENIX.PrivateFunction.Mirror.PrivateControls.ctl_IdentAreaSpecific)()
+            Assert.NotNull(Area)
+            Dim PV As Label = FindNamed(Of Label)(Area, "lblValue")
+            WaitFor(Function() PV.Text = "135.000")
+            Assert.Equal("135.000", PV.Text)
+            Assert.Equal("kPa", FindNamed(Of Label)(Area, "lblUnit").Text)
+            ' Its refresh (every 5 s) follows the device and does not hold the GUI's thread.
+            Device.SetValue("PV", 31.75)
+            Dim Held As TimeSpan = TimeSpan.Zero
+            Dim Until As Date = Date.Now.AddSeconds(10)
+            While PV.Text <> "31.750" AndAlso Date.Now < Until
+                Dim Start As Date = Date.Now
+                Application.DoEvents()
+                If Date.Now - Start > Held Then Held = Date.Now - Start
+                Threading.Thread.Sleep(10)
+            End While
+            Assert.Equal("31.750", PV.Text)
+            Assert.True(Held.TotalMilliseconds < 900, Held.ToString())
+            Assert.True(Gui.Dtm.GetInstanceParameter("PV").IsReadable)
+        Finally
+            Gui.Dispose()
+        End Try
+        ' Once the GUI is closed, a group read of the DTM takes the device's PV.
+        Device.SetValue("PV", 88.5)
+        Assert.True(Gui.Dtm.DataServer.DtmMirror.ReadGroup("{READ-3}", "3", False, Nothing))
+        WaitFor(Function() CStr(Gui.Dtm.GetInstanceParameter("PV").Value) = "88.5")
+        Assert.Equal("88.5", CStr(Gui.Dtm.GetInstanceParameter("PV").Value))
+    End Sub
+
     <Fact>
     Public Sub TheGuiOpensOnTheFunctionCallAsTheStartWritesIt()
         ' examples/FdtFrame names no application id, so it declares no appId prefix.

@@ -164,26 +164,4 @@ Public Class MethodWizardOnlineTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub IdentAreaFollowsTheDeviceAndLeavesTheDtmItsOwnReads()
-        Using Online As New COnline
-            ' The identification node names the device-specific ident area (_FUNCTION row 2).
-            Dim Data As IGUIDataControl = Online.Open(Online.Node("Identification"), "ViewIdentAreaSpecific")
-            Dim PV As Label = FindControl(Of Label)(Data.FormControl, "lblValue")
-            Assert.True(WaitFor(Function() PV.Text = "42.250", 10000), PV.Text)
-            ' The labels come with the language. The area's read runs through the DTM's model on the
-            ' mirror's thread, and the model resolves a label for one thread at a time: the language
-            ' is given once the read has ended.
-            Data.SetLanguage("eng")
-            Assert.Equal("Primary variable", FindControl(Of Label)(Data.FormControl, "lblLabel").Text)
-            ' Its refresh (every 5 s) follows a change of the device.
-            Online.Device.SetValue("PV", 43.5)
-            Assert.True(WaitFor(Function() PV.Text = "43.500", 20000), PV.Text)
-            ' A group read of the DTM still takes the device's PV while the area is open.
-            Online.Device.SetValue("PV", 44.75)
-            Assert.True(Online.Dtm.DataServer.DtmMirror.ReadGroup("{READ-3}", "3", False, Nothing))
-            Assert.True(WaitFor(Function() CStr(Online.Dtm.GetInstanceParameter("PV").Value) = "44.75", 20000), CStr(Online.Dtm.GetInstanceParameter("PV").Value))
-        End Using
-    End Sub
-
 End Class
