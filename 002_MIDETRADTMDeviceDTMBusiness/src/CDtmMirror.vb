@@ -223,6 +223,11 @@ Public Class CDtmMirror
 
 #Region "Parameters and groups"
 
+    ''' <summary>Resolves the parameters that depend on others (a unit that follows a unit parameter).</summary>
+    Public Function ResolveDepends() As Boolean
+        Return ResolveTagsWait()
+    End Function
+
     ''' <summary>
     ''' The tag of that name in any block; Nothing when there is none. A main parameter
     ''' ("_MAIN.DEVICE_TAG") is the tag of the main block named by its id.

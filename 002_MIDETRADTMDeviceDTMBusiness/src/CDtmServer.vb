@@ -658,7 +658,10 @@ Public Class CDtmServer
         ' A group read or write that a GUI asked for under its own invoke id ends for that GUI,
         ' after the GUIs have taken up the values read.
         If m_GuiObserver IsNot Nothing AndAlso bGuiGroup Then
-            If Not bWrite Then GUIEvent(IGUIObserver.GuiManEventType.DataArrived)
+            ' A write's answer may change what depends on the values written (a unit): it is
+            ' resolved before the GUIs take up the values.
+            If bWrite Then DtmMirror.ResolveDepends()
+            GUIEvent(IGUIObserver.GuiManEventType.DataArrived)
             For Each Gui As IGUIObserver In m_GuiObserver.RegisteredGuis
                 If Gui.InvokeId <> String.Empty AndAlso Gui.InvokeId = strClientInvokeId Then Gui.GUIEvent(If(bWrite, IGUIObserver.GuiManEventType.DoneWriteNodeParameter, IGUIObserver.GuiManEventType.DoneReadNodeParameter), strClientInvokeId)
             Next

@@ -334,7 +334,8 @@ Public Class GuiTests
     Public Sub UnitsShowByTheirNames()
         Using Gui As New COpenGui(ONLINE_PARAMETER)
             ' 7 is the HART unit code of bar.
-            ConnectDevice(Gui).SetValue("PV_UNIT", 7)
+            Dim Device As HartChannel.CHartDevice = ConnectDevice(Gui)
+            Device.SetValue("PV_UNIT", 7)
             Dim Tree As TreeView = Gui.Find(Of TreeView)()
             Tree.SelectedNode = Tree.Nodes(0).Nodes(1)
             Application.DoEvents()
@@ -345,6 +346,18 @@ Public Class GuiTests
             Dim Grid As C1.Win.C1FlexGrid.C1FlexGrid = Gui.Find(Of C1.Win.C1FlexGrid.C1FlexGrid)()
             Assert.Equal("bar", Convert.ToString(Grid(Grid.Rows.Fixed + 1, "Value")))
             Assert.Equal("bar", Convert.ToString(Grid(Grid.Rows.Fixed, "Unit")))
+            ' A unit picked and written: the grid shows it as PV's unit once the write has ended.
+            Assert.True(Grid.StartEditing(Grid.Rows.Fixed + 1, Grid.Cols("Value").Index))
+            Dim Units As ComboBox = CType(Grid.Editor, ComboBox)
+            Units.SelectedIndex = Units.Items.IndexOf("kPa")
+            GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Units, New Object() {EventArgs.Empty})
+            Assert.True(Grid.FinishEditing())
+            Dim Write As CToolBarButton = Gui.Find(Of CToolBar)().Buttons.Item(ToolBarButtons.WriteParameter.ToString())
+            Assert.True(PickToolBarEntry(Gui, ToolBarButtons.WriteParameter, 1))
+            WaitFor(Function() Not Write.Pushed)
+            Application.DoEvents()
+            Assert.Equal(12, CInt(Device.GetValue("PV_UNIT")))
+            Assert.Equal("kPa", Convert.ToString(Grid(Grid.Rows.Fixed, "Unit")))
         End Using
     End Sub
 
