@@ -37,6 +37,16 @@ Friend Module CShippedDtm
         Assert.True(aDtm.InitNew(DEVICE_TYPE))
     End Sub
 
+    ''' <summary>The control of the given type and name inside aControl (aControl itself included).</summary>
+    Public Function FindControl(Of T As System.Windows.Forms.Control)(ByVal aControl As System.Windows.Forms.Control, ByVal astrName As String) As T
+        If TypeOf aControl Is T AndAlso aControl.Name = astrName Then Return CType(aControl, T)
+        For Each Child As System.Windows.Forms.Control In aControl.Controls
+            Dim Found As T = FindControl(Of T)(Child, astrName)
+            If Found IsNot Nothing Then Return Found
+        Next
+        Return Nothing
+    End Function
+
 End Module
 
 ''' <summary>The device DTM without licence layer, installed beside the shipped XMLData.</summary>

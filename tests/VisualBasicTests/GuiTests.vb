@@ -361,16 +361,6 @@ Public Class GuiTests
         End Using
     End Sub
 
-    ''' <summary>The control of the given type and name inside aControl.</summary>
-    Private Shared Function FindNamed(Of T As System.Windows.Forms.Control)(ByVal aControl As System.Windows.Forms.Control, ByVal astrName As String) As T
-        If TypeOf aControl Is T AndAlso aControl.Name = astrName Then Return CType(aControl, T)
-        For Each Child As System.Windows.Forms.Control In aControl.Controls
-            Dim Found As T = FindNamed(Of T)(Child, astrName)
-            If Found IsNot Nothing Then Return Found
-        Next
-        Return Nothing
-    End Function
-
     <Fact>
     Public Sub TheIdentBarShowsTheDeviceAreaAndTheDtmKeepsReadingPV()
         Dim Device As New HartChannel.CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
@@ -381,10 +371,10 @@ Public Class GuiTests
             ' The function's root group names the device-specific area (_FUNCTION row 2).
             Dim Area As Control = Gui.Find(Of RENLENIX.PrivateFunction.Mirror.PrivateControls.ctl_IdentAreaSpecific)()
             Assert.NotNull(Area)
-            Dim PV As Label = FindNamed(Of Label)(Area, "lblValue")
+            Dim PV As Label = FindControl(Of Label)(Area, "lblValue")
             WaitFor(Function() PV.Text = "135.000")
             Assert.Equal("135.000", PV.Text)
-            Assert.Equal("kPa", FindNamed(Of Label)(Area, "lblUnit").Text)
+            Assert.Equal("kPa", FindControl(Of Label)(Area, "lblUnit").Text)
             ' Its refresh (every 5 s) follows the device and does not hold the GUI's thread.
             Device.SetValue("PV", 31.75)
             Dim Held As TimeSpan = TimeSpan.Zero

@@ -92,15 +92,6 @@ Public Class MethodWizardOnlineTests
         Return aCondition()
     End Function
 
-    Private Shared Function FindControl(Of T As Control)(ByVal aControl As Control, ByVal astrName As String) As T
-        If TypeOf aControl Is T AndAlso aControl.Name = astrName Then Return CType(aControl, T)
-        For Each Child As Control In aControl.Controls
-            Dim Found As T = FindControl(Of T)(Child, astrName)
-            If Found IsNot Nothing Then Return Found
-        Next
-        Return Nothing
-    End Function
-
     Private Shared Sub Click(ByVal aControl As Control, ByVal astrButton As String)
         Dim Button As Button = FindControl(Of Button)(aControl, astrButton)
         Assert.True(Button.Visible, astrButton & " is not offered")

@@ -498,9 +498,7 @@ Namespace IdentificationArea
                 ' The registration result is stored so CloseSpecificArea deregisters only what was
                 ' actually registered.
                 m_SpecificAreaRegistered = m_GuiDataServer.Mirror.RegisterGroup(m_SpecificIdentAreaNode.Key, m_SpecificIdentAreaNode.Key, Me, True)
-                If TypeOf m_ExternControl.FormControl Is MIDETRA.DTM.PrivateFunctions.IExternGUIControl Then
-                    AddHandler CType(m_ExternControl.FormControl, MIDETRA.DTM.PrivateFunctions.IExternGUIControl).updateDataEvent, AddressOf SpecificArea_updateDataEvent
-                End If
+                m_SpecificArea = TryCast(m_ExternControl.FormControl, MIDETRA.DTM.PrivateFunctions.IExternGUIControl)
                 m_currSpecificAreaWidth = m_ExternControl.FormControl.Size.Width
                 Me.pnlSpecificArea.Visible = True
             End If
@@ -523,9 +521,7 @@ Namespace IdentificationArea
             End If
 
             If m_ExternControl IsNot Nothing Then
-                If TypeOf m_ExternControl.FormControl Is MIDETRA.DTM.PrivateFunctions.IExternGUIControl Then
-                    RemoveHandler CType(m_ExternControl.FormControl, MIDETRA.DTM.PrivateFunctions.IExternGUIControl).updateDataEvent, AddressOf SpecificArea_updateDataEvent
-                End If
+                m_SpecificArea = Nothing
                 'Remove the control from this place
                 Me.pnlSpecificArea.Controls.Remove(m_ExternControl.FormControl)
                 'Dispose the control.
@@ -536,11 +532,14 @@ Namespace IdentificationArea
             m_SpecificIdentAreaNode = Nothing
         End Sub
 
+        ''' <summary>The hosted area, whose updates the ident bar answers.</summary>
+        Private WithEvents m_SpecificArea As MIDETRA.DTM.PrivateFunctions.IExternGUIControl
+
         ''' <summary>
         ''' The area's data has gone to the DTM (its external control took it first, on the same
         ''' event): the area gets the DTM's values and flags back, the answer its refresh waits for.
         ''' </summary>
-        Private Sub SpecificArea_updateDataEvent(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub m_SpecificArea_updateDataEvent(ByVal sender As Object, ByVal e As EventArgs) Handles m_SpecificArea.updateDataEvent
             If m_ExternControl IsNot Nothing Then m_ExternControl.UpdateData(UpdateDataAction.Update)
         End Sub
 
