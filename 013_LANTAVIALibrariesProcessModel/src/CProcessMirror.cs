@@ -450,8 +450,7 @@ namespace LANTAVIA.Libraries.ProcessModel
                 {
                     readOrder.ServerCallback = null;
                     int count = ReadOrder(readOrder);
-                    if (count >= 0)
-                        failCount = count;
+                    failCount = count;
                 }
             }
             catch (Exception ex)
@@ -1669,7 +1668,7 @@ namespace LANTAVIA.Libraries.ProcessModel
 				return false;
 			}
 			bool res = InitGroups(modelBase, m_Groups);
-            res = ConfirmInit(modelBase);
+            res &= ConfirmInit(modelBase);
             if (! res)
             {
                 CTraceLog.TraceErrorCC(EventLog, "Error preparing data before initialize\n");
@@ -1709,7 +1708,7 @@ namespace LANTAVIA.Libraries.ProcessModel
 				CTraceLog.TraceCC(EventLog, "ProcessMirror initialized");
 			else
 				CTraceLog.TraceErrorCC(EventLog, "Error initializing ProcessMirror");
-			return true;
+			return res;
 		}
 
 

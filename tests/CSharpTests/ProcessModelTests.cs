@@ -269,6 +269,12 @@ namespace CSharpTests
             protected override CProcessMirror CreateMirror() { return new CTestMirror(this); }
             protected override CProcessTransServer CloneSubServer() { return null; }
             public override int ConnectState { get { return 0; } }
+
+            public bool LeaveReadsUnprocessed;
+            protected override CProcessOrder.eState ReadProcessOrder(CProcessOrder order, CProcessOrder.ProcessCallbackDelegate pCallback)
+            {
+                return LeaveReadsUnprocessed ? CProcessOrder.eState.osSubmitted : base.ReadProcessOrder(order, pCallback);
+            }
         }
 
         [Fact]
@@ -289,6 +295,20 @@ namespace CSharpTests
             Assert.Equal(1, mirror.RestoreFromHistory(client));
             Assert.True(mirror.GetValueWait(block, "Value") == new CProcessValue(1.0));
             Assert.Equal(0, mirror.RestoreFromHistory(new CProcessHistoryClient("other")));
+        }
+
+        [Fact]
+        public void SyncReadThatIsNotProcessedReportsAFailure()
+        {
+            CTestServer server = new CTestServer();
+            Assert.True(server.Start());
+            CProcessMirror mirror = server.Mirror;
+            CProcessTagList tags = mirror.GetTagListFromOperationTags(new IProcessOperationTag[] {
+                new CProcessOperationTag(new CProcessKey("G", "B", string.Empty), "Value") });
+            Assert.Equal(0, mirror.SyncReadTagList(tags, null, null));
+
+            server.LeaveReadsUnprocessed = true;
+            Assert.Equal(-1, mirror.SyncReadTagList(tags, null, null));
         }
         #endregion
     }
