@@ -203,7 +203,7 @@ namespace LANTAVIA.Libraries.ProcessModel
 
 	public CProcessOrder CurrentOrder
 	{
-            get { return m_NewOrder; }
+            get { return m_CurrentOrder; }
 	}
 
 	public CProcessOrder NewOrder
