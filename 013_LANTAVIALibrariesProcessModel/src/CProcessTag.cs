@@ -147,6 +147,7 @@ namespace LANTAVIA.Libraries.ProcessModel
             Mode = tag.Mode;
             m_Scope = tag.m_Scope;
             m_Address = tag.m_Address;
+            m_Offset = tag.m_Offset;
         }
 
         /// <summary>
@@ -545,7 +546,7 @@ namespace LANTAVIA.Libraries.ProcessModel
 
             eSetCondition returnCondition = condition;
 
-            bool valueIsInRange = CheckRange(prcValue, m_GlobalData.RangeTolerance);
+            bool valueIsInRange = CheckRange(prcValue, RangeTolerance);
 
             if (! valueIsInRange)
             {
