@@ -18,10 +18,12 @@ namespace LANTAVIA.Libraries.ProcessModel
 		}
 		public CProcessTransIdList(IProcessTransId[] transIds, int count)
 		{	
-			if ((transIds==null) || (count==0))
+			if (transIds==null)
 				return;
 
 			m_TransIdList=new ArrayList(transIds.Length);	
+			if (count==0)
+				return;
 			for (int i=0; i<count; i++)
 				m_TransIdList.Add(transIds[i]);	
 			m_Defined=CheckDefined(this);
