@@ -511,6 +511,8 @@ namespace LANTAVIA.Libraries.ProcessModel
 			if (!clone)
 				return m_AlarmSequence;			
 			
+			if (m_AlarmSequence==null)
+				return null;
 			CProcessAlarmSequence alarmSequence=m_AlarmSequence.Clone();		
 			if (!alarmSequence.Open())
 			{
@@ -542,7 +544,7 @@ namespace LANTAVIA.Libraries.ProcessModel
 		public virtual Guid StartSubServer(CSelectConditionSet conditions)
 		{
 			CProcessTransServer subServ=CreateSubServer(conditions);
-			if (!subServ.StartThread())
+			if ((subServ==null) || !subServ.StartThread())
 				return Guid.Empty;
 
 			Guid key=Guid.NewGuid();

@@ -295,6 +295,9 @@ namespace CSharpTests
             Assert.Equal(1, mirror.RestoreFromHistory(client));
             Assert.True(mirror.GetValueWait(block, "Value") == new CProcessValue(1.0));
             Assert.Equal(0, mirror.RestoreFromHistory(new CProcessHistoryClient("other")));
+
+            Assert.Equal(Guid.Empty, server.StartSubServer(null));
+            Assert.Null(server.GetAlarmSequence(true));
         }
 
         [Fact]
