@@ -118,7 +118,8 @@ namespace LANTAVIA.Libraries.ProcessModel
                                     else
                                         succDepend = this;
 
-                                    m_Error = eError.pdeNoError;
+                                    if ((depend != this) || ((curDepend == null) && !(this is CInvalidDepend)))
+                                        m_Error = eError.pdeNoError;
                                 }
                                 catch (Exception)
                                 {
@@ -427,7 +428,11 @@ namespace LANTAVIA.Libraries.ProcessModel
                   LANTAVIA.Libraries.Core.ICloneProvider provider)
         {
             m_Name      = depend.m_Name;
+            if (provider != null) provider.RegisterInProgress(depend, this, null);
             m_Depend    = (CProcessDepend)CCloneDependProvider.SelfCloneOf(provider, depend.m_Depend); 
+            if (provider != null) provider.DeregisterInProgress(depend);
+            if ((m_Depend != null) && (m_Depend != depend.m_Depend))
+                m_Depend.AddControledDepend(this);
         }
 
       // public overrides

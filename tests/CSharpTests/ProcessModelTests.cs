@@ -153,6 +153,34 @@ namespace CSharpTests
             Assert.True(property.IsResolved);
         }
 
+        private class CLinkDepend : CProcessDepend
+        {
+            public CProcessDepend Link;
+            protected override CProcessDepend GetDepend(CProcessDepend precDepend) { return Link; }
+        }
+
+        [Fact]
+        public void InvalidAndCyclicDependsStayInvalidAndClonesAreNotified()
+        {
+            Assert.True(CInvalidDepend.Exemplar.Value.IsEmpty);
+            Assert.False(CInvalidDepend.Exemplar.IsValid);
+
+            CLinkDepend link = new CLinkDepend();
+            link.Link = new CProcessPropDepend("Back", link);
+            Assert.True(link.Value.IsEmpty);
+            Assert.False(link.IsValid);
+
+            CProcessPropDepend p = new CProcessPropDepend("P", new CConstDepend(3));
+            CProcessPropDepend q = new CProcessPropDepend("Q", p);
+            ICloneProvider provider = new CCloneProvider();
+            CProcessDepend qClone = (CProcessDepend)provider.SelfCloneOf(q);
+            CProcessDepend pClone = (CProcessDepend)provider.SelfCloneOf(p);
+            Assert.True(qClone.Value == new CProcessValue(3));
+            Assert.True(qClone.IsResolved);
+            pClone.NotifyChange(null);
+            Assert.False(qClone.IsResolved);
+        }
+
         #region history through a mirror
         private class CTestTagDesc : CProcessTagDesc
         {
