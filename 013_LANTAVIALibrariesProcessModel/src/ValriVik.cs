@@ -1593,8 +1593,10 @@ namespace LANTAVIA.Libraries.ProcessModel
             int j = 0;
             for (int i=0;i < Count;++i)
             {
+                if (this[i]==null)
+                    continue;
                 CProcessKey key = this[i].Key;
-                if (key.Group != group || this[i]==null)
+                if (key.Group != group)
                     continue;
                     
                 CProcessBlock pBlock = this[i];
