@@ -192,7 +192,7 @@ namespace RENLENIX.Core
     /// <param name="e">ElapsedEventArgs-Parameter</param>
     protected virtual void OnElapsed(object source, ElapsedEventArgs e)
     {
-      ElapsedDelegate[] elapsedDelegates;
+      System.Delegate[] elapsedDelegates;
       lock(m_ElapsedDelegates)
       { 
         if (!m_Started )
@@ -218,15 +218,15 @@ namespace RENLENIX.Core
           return;
         }
         
-        elapsedDelegates= new ElapsedDelegate[m_ElapsedDelegates.Count];
+        elapsedDelegates= new System.Delegate[m_ElapsedDelegates.Count];
         m_ElapsedDelegates.Values.CopyTo(elapsedDelegates, 0);
       } 
 
       try
       {
-        foreach (ElapsedDelegate ed in elapsedDelegates)
+        foreach (System.Delegate ed in elapsedDelegates)
         {
-          ed(source, e);
+          ed.DynamicInvoke(source, e);
         }
       }
       catch (Exception ex)
