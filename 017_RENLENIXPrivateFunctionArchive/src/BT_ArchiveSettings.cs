@@ -129,7 +129,8 @@ namespace RENLENIX.PrivateFunction.Archive
             m_DataTable.TableClose();
 
             CDBSetting database = GetDatabase(GetDatabaseId());
-            database.SaveSettingValues(m_DataTable, m_SettingDBValues, aId);
+            if (database != null && m_SettingDBValues != null)
+                database.SaveSettingValues(m_DataTable, m_SettingDBValues, aId);
         }
 
         /// <summary>
