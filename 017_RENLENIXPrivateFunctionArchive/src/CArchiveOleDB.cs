@@ -317,17 +317,19 @@ namespace RENLENIX.PrivateFunction.Archive
 					return false;
 				}
 
-                SqlConnection aConnection = new SqlConnection(this.ConnectionString);
-                string lStrSQLInsert = this.MakeParameterizedInsertString(Source, Header);
-                SqlCommand aCommand = new SqlCommand(lStrSQLInsert);
-                for (int i = 0; i < a_strParamList.Length; i++)
+                using (SqlConnection aConnection = new SqlConnection(this.ConnectionString))
                 {
-                    aCommand.Parameters.AddWithValue("@p" + i, (object)a_strParamList[i] ?? DBNull.Value);
+                    string lStrSQLInsert = this.MakeParameterizedInsertString(Source, Header);
+                    SqlCommand aCommand = new SqlCommand(lStrSQLInsert);
+                    for (int i = 0; i < a_strParamList.Length; i++)
+                    {
+                        aCommand.Parameters.AddWithValue("@p" + i, (object)a_strParamList[i] ?? DBNull.Value);
+                    }
+                    aCommand.Connection = aConnection;
+                    aCommand.Connection.Open();
+                    aCommand.ExecuteNonQuery();
+                    aCommand.Connection.Close();
                 }
-                aCommand.Connection = aConnection;
-                aCommand.Connection.Open();
-                aCommand.ExecuteNonQuery();
-                aCommand.Connection.Close();
                				
             }
             catch (Exception ex)
