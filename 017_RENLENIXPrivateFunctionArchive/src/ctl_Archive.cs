@@ -455,6 +455,8 @@ namespace RENLENIX.PrivateFunction.Archive
           m_BtnArchiveAll.Enabled = !RecordImmediately();
         return true;
       }
+      SetArchiveCtrl(m_Settings.GetDatabaseId());
+      UpdateSettings();
       return false;
     }
     #endregion
@@ -677,7 +679,7 @@ namespace RENLENIX.PrivateFunction.Archive
         if ( ! aSavingCompleteBuffer && ! m_BtnAutoArchive.Pushed)
           return false;
       }
-      else if (! RecordImmediately() || ! IsRecord())
+      else if (! aSavingCompleteBuffer && (! RecordImmediately() || ! IsRecord()))
         return false;
 
       m_Archive.PrepareParameters(ref a_strParamList, m_Settings.GetArchiveCtrlDBParameters());
@@ -777,7 +779,8 @@ namespace RENLENIX.PrivateFunction.Archive
       {
         case (int) (eButtonsPosition.eStartPos): 
           bt_start_Click();
-					RecordingStarted(sender, new EventArgs());
+          if (RecordState == eRecordStates.eRecStart)
+					  RecordingStarted(sender, new EventArgs());
           break;
         case (int) (eButtonsPosition.eArchiveAllPos ): 
           bt_savebuffer_Click();

@@ -69,11 +69,16 @@ namespace CSharpTests
         /// </summary>
         private static void ClickAutoArchive(ctl_Archive aArchive)
         {
-            ToolBar toolBar = Find<ToolBar>(aArchive, "toolBar1");
-            ToolBarButton button = toolBar.Buttons[(int)ctl_Archive.eButtonsPosition.eAutoArchivePos];
+            ToolBarButton button = Find<ToolBar>(aArchive, "toolBar1").Buttons[(int)ctl_Archive.eButtonsPosition.eAutoArchivePos];
             button.Pushed = !button.Pushed;
+            ClickToolBar(aArchive, ctl_Archive.eButtonsPosition.eAutoArchivePos);
+        }
+
+        private static void ClickToolBar(ctl_Archive aArchive, ctl_Archive.eButtonsPosition aPosition)
+        {
+            ToolBar toolBar = Find<ToolBar>(aArchive, "toolBar1");
             typeof(ToolBar).GetMethod("OnButtonClick", BindingFlags.NonPublic | BindingFlags.Instance)
-                .Invoke(toolBar, new object[] { new ToolBarButtonClickEventArgs(button) });
+                .Invoke(toolBar, new object[] { new ToolBarButtonClickEventArgs(toolBar.Buttons[(int)aPosition]) });
         }
 
         /// <summary>
@@ -187,6 +192,62 @@ namespace CSharpTests
             Assert.Equal("TimeStamp;PV;State PV", lines[0]);
             Assert.EndsWith(";1;0", lines[1]);
             Assert.EndsWith(";3;0", lines[2]);
+            Assert.Empty(errors);
+            File.Delete(csv);
+            Directory.Delete(appPath, true);
+        }
+
+        [Fact]
+        public void ArchiveWithoutAutoArchivingSavesTheCompleteBufferOnArchiveAll()
+        {
+            string csv = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N") + ".csv");
+            string appPath = ArchiveAppPath(CArchive.eArchive.eCVS, delegate(string[] values)
+            {
+                values[(int)CDBSettingCvs.eSettingCSVData.eArchivePath] = csv;
+                values[(int)CDBSettingCvs.eSettingCSVData.eUserDefinedFormats] = bool.TrueString;
+            });
+            List<string> errors = new List<string>();
+            using (ctl_Archive archive = StartArchive(appPath, new TestEnvironment(appPath), errors))
+            {
+                archive.AutoArchiving = false;
+                Assert.False(Record(archive, "2026-03-01 08:15:30", "1", "0"));
+                Assert.True(archive.SaveCurvePointsSet(new string[] { "2026-03-01 08:15:31", "2", "0" }, true));
+            }
+            Assert.Equal(new string[] { "01.03.2026 08:15:31;2;0" }, File.ReadAllLines(csv));
+            Assert.Empty(errors);
+            File.Delete(csv);
+            Directory.Delete(appPath, true);
+        }
+
+        [Fact]
+        public void ArchiveSettingsDialogCancelledAfterChoosingAnotherTypeKeepsTheStoredArchive()
+        {
+            string csv = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N") + ".csv");
+            string appPath = ArchiveAppPath(CArchive.eArchive.eCVS, delegate(string[] values)
+            {
+                values[(int)CDBSettingCvs.eSettingCSVData.eArchivePath] = csv;
+            });
+            List<string> errors = new List<string>();
+            using (ctl_Archive archive = StartArchive(appPath, new TestEnvironment(appPath), errors))
+            using (Timer cancel = new Timer())
+            {
+                ClickAutoArchive(archive);
+                Form settings = (Form)typeof(ctl_Archive).GetField("m_FrmSettings", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(archive);
+                cancel.Interval = 200;
+                cancel.Tick += delegate
+                {
+                    if (!settings.Visible) return;
+                    Find<ComboBox>(settings, "cb_Archive").SelectedIndex = (int)CArchive.eArchive.eAccess;
+                    settings.DialogResult = DialogResult.Cancel;
+                };
+                cancel.Start();
+                ClickToolBar(archive, ctl_Archive.eButtonsPosition.eSettingsPos);
+                cancel.Stop();
+                Assert.True(Record(archive, "2026-03-01 08:15:30", "42", "0"));
+            }
+            string[] lines = File.ReadAllLines(csv);
+            Assert.Equal(2, lines.Length);
+            Assert.EndsWith(";42;0", lines[1]);
             Assert.Empty(errors);
             File.Delete(csv);
             Directory.Delete(appPath, true);
