@@ -185,6 +185,7 @@ namespace RENLENIX.PrivateFunction.Archive
             // 
             this.tb_Password.Location = new System.Drawing.Point(320, 102);
             this.tb_Password.Name = "tb_Password";
+            this.tb_Password.PasswordChar = '*';
             this.tb_Password.Size = new System.Drawing.Size(80, 20);
             this.tb_Password.TabIndex = 5;
             this.tb_Password.Text = "";
