@@ -120,7 +120,10 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 		/// <param name="aSubFlowName"></param>
 		public bool IsSubFlowStacked(string aSubFlowName)
 		{
-			return m_collFlowStack.Contains(aSubFlowName);
+			foreach (CSubFlowData aSubFlow in m_collFlowStack)
+				if (aSubFlow.Name == aSubFlowName)
+					return true;
+			return false;
 		}
 
 		/// <summary>
