@@ -1307,6 +1307,9 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 
         public void display_async(string prompt, string[] par_names)
         {
+            FillParameterValues(ref prompt, par_names);
+
+            m_MethEnv.MethodGUI.Label = prompt;
             InteractUser();
         }
 
