@@ -368,6 +368,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 					break;
 				case 7:
 					// "Send the measured 4 mA value to device.";
+					aMethodEnv.HCFDDBuiltin.GET_DEV_VAR_VALUE_asyncend("Cmd045_MeasuredCurrentLevelZero");
 					aMethodEnv.HCFDDBuiltin.ext_send_command_asyncstart("Cmd045_MeasuredCurrentLevelZero", true);
 					break;
 				case 8:
@@ -432,7 +433,6 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 						//Jump to the next step
 						aMethodEnv.MethodNavigation.GoStep(12);
 					}
-					aMethodEnv.MethodNavigation.GoStep();
 					break;
 				case 12:
 					// A/D trim at 20
@@ -441,6 +441,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 					break;
 				case 13:
 					//Send the measured 20 mA value to device. 
+					aMethodEnv.HCFDDBuiltin.GET_DEV_VAR_VALUE_asyncend("Cmd046_MeasuredCurrentLevelFullScale");
 					aMethodEnv.HCFDDBuiltin.ext_send_command_asyncstart("Cmd046_MeasuredCurrentLevelFullScale", true);
 					break;
 				case 14:
