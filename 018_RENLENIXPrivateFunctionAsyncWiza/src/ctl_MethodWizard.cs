@@ -566,8 +566,8 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 				else
 				{
 					lblOutputField.Visible = false;
+					lblUnit.Visible = false;
 				}
-				lblUnit.Visible = false;
 			}
 			else
 			{
@@ -874,7 +874,8 @@ namespace RENLENIX.PrivateFunction.AsyncWizard
 		/// </summary>
 		private void ctl_MethodWizard_Load(object sender, System.EventArgs e)
 		{
-			UpdateLanguage();
+			if( m_LanguageTable != null )
+				UpdateLanguage();
 		}
 
 		#region Buttons
