@@ -183,7 +183,7 @@ namespace RENLENIX.PrivateFunction.Core
                             // change base to new one:
 
                             // tnew base table
-                            int iFindNewConv = unitList.Find(strUnit, true);
+                            int iFindNewConv = unitList.Find(strConvertToUnit, true);
                             // conversion to new base
                             double gainNewConv = unitList.GetGain(iFindNewConv);
                             double offsetNewConv = unitList.GetOffset(iFindNewConv);

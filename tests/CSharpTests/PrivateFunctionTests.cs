@@ -349,7 +349,7 @@ namespace CSharpTests
             TestArgument unitText = new TestArgument("unit", "°C");
             IFunctionArgument[] args = {
                 new TestArgument("table", Path.Combine("XMLData", "XMLUnitTables.xml")),
-                new TestArgument("unit", "°F"), new TestArgument("unit text", "°F"),
+                new TestArgument("unit of the table", "°F"), new TestArgument("into", "°F"),
                 temperature, current, new TestArgument("copy", "copy"), unitText };
 
             Assert.Equal("True", conversion.Execute(args, dtm.DataServerEnvironment).ToString());
@@ -359,12 +359,13 @@ namespace CSharpTests
 
             temperature.Unit = "K";
             temperature.DoubleValue = 273.15;
-            args[1].Value = "°C";
+            args[2].Value = "°C";                               // the unit converted into
             Assert.Equal("True", conversion.Execute(args, dtm.DataServerEnvironment).ToString());
             Assert.Equal(0.0, temperature.DoubleValue, 6);
 
             // the loop current of the shipped database, in its unit mA
             args[1].Value = "A";
+            args[2].Value = "A";
             Assert.Equal("True", conversion.Execute(args, dtm.DataServerEnvironment).ToString());
             Assert.Equal(0.012, current.DoubleValue, 9);
         }
