@@ -55,6 +55,16 @@ namespace RENLENIX.PrivateFunction.Core
 
             if (imagePath != m_LastImageName || sizeMode != pictureBox.SizeMode)
             {
+                Image newImage;
+                try
+                {
+                    newImage = Image.FromFile(imagePath);
+                }
+                catch (Exception)
+                {
+                    return false;
+                }
+
                 if (pictureBox.Image != null)
                 {
                     pictureBox.Image.Dispose();
@@ -62,7 +72,7 @@ namespace RENLENIX.PrivateFunction.Core
                 }
 
                 pictureBox.SizeMode = sizeMode;
-                pictureBox.Image = Image.FromFile(imagePath);
+                pictureBox.Image = newImage;
                 m_LastImageName = imagePath;
 
                 if (sizeMode == PictureBoxSizeMode.AutoSize)
