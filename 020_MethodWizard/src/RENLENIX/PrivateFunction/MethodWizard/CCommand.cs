@@ -78,7 +78,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 		public bool IsValid
 		{
 			get{
-				return (m_Properties == null);
+				return (m_Properties != null);
 			}
 		}	///	IsValid
 
@@ -143,7 +143,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 					if ((key != string.Empty) && (type != 0))
 						value = CVariantValue.TryParse(key, TypeCode.UInt32);
 					
-					if (!value.IsEmpty)
+					if (!value.IsEmpty && (index < funcArguments.Length))
 					{
 						start = index;
 						IFunctionArgument	functionArg = funcArguments[index++];
