@@ -70,9 +70,9 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 
       for (i = 1; i <= MaxResponseCodes (); i++)
       {
-        if (!m_ResponseCodes.Contains (i))
+        if (!m_ResponseCodes.Contains ((byte)i))
         {
-          m_ResponseCodes.Add (i);
+          m_ResponseCodes.Add ((byte)i);
         }
       }
     }
@@ -123,7 +123,8 @@ namespace RENLENIX.PrivateFunction.MethodWizard
         return true;
       }
 
-      if (m_ResponseCodes.Contains (errorCode.CommandResponse))
+      byte[] response = errorCode.CommandResponse;
+      if ((response.Length != 0) && m_ResponseCodes.Contains (response[0]))
       {
         return true;
       }
