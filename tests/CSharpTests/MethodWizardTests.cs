@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 
+using LANTAVIA.Libraries.Core;
 using LANTAVIA.Libraries.ProcessModel;
 using MIDETRA.DTM.PrivateFunctions;
 using RENLENIX.PrivateFunction.AsyncWizard;
@@ -114,6 +115,42 @@ namespace CSharpTests
         }
 
         /// <summary>
+        /// A DD method compiled in: sends command 1 and tells whether it succeeded.
+        /// </summary>
+        public class SendCommandMethod : CHDDMethod
+        {
+            public SendCommandMethod(IProcessOperationProvider aOperation, IProcessDialogProvider aDialog,
+                ICommandTable aCommands, RENLENIX.PrivateFunction.Core.CLanguageTable aLanguage)
+                : base(aOperation, aDialog, aCommands, aLanguage) { }
+
+            protected override void ExecuteDDMethod()
+            {
+                ACKNOWLEDGE(send_command(1) == BI_SUCCESS ? "command 1 succeeded" : "command 1 failed");
+            }
+        }
+
+        /// <summary>
+        /// A connected device that answers each read with response code 5.
+        /// </summary>
+        private class ResponseCodeDevice : IProcessOperationProvider
+        {
+            public int Reads;
+            public eOperationResult ReadTags(IProcessOperationTag[] readTags, object[] transArgs) { Reads++; return eOperationResult.Ok; }
+            public eOperationResult WriteTags(IProcessOperationTag[] writeTags) { return eOperationResult.Ok; }
+            public eOperationResult ReadTagDirect(IProcessOperationTag readTag) { return eOperationResult.Ok; }
+            public eOperationResult WriteTagDirect(IProcessOperationTag writeTag) { return eOperationResult.Ok; }
+            public CVariantValue CallFunction(IOperationArgument functionId, IOperationArgument[] functionArgs,
+                IProcessOperationTag[] setTags, IProcessOperationTag[] getTags) { return CVariantValue.Empty; }
+            public bool CancelTransaction() { return true; }
+            public bool IsConnected { get { return true; } }
+            public CProcessTagErrorCode DeviceStatus { get { return CProcessTagErrorCode.SuccessCode; } }
+            public CProcessTagErrorCode LastErrorCode
+            {
+                get { return new CProcessTagErrorCode(5, CProcessTagErrorCode.eTier.tProtocol, string.Empty); }
+            }
+        }
+
+        /// <summary>
         /// Answers a dialog of the method as a user does, a moment after it shows: the method's
         /// thread registers its dialog order just after the buttons appear.
         /// </summary>
@@ -162,6 +199,43 @@ namespace CSharpTests
             {
                 form.Close();
             }
+        }
+
+        [Fact]
+        public void HddMethodSendCommandSucceedsForAnAnsweredCommandAndRetriesOnTheSetResponseCodes()
+        {
+            TestEnvironment env = new TestEnvironment(ShippedAppPath());
+            TestCommunication device = new TestCommunication();
+            device.Values["PV"] = "1.5";
+            env.Communication = device;
+            IFunctionArgument[] commands = { new TestArgument("", "command1:r"), new TestArgument("", "1"), DeviceValue("PV", "PV", "0", "mA") };
+            IFunctionArgument[] args = { new TestArgument("class", typeof(SendCommandMethod).AssemblyQualifiedName), new TestArgument("source", string.Empty),
+                commands[0], commands[1], commands[2] };
+            IExternGUIControl wizard = CMethodWizardEntry.InitMethodWizard(args, env);
+            Form form = Show(wizard.ExternControl);
+            Control control = wizard.ExternControl;
+            Label prompt = Find<Label>(control, "lblPrompt");
+            try
+            {
+                Click(control, "cmdStart");     // command 1 reads PV, the device answers it
+                Assert.True(WaitFor(() => Find<Button>(control, "cmdOk").Visible, 5000), prompt.Text);
+                Assert.Equal("command 1 succeeded", prompt.Text);
+                Assert.Empty(env.Messages);
+            }
+            finally
+            {
+                form.Close();
+            }
+
+            // two retries on every response code: sent three times, then a communication error
+            CCommandTable table = new CCommandTable();
+            table.ParseArguments(commands, 0);
+            ResponseCodeDevice answering5 = new ResponseCodeDevice();
+            SendCommandMethod method = new SendCommandMethod(answering5, null, table, null);
+            method.SET_NUMBER_OF_RETRIES(2);
+            method.RETRY_ON_ALL_RESPONSE_CODES();
+            Assert.Equal(-4, method.send_command(1));   // BI_COMM_ERR
+            Assert.Equal(3, answering5.Reads);
         }
         #endregion
 

@@ -181,7 +181,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 			{
 				TriggerExchange(2000);
 			}
-			if (attempts > m_Retries)
+			if (attempts > m_Retries && retryMask.IsSetMask(errorCode))
 			{
 				return BI_COMM_ERR;
 			}
@@ -581,18 +581,27 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 			{
 				return FALSE;
 			}
-			object abortMethod = m_AbortMethodTable[abort_method_name];
+			object abortMethod = BindAbortMethod(m_AbortMethodTable[abort_method_name]);
 			if (abortMethod == null || m_RegisteredAbortMethods.Contains(abortMethod))
 			{
 				return FALSE;
 			}
-			m_RegisteredAbortMethods.Add(m_AbortMethodTable[abort_method_name]);
+			m_RegisteredAbortMethods.Add(abortMethod);
 			return TRUE;
+		}
+
+		private object BindAbortMethod(object abortMethod)
+		{
+			if (abortMethod == null)
+			{
+				return null;
+			}
+			return Delegate.CreateDelegate(typeof(AbortMethodDelegate), this, ((Delegate)abortMethod).Method);
 		}
 
 		public int remove_abort_method(string abort_method_name)
 		{
-			object abortMethod = m_AbortMethodTable[abort_method_name];
+			object abortMethod = BindAbortMethod(m_AbortMethodTable[abort_method_name]);
 			if (abortMethod == null)
 			{
 				return FALSE;
@@ -612,7 +621,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 
 		public int SET_NUMBER_OF_RETRIES(int n)
 		{
-			return m_Retries = 0;
+			return m_Retries = n;
 		}
 
 		public void ABORT_ON_ALL_COMM_STATUS()
@@ -1081,7 +1090,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
 			object value = 0L;
 			if (GetValue(source_var_name, ref value) == SUCCESS)
 			{
-				return (int)value;
+				return (int)Convert.ToInt64(value);
 			}
 			return 0;
 		}
