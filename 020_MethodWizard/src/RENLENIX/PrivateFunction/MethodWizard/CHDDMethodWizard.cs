@@ -198,7 +198,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard
                         {
                             int id = 0;
                             ret.GetValue( ref id);
-                            if( id >= 0 && id < global_var_values.Length)
+                            if( id >= 0 && id < global_var_values.Length && global_var_values[ id] != null)
                                 val = global_var_values[ id];
                         }
                     }
