@@ -49,7 +49,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 			// different counts
 			if (arguments.Length != m_OriginCount) return null;
 			if (index < 0 || index >= ArgCount) return null;
-			return arguments[index];
+			return arguments[m_References[index]];
 		}
 		protected IFunctionArgument GetArgument(string identifier, IFunctionArgument[] arguments)
 		{
@@ -57,7 +57,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 			if (arguments.Length != m_OriginCount) return null;
 			int index = GetArgIndex(identifier);
 			if (index == -1) return null;
-			return arguments[index];
+			return arguments[m_References[index]];
 		}
 		#endregion		
 		#region public members
