@@ -51,7 +51,7 @@ namespace RENLENIX.PrivateFunction.Mirror
             return new CVArgParameter(verg);
         }
         
-        public bool IsVar { get { return m_VArg.Attributes.Count != 0; } }
+        public bool IsVar { get { return m_VArg != null && m_VArg.Attributes.Count != 0; } }
         public string Value 
         { 
             get 
