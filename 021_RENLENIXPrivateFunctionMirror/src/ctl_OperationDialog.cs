@@ -131,8 +131,11 @@ namespace RENLENIX.PrivateFunction.Mirror
 
 		protected virtual void OnFunctionCompleted( eDialogAction action )
 		{
-			m_Timer.Stop();
-			m_Timer.Enabled = false;
+			if ( m_Timer != null )
+			{
+				m_Timer.Stop();
+				m_Timer.Enabled = false;
+			}
 
 			if ( m_pCallback == null )
 			{
@@ -266,6 +269,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 
 				// this is needed to handle timeout
 				m_Timer = new System.Timers.Timer();
+				m_Timer.SynchronizingObject = this;
 				m_Timer.Elapsed += new ElapsedEventHandler(Timer_Elapsed);
 				return true;
 			}
