@@ -23,6 +23,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 		#region constructors and destructor
 		protected ctl_PrivateFunctionMirror()
 		{
+			InitializeComponent();
 		}
 		protected ctl_PrivateFunctionMirror(bool bAutoconnect) : base(bAutoconnect)
 		{
