@@ -1,11 +1,13 @@
 using System;
 using System.Collections.Generic;
+using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 
 using AxTalneFen;
 using MIDETRA.DTM.Model.DataModel;
 using MIDETRA.DTM.PrivateFunctions;
+using RENLENIX.PrivateFunction.Trending.Core;
 using RENLENIX.PrivateFunction.Trending.Trend;
 using Xunit;
 
@@ -41,6 +43,19 @@ namespace CSharpTests
                 dtm.Device.SetValue("PV", 50.0);
                 Assert.True(WaitFor(() => pvData.yValue == 50.0, 5000));
                 control.SetCyclicRefresh(false);
+
+                // a cycle time beyond 32767 typed into the tool bar's box is refused on leaving it
+                ctl_CycleTime cycle = Find<ctl_CycleTime>(control, null);
+                ComboBox box = Find<ComboBox>(cycle, null);
+                string cycleTime = box.Text;
+                int changes = 0;
+                cycle.ComboBoxValueChanged += delegate { changes++; };
+                box.Text = "40000";
+                typeof(ctl_CycleTime).GetMethod("m_CBoxCycle_Leave", BindingFlags.NonPublic | BindingFlags.Instance)
+                    .Invoke(cycle, new object[] { box, EventArgs.Empty });
+                Assert.Equal(cycleTime, box.Text);
+                Assert.Equal(0, changes);
+
                 Assert.True(trend.Close());
             }
         }

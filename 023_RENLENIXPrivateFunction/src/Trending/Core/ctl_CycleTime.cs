@@ -132,7 +132,7 @@ namespace RENLENIX.PrivateFunction.Trending.Core
 				System.Globalization.NumberFormatInfo.InvariantInfo,
 				out aDouble);
 
-			if(!parsedOK) {
+			if(!parsedOK || !(aDouble > 0 && aDouble < Int16.MaxValue + 0.5)) {
 				m_CBoxCycle.Text = m_LastCycleTime;
 				return ; // invalid
 			}
