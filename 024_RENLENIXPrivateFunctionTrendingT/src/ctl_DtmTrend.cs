@@ -1243,7 +1243,7 @@ namespace RENLENIX.PrivateFunction.Trending.Trend
 						maxCurvePointsSetCount = curveData.GetYDataCount();
 					}
 				}
-				string[] curveValues = new string[(curveCount*2)+1];
+				string[] curveValues = new string[(this.m_TrendClassListTrend.CurveList.Count*2)+1];
 				curveValues[0] = string.Empty;
 				//process remaining curvepoints
 				for (int buffPosition = 0; buffPosition < maxCurvePointsSetCount; buffPosition++)

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
@@ -7,6 +8,7 @@ using System.Windows.Forms;
 using AxTalneFen;
 using MIDETRA.DTM.Model.DataModel;
 using MIDETRA.DTM.PrivateFunctions;
+using RENLENIX.PrivateFunction.Archive;
 using RENLENIX.PrivateFunction.Trending.Core;
 using RENLENIX.PrivateFunction.Trending.Trend;
 using Xunit;
@@ -56,7 +58,24 @@ namespace CSharpTests
                 Assert.Equal(cycleTime, box.Text);
                 Assert.Equal(0, changes);
 
+                // "Archive all" writes the buffered points of an archived curve after one not archived
+                string csv = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N") + ".csv");
+                string appPath = ArchiveAppPath(CArchive.eArchive.eCVS, delegate(string[] values)
+                {
+                    values[(int)CDBSettingCvs.eSettingCSVData.eArchivePath] = csv;
+                });
+                control.GetCurveClass(0).Archive = false;
+                control.GetCurveClass(1).Archive = true;
+                control.InitArchiveCtrl(1, appPath);
+                ToolBar archiveBar = Find<ToolBar>(Find<ctl_Archive>(control, null), "toolBar1");
+                typeof(ToolBar).GetMethod("OnButtonClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(archiveBar,
+                    new object[] { new ToolBarButtonClickEventArgs(archiveBar.Buttons[(int)ctl_Archive.eButtonsPosition.eArchiveAllPos]) });
+                string[] lines = File.ReadAllLines(csv);
+                Assert.Equal(1 + currentData.GetYDataCount(), lines.Length);
+                Assert.EndsWith(";12;0", lines[1]);
                 Assert.True(trend.Close());
+                File.Delete(csv);
+                Directory.Delete(appPath, true);
             }
         }
 
