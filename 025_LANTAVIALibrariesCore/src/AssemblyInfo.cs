@@ -228,9 +228,9 @@ namespace LANTAVIA.Libraries.Core
           break;
         }
 
-      version = values[0];
-      publickeytoken = (values[1] == "null") ? string.Empty : values[1];
-      culture = (values[2] == "neutral") ? string.Empty : values[2];
+      version = (values[0] == null) ? string.Empty : values[0];
+      publickeytoken = ((values[1] == null) || (values[1] == "null")) ? string.Empty : values[1];
+      culture = ((values[2] == null) || (values[2] == "neutral")) ? string.Empty : values[2];
 
       return true;
     }
