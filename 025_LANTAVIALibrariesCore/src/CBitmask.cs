@@ -127,7 +127,7 @@ namespace LANTAVIA.Libraries.Core
         len = bit + 1;
 
       uint ofs = m_BitMask >> (bit + 1 - len);
-      uint mask = ~((uint)0xffffffff << len);
+      uint mask = (uint)~(0xffffffffUL << len);
 
       return new CBitmask(ofs & mask);
     }
@@ -136,7 +136,7 @@ namespace LANTAVIA.Libraries.Core
       if (bit + 1 - len < 0)
         len = bit + 1;
 
-      uint src = (uint)0xffffffff << (bit + 1) | ~((uint)0xffffffff << (bit + 1 - len));
+      uint src = (uint)(0xffffffffUL << (bit + 1)) | ~((uint)0xffffffff << (bit + 1 - len));
       uint msk = (mask.m_BitMask << (bit + 1 - len));
 
       m_BitMask = (m_BitMask & src) | msk;
