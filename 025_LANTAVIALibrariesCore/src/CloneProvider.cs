@@ -53,7 +53,7 @@ namespace LANTAVIA.Libraries.Core
     {
       if (original == null)
         return null;
-      CCloneProxy origin = new CCloneProxy(original);
+      CCloneProxy origin = (original is ICloneable) ? new CCloneProxy((ICloneable)original) : new CCloneProxy(original);
       CCloneProxy clone = (CCloneProxy)CCloneProvider.SelfCloneOf(provider, origin);
       if (clone != null)
         return clone.m_Object;
