@@ -169,7 +169,7 @@ namespace LANTAVIA.Libraries.Signature
           document_element.AppendChild(elt);
         }
 
-        string tmpFile = Path.Combine(targetDir, listFile);
+        string tmpFile = Path.GetFullPath(Path.Combine(targetDir, listFile));
         document.Save (tmpFile);
 
         return Sign(targetDir, tmpFile, privateKeySource, keyFromFile);

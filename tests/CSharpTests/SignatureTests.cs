@@ -76,6 +76,15 @@ public class SignatureTests {
     string list = File.ReadAllText(Path.Combine(dir, "SignedFiles.xml"));
     File.WriteAllText(Path.Combine(dir, "SignedFiles.xml"), list.Replace("\"b.bin\"", "\"a.xml\""));
     Assert.False(provider.Verify(dir, "SignedFiles.xml", publicKey, false));   // the list itself is signed
+
+    // a target folder given relative to the current one
+    string relative = Guid.NewGuid().ToString("N");
+    Directory.CreateDirectory(relative);
+    try {
+      File.WriteAllText(Path.Combine(relative, "a.xml"), "<a>1</a>");
+      Assert.True(provider.Sign(relative, "SignedFiles.xml", new[] { "a.xml" }, privateKey, false));
+      Assert.True(provider.Verify(relative, "SignedFiles.xml", publicKey, false));
+    } finally { Directory.Delete(relative, true); }
   }
 
   [Fact]
