@@ -630,8 +630,8 @@ namespace LANTAVIA.Libraries.Signature
 			if (!File.Exists(filename))
 				return null;
 
-			Stream stream = File.OpenRead(filename);
-			return base.Sign(stream, privateKey);
+			using (Stream stream = File.OpenRead(filename))
+				return base.Sign(stream, privateKey);
 		} // Sign(string filename, ISNCryptoService privateKey)
 
 		public bool Verify(string filename, ISNCryptoService publicKey, byte[] signature)

@@ -65,9 +65,6 @@ public class SignatureTests {
     Assert.True(provider.Verify(dir, "SignedFiles.xml", publicKey, false));
     Assert.False(provider.Verify(dir, "SignedFiles.xml", otherKey, false));
 
-    // signing a file leaves its stream to the collector, which closes it
-    GC.Collect();
-    GC.WaitForPendingFinalizers();
     File.WriteAllBytes(Path.Combine(dir, "b.bin"), new byte[] { 1, 2, 4 });
     Assert.False(provider.Verify(dir, "SignedFiles.xml", publicKey, false));
 
