@@ -666,24 +666,25 @@ namespace RENLENIX.PrivateFunction.Archive
 				}
 				
 				string connectionString = ConnectionString();
-				OleDbConnection oConn = new OleDbConnection(connectionString);
-				
-				string[] strParameterNames = new string[a_strParamList.Length];
-				for (int i = 0; i < strParameterNames.Length; i++)
+				using (OleDbConnection oConn = new OleDbConnection(connectionString))
 				{
-					strParameterNames[i] = "?";
-				}
-				string strSQL = MakeSQLInsertParameterString(TableName, Header, strParameterNames);
+					string[] strParameterNames = new string[a_strParamList.Length];
+					for (int i = 0; i < strParameterNames.Length; i++)
+					{
+						strParameterNames[i] = "?";
+					}
+					string strSQL = MakeSQLInsertParameterString(TableName, Header, strParameterNames);
 
-				OleDbCommand dbCom = new OleDbCommand(strSQL);
-				for (int i = 0; i < a_strParamList.Length; i++)
-				{
-					dbCom.Parameters.AddWithValue("@p" + i.ToString(), a_strParamList[i] ?? string.Empty);
+					OleDbCommand dbCom = new OleDbCommand(strSQL);
+					for (int i = 0; i < a_strParamList.Length; i++)
+					{
+						dbCom.Parameters.AddWithValue("@p" + i.ToString(), a_strParamList[i] ?? string.Empty);
+					}
+					dbCom.Connection = oConn;
+					oConn.Open(); 
+					dbCom.ExecuteNonQuery();
+					dbCom.Connection.Close();
 				}
-				dbCom.Connection = oConn;
-				oConn.Open(); 
-				dbCom.ExecuteNonQuery();
-				dbCom.Connection.Close();
 			}
 			catch (Exception e)
             {
@@ -984,24 +985,25 @@ namespace RENLENIX.PrivateFunction.Archive
 				}
 				
 				string connectionString = ConnectionString();
-				MySqlConnection oConn = new MySqlConnection(connectionString);
-				
-				string[] strParameterNames = new string[a_strParamList.Length];
-				for (int i = 0; i < strParameterNames.Length; i++)
+				using (MySqlConnection oConn = new MySqlConnection(connectionString))
 				{
-					strParameterNames[i] = "@p" + i.ToString();
-				}
-				string strSQL = MakeSQLInsertParameterString(TableName, Header, strParameterNames);
+					string[] strParameterNames = new string[a_strParamList.Length];
+					for (int i = 0; i < strParameterNames.Length; i++)
+					{
+						strParameterNames[i] = "@p" + i.ToString();
+					}
+					string strSQL = MakeSQLInsertParameterString(TableName, Header, strParameterNames);
 
-				MySqlCommand dbCom = new MySqlCommand(strSQL);
-				for (int i = 0; i < a_strParamList.Length; i++)
-				{
-					dbCom.Parameters.AddWithValue(strParameterNames[i], a_strParamList[i] ?? string.Empty);
+					MySqlCommand dbCom = new MySqlCommand(strSQL);
+					for (int i = 0; i < a_strParamList.Length; i++)
+					{
+						dbCom.Parameters.AddWithValue(strParameterNames[i], a_strParamList[i] ?? string.Empty);
+					}
+					dbCom.Connection = oConn;
+					oConn.Open(); 
+					dbCom.ExecuteNonQuery();
+					dbCom.Connection.Close();
 				}
-				dbCom.Connection = oConn;
-				oConn.Open(); 
-				dbCom.ExecuteNonQuery();
-				dbCom.Connection.Close();
 
 			}
 			catch (Exception e)
