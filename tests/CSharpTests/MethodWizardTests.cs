@@ -236,6 +236,9 @@ namespace CSharpTests
             method.RETRY_ON_ALL_RESPONSE_CODES();
             Assert.Equal(-4, method.send_command(1));   // BI_COMM_ERR
             Assert.Equal(3, answering5.Reads);
+
+            // a command argument with nothing after it stays an argument
+            Assert.Single(new CCommandTable().ParseArguments(new IFunctionArgument[] { new TestArgument("", "command1:r") }, 0));
         }
         #endregion
 
