@@ -390,11 +390,11 @@ Public Class CStatusBar
 	End Sub
 
 	Private Sub InitializeCommunicationInProgressPanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim epnl As Type = GetType(CommunicationInProgressStates)
+		Dim communicationInProgressStateEnum As Type = GetType(CommunicationInProgressStates)
 		Dim panelState As CCommunicationInProgressState
 		Dim state As CommunicationInProgressStates
 
-		For Each state In CEnumValues.GetValues(epnl)
+		For Each state In CEnumValues.GetValues(communicationInProgressStateEnum)
 			' Initialize its child states
 			panelState = New CCommunicationInProgressState
 			aPanel.ConfiguredStates.Add(panelState)
@@ -433,12 +433,12 @@ Public Class CStatusBar
 	End Sub
 
 	Private Sub InitializeDataSourcePanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim edpn As Type = GetType(DataSourceStates)
+		Dim dataSourceStateEnum As Type = GetType(DataSourceStates)
 		Dim panelState As CDataSourceState
 		Dim state As DataSourceStates
 
         ' Initialize its child states
-        For Each state In CEnumValues.GetValues(edpn)
+        For Each state In CEnumValues.GetValues(dataSourceStateEnum)
             panelState = New CDataSourceState()
             aPanel.ConfiguredStates.Add(panelState)
             panelState.State = state
@@ -482,12 +482,12 @@ Public Class CStatusBar
 	End Sub
 
 	Private Sub InitializeInstanceDataSetPanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim eIdsp As Type = GetType(InstanceDataSetStates)
+		Dim instanceDataSetStateEnum As Type = GetType(InstanceDataSetStates)
 		Dim panelState As CInstanceDataSetState
 		Dim state As InstanceDataSetStates
 
 		'-Initialize its child states
-		For Each state In CEnumValues.GetValues(eIdsp)
+		For Each state In CEnumValues.GetValues(instanceDataSetStateEnum)
 			panelState = New CInstanceDataSetState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -518,12 +518,12 @@ Public Class CStatusBar
 	End Sub
 
 	Private Sub InitializeApplicationStatusPanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim eIdsp As Type = GetType(ApplicationStatusStates)
+		Dim applicationStatusStateEnum As Type = GetType(ApplicationStatusStates)
 		Dim panelState As CApplicationStatusState
 		Dim state As ApplicationStatusStates
 
 		'-Initialize its child states
-		For Each state In CEnumValues.GetValues(eIdsp)
+		For Each state In CEnumValues.GetValues(applicationStatusStateEnum)
 			panelState = New CApplicationStatusState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -555,12 +555,12 @@ Public Class CStatusBar
 	End Sub
 
 	Private Sub InitializeDirectModePanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim eIdsp As Type = GetType(DirectModeStates)
+		Dim directModeStateEnum As Type = GetType(DirectModeStates)
 		Dim panelState As CDirectModeState
 		Dim state As DirectModeStates
 
 		'-Initialize its child states
-		For Each state In CEnumValues.GetValues(eIdsp)
+		For Each state In CEnumValues.GetValues(directModeStateEnum)
 			panelState = New CDirectModeState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -585,12 +585,12 @@ Public Class CStatusBar
 	End Sub
 
 	Private Sub InitializeDeviceDiagnosisPanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim eDdp As Type = GetType(DeviceDiagnosisStates)
+		Dim deviceDiagnosisStateEnum As Type = GetType(DeviceDiagnosisStates)
 		Dim panelState As CDeviceDiagnosisState
 		Dim state As DeviceDiagnosisStates
 
 		'-Initialize its child states
-		For Each state In CEnumValues.GetValues(eDdp)
+		For Each state In CEnumValues.GetValues(deviceDiagnosisStateEnum)
 			panelState = New CDeviceDiagnosisState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -635,12 +635,12 @@ Public Class CStatusBar
 	''' role is shown as text only.
 	''' </summary>
 	Private Sub InitializeUserRolePanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim eUrp As Type = GetType(UserRoleStates)
+		Dim userRoleStateEnum As Type = GetType(UserRoleStates)
 		Dim panelState As CUserRoleState
 		Dim state As UserRoleStates
 
 		'-Initialize its child states
-		For Each state In CEnumValues.GetValues(eUrp)
+		For Each state In CEnumValues.GetValues(userRoleStateEnum)
 			panelState = New CUserRoleState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
@@ -658,12 +658,12 @@ Public Class CStatusBar
 	''' visual.
 	''' </summary>
 	Private Sub InitializeProgressPanel(ByVal aPanel As CPanel, ByVal aImageList As ImageList)
-		Dim eUrp As Type = GetType(ProgressStates)
+		Dim progressStateEnum As Type = GetType(ProgressStates)
 		Dim panelState As CProgressState
 		Dim state As ProgressStates
 
 		'-Initialize its child states
-		For Each state In [Enum].GetValues(eUrp)
+		For Each state In [Enum].GetValues(progressStateEnum)
 			panelState = New CProgressState
 			aPanel.ConfiguredStates.Add(panelState)
 			panelState.State = state
