@@ -773,14 +773,13 @@ Public Class CDtmServer
 
         With RtContext.DtmInterface.InQueue
             If m_ClientTransactions.ContainsKey(aProgress.InvokeId) Then
-                ' bDone is False when the transfer did not succeed (no device, lost connection); the
-                ' client reads its extra data as 'interrupted'.
-                Dim bDone As Boolean = (aProgress.State = CCommunicationProgress.eState.cpSucceeded)
+                ' bInterrupted is True when the transfer did not succeed (no device, lost connection).
+                Dim bInterrupted As Boolean = (aProgress.State <> CCommunicationProgress.eState.cpSucceeded)
                 Dim clientTransaction As CClientTransaction = DirectCast(m_ClientTransactions.Item(aProgress.InvokeId), CClientTransaction)
                 ' The client entry is removed before the client is notified, so the same
                 ' invoke id can be reused from inside OnProcessFinished.
                 m_ClientTransactions.Remove(aProgress.InvokeId)
-                .AsyncInvoke(clientTransaction.Client, "OnProcessFinished", New Object() {aProgress.InvokeId, Not bDone})
+                .AsyncInvoke(clientTransaction.Client, "OnProcessFinished", New Object() {aProgress.InvokeId, bInterrupted})
             End If
             ' Queued after the client notification, so the connection closes after every
             ' transaction, cyclic ones included.

@@ -455,7 +455,7 @@ namespace LANTAVIA.Libraries.ProcessModel
                 return new CProcessValue(dataType);
             long bitValue = (bits >> bit) & 1;
             if (dataType == TypeCode.Boolean)
-                return new CProcessValue((object)(bitValue != 0), dataType);
+                return new CProcessValue(bitValue != 0, dataType);
             return new CProcessValue(bitValue, dataType);
         }
         #endregion

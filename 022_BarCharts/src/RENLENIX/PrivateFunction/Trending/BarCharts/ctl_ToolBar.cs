@@ -287,8 +287,7 @@ namespace RENLENIX.PrivateFunction.Trending.BarCharts
 
 		public void SetButtonVisible(eButtonClick aButtonEnum, bool aVisible)
 		{
-			int key = (byte)aButtonEnum;
-			this.toolBar1.Buttons[key].Visible = aVisible;
+			this.toolBar1.Buttons[(int)aButtonEnum].Visible = aVisible;
 		}
 
 		//--- Bar color
