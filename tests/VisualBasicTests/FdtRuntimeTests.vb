@@ -300,7 +300,6 @@ Public Class FdtRuntimeTests
 
 #End Region
 
-    Private Const HART As String = "036D1498-387B-11D4-86E1-00E0987270B9"
 
     Private Const DEVICE_TYPE As String = "<FDT xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" &
         "<fdt:DtmDeviceType manufacturerId=""38"" deviceTypeId=""7"" classificationId=""pressure"">" &

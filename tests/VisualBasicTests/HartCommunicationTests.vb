@@ -12,7 +12,7 @@ Imports MIDETRA.DTM.FDT.Comm_HART
 Imports Xunit
 
 ''' <summary>
-''' Communication of the generic HART DTM with a device (issue 12): the business layer (002)
+''' Communication of the generic HART DTM with a device: the business layer (002)
 ''' loads the HART plug-in (006, MidetraDtmFdtComm_HART) for the HART bus category; the plug-in's
 ''' creators open the shipped HART command database, its protocol and command objects carry the
 ''' commands through the FDT runtime's communicator (007) and the frame's HART channel stand-in to

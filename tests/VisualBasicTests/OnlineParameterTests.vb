@@ -46,7 +46,7 @@ Public Class OnlineParameterTests
         End Function
     End Class
 
-    ''' <summary>The device of the frame's HART channel with the values of the issue.</summary>
+    ''' <summary>The device of the frame's HART channel with its tag and the values of its primary variable.</summary>
     Private Shared Function NewDevice() As CHartDevice
         Dim Device As New CHartDevice(Path.Combine(InstallationPath(), "XMLData", "DTMCommands.xml"))
         Device.SetValue("TAG", "LT-552")
