@@ -67,9 +67,7 @@ namespace CSharpTests
                 control.GetCurveClass(0).Archive = false;
                 control.GetCurveClass(1).Archive = true;
                 control.InitArchiveCtrl(1, appPath);
-                ToolBar archiveBar = Find<ToolBar>(Find<ctl_Archive>(control, null), "toolBar1");
-                typeof(ToolBar).GetMethod("OnButtonClick", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(archiveBar,
-                    new object[] { new ToolBarButtonClickEventArgs(archiveBar.Buttons[(int)ctl_Archive.eButtonsPosition.eArchiveAllPos]) });
+                ClickToolBar(Find<ctl_Archive>(control, null), ctl_Archive.eButtonsPosition.eArchiveAllPos);
                 string[] lines = File.ReadAllLines(csv);
                 Assert.Equal(1 + currentData.GetYDataCount(), lines.Length);
                 Assert.EndsWith(";12;0", lines[1]);
