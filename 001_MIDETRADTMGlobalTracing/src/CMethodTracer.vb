@@ -45,13 +45,15 @@ Public Class CMethodTracer
     Private Function GetMethods() As Stack
         Dim nThreadId As Integer = GetCurrentThreadId()
 
-        Dim oMethods As Stack = CType(m_ThreadMethods(nThreadId), Stack)
-        If oMethods Is Nothing Then
-            oMethods = New Stack
+        SyncLock m_ThreadMethods.SyncRoot
+            Dim oMethods As Stack = CType(m_ThreadMethods(nThreadId), Stack)
+            If oMethods Is Nothing Then
+                oMethods = New Stack
 
-            m_ThreadMethods.Add(nThreadId, oMethods)
-        End If
-        Return oMethods
+                m_ThreadMethods.Add(nThreadId, oMethods)
+            End If
+            Return oMethods
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -246,7 +248,8 @@ Public Class CMethodTracer
             Dim sMessage As String = String.Format("{0} ERROR: Exception of type {1} in {2}. Message: {3}", sCommand, aEx.GetType.Name, aEx.Source, GetStringRepresentation(aEx.Message))
             PrintOutput(GetAssemblyTitle(aMethod.DeclaringType.Assembly), sMessage, ITracer.RTSeverity.Critical)
         Else
-            ReportException(aEx)
+            Dim sMessage As String = String.Format("ERROR: Exception of type {0} in {1}. Message: {2}", aEx.GetType.Name, aEx.Source, GetStringRepresentation(aEx.Message))
+            PrintOutput(GetAssemblyTitle(Assembly.GetCallingAssembly), sMessage, ITracer.RTSeverity.Critical)
         End If
     End Sub
 
