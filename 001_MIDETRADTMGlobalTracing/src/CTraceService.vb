@@ -88,19 +88,21 @@ Public Class CTraceService
 
         ' The start line is written once per open period, before the first message, whatever
         ' the severity filter. Close resets the flag, so the next message writes it again.
-        If Not m_bOpened Then
-            m_bOpened = True
+        SyncLock m_SyncObj
+            If Not m_bOpened Then
+                m_bOpened = True
 
-            If m_StartLine.Length > 0 Then
-                WriteMessage(m_StartLine, ITracer.RTSeverity.Information, CMethodTracer.BuildMethodName(Reflection.MethodBase.GetCurrentMethod))
+                If m_StartLine.Length > 0 Then
+                    WriteMessage(m_StartLine, ITracer.RTSeverity.Information, CMethodTracer.BuildMethodName(Reflection.MethodBase.GetCurrentMethod))
+                End If
             End If
-        End If
 
-        ' Compares RTSeverity ordinals, so the filter passes its own level and every level
-        ' above it.
-        If aSeverity >= m_eSeverityFilter Then
-            WriteMessage(aMessage, aSeverity, aSource)
-        End If
+            ' Compares RTSeverity ordinals, so the filter passes its own level and every level
+            ' above it.
+            If aSeverity >= m_eSeverityFilter Then
+                WriteMessage(aMessage, aSeverity, aSource)
+            End If
+        End SyncLock
 
         ' The delegate receives every message, including those below the filter and those
         ' traced while Destination is None.
