@@ -46,6 +46,7 @@ Public Class CDtmCommandList
         Dim rSDCDependTable As CSDCDependTable
         rSDCDependTable = aMirror.SDCDependTable
         If rSDCDependTable Is Nothing Then
+            m_Comms = New Collection
             Return
         End If
 
@@ -85,7 +86,7 @@ Public Class CDtmCommandList
 
             Dim rBulk As Boolean = True
 
-            For j As Integer = 0 To m_Comms.Count - 1
+            For j As Integer = 0 To aCommandList.Count - 1
                 If aCommandList.Me(j).IsSdcCommand Then
                     rBulk = False
                     Exit For
