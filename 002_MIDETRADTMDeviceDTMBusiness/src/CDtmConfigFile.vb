@@ -26,11 +26,11 @@ Public Class CDtmConfigFile
                         ByVal aConfigFilePath As String, _
                         ByVal aConfigFileName As String)
 
-        If aConfigFileName Is Nothing Then Return
-
         m_Tracer = aTracer
 
         m_Entries = New Hashtable()
+
+        If aConfigFileName Is Nothing Then Return
 
         ' Extension is optional
         If Not aConfigFileName.ToLower.EndsWith(CDtmConfigFile.ConfigFileExtension) Then
