@@ -147,9 +147,9 @@ Public Class CDtmDataState
 
     Public ReadOnly Property InstanceDataSetState() As MIDETRA.DTM.GUI.Interface.Remoting.InstanceDataSetStates Implements MIDETRA.DTM.GUI.Interface.Remoting.IGUIDataState.InstanceDataSetState
         Get
-            ' Goes through the context rather than m_DataState or the local snapshot, so the
-            ' context must hold a DtmDataState here, copies included.
-            Return FDTDataStateToGUIInstanceDataSetState(m_RTContext.DtmDataState.DataSetState)
+            ' Goes through DataSetState, so m_DataState or the local snapshot is used, copies
+            ' included.
+            Return FDTDataStateToGUIInstanceDataSetState(DataSetState)
         End Get
     End Property
 
