@@ -190,8 +190,8 @@ Friend Class CDtmGroupItem
            'from this node to the root
            Dim lstrPath As String = Me.Text 'Label of this node (Parameter)
            ' One "> " is added for this node and one for every step up. Example: C two levels
-           ' below the root walks to B and then A, which gives "> > > " followed by C's Text.
-           ' Only this node's Text appears in the result.
+           ' below the root walks to B and then A, which gives "> > > " followed by the Text of
+           ' A, B and C joined by "/".
            Dim lIndentLevel As Integer = 1
            Dim lGroup As CProcessGroup = Me
            Dim lbIsSpecificRootNode As Boolean = (lGroup Is aSpecificRootNode)
@@ -202,6 +202,7 @@ Friend Class CDtmGroupItem
                If TypeOf lGroup Is CDtmGroup Then
                    Dim lDtmParent As CDtmGroup = DirectCast(lGroup, CDtmGroup)
                    lstrParentText = lDtmParent.Text
+                   lstrPath = lstrParentText + "/" + lstrPath
                End If
 
                lbIsSpecificRootNode = (lGroup Is aSpecificRootNode)
