@@ -22,7 +22,7 @@ Public Class CDtmParameter : Inherits CParameter
 
   ''' <summary>
   ''' Only the named constructor sets the context. A parameter built from a transaction id alone
-  ''' has no context, yet the XML, audit and Value-setter paths all use it.
+  ''' has no context, yet the XML and audit paths use it.
   ''' </summary>
   Private m_DtmServerContext As CDtmServerContext = Nothing
   'Die Spezialisierung bietet Zugriff auf den Server-Context
@@ -538,7 +538,8 @@ Public Class CDtmParameter : Inherits CParameter
 
       ' An empty client key writes the value directly. Otherwise the change is recorded as a
       ' modification by that client.
-      Dim strClientKey As String = m_DtmServerContext.ClientKey
+      Dim strClientKey As String = String.Empty
+      If m_DtmServerContext IsNot Nothing Then strClientKey = m_DtmServerContext.ClientKey
       If strClientKey = String.Empty Then
         Me.SetValue(value1, True)
       Else
