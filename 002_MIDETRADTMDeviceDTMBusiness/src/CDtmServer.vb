@@ -332,7 +332,7 @@ Public Class CDtmServer
             If modelBase Is Nothing OrElse Not modelBase.IsOpen Then Return Nothing
             Dim ht As New Hashtable
             Dim items As Hashtable = GetMainTableValuesByKeys("HELP")
-            Dim lstResult As String = items("HELP").ToString()
+            Dim lstResult As String = Convert.ToString(items("HELP"))
             If (Not lstResult.Equals("#NDEF#")) And (Not lstResult.Equals(String.Empty)) Then
                 Dim oHelpMenuTable As New CDtmTable
                 If oHelpMenuTable.TryOpen(modelBase.ModelDatabase, lstResult) Then
@@ -855,9 +855,11 @@ Public Class CDtmServer
     Public Overrides Function SetLanguage(ByVal anLCID As Integer) As Boolean
         ' Closes the cached model base first, so the next open passes the new LCID to
         ' CreateModelBase.
-        m_CachedModelBase.CloseModelBase()
-        ' Execute set language for server
-        m_CurrentLanguage = anLCID
+        SyncLock m_CachedModelBase.SyncObject
+            m_CachedModelBase.CloseModelBase()
+            ' Execute set language for server
+            m_CurrentLanguage = anLCID
+        End SyncLock
         Return MyBase.SetLanguage(anLCID)
     End Function
 
