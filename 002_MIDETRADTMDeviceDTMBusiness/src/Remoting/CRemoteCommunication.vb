@@ -246,6 +246,7 @@ Namespace Remoting
 
             m_nCount = -1
             m_nSize = 0
+            m_Stream.Clear()
 
         End Sub
 
