@@ -543,7 +543,7 @@ Public MustInherit Class CCommand
                     If aFilter = eCmdParamFilter.cmAll OrElse aFilter = eCmdParamFilter.cmNonOrdered Then
                         aTransId = CreateTransIdFromServerKey(strServerkey)
                     End If
-                ElseIf aFilter = eCmdParamFilter.cmAll OrElse aFilter = eCmdParamFilter.cmSuspended Then
+                ElseIf nIndex <> -1 AndAlso (aFilter = eCmdParamFilter.cmAll OrElse aFilter = eCmdParamFilter.cmSuspended) Then
                     aTransId = aTransIdList(nIndex)
                     If Not aTransId.Suspend Then
                         aTransId = Nothing
@@ -631,6 +631,7 @@ Public MustInherit Class CCommand
         Dim aAddress As CCommandAddress = aCmdDesc.Address
         If Not aAddress.IsValid Then
             CTraceLog.TraceErrorCC(m_EventLog, "Invalid command address {0} of command {1}", aAddress.ToString, astrId)
+            aCmdDesc.Close()
             Return False
         End If
 
@@ -719,7 +720,7 @@ Public MustInherit Class CCommand
         ' response order with block ids 1, 1, 2 and sizes 2, 4, 4 give {6, 10}, so a reply of
         ' 6 or 10 bytes passes IsValidSize.
         m_ReadBlockSizeList = CreateBlockSizeList(aOrderTables(2), aBlockTables(0))
-        m_WriteBlockSizeList = CreateBlockSizeList(aOrderTables(1), aBlockTables(1))
+        m_WriteBlockSizeList = CreateBlockSizeList(aOrderTables(3), aBlockTables(1))
 
         aCmdDesc.Close()
         aCmdDesc = Nothing
@@ -735,7 +736,7 @@ Public MustInherit Class CCommand
     ''' maximum cost, so the optimizer never prefers it.
     ''' </summary>
     Public Overridable Function CalcMetric() As Double
-        If m_CmdParams Is Nothing Then
+        If m_CmdParams Is Nothing OrElse m_CmdParams.Length = 0 Then
             Return Double.MaxValue
         End If
         Dim nLen As Double = 0
