@@ -302,12 +302,12 @@ Public MustInherit Class CCommunicationModule
 
 
             Dim aCommand As CCommand
-            ' This walks every command of the pool, not only those in aCommandList. A write or
-            ' suspend is executable only if, for each pool command that does not fully cover the
+            ' This walks every command of aCommandList. A write or
+            ' suspend is executable only if, for each listed command that does not fully cover the
             ' ids, the read commands for its remaining parameters cover them.
-            For nCmd As Integer = 0 To m_Commands.Count - 1
+            For nCmd As Integer = 0 To aCommandList.Count - 1
 
-                aCommand = m_Commands(nCmd)
+                aCommand = aCommandList(nCmd)
 
                 'Wenn das Kommando den TransIdLst nicht ganz abdeckt
                 ' wird geprüft, ob das Kommando der CommandList den TransIdLst bis zu dem Kommando abdeckt
