@@ -455,8 +455,13 @@ Public MustInherit Class CZenvitecCommandDesc
         Return True
       End If
 
-      m_CommandTable = GetCommandTable()
-      Return m_CommandTable.Open()
+      Dim tbl As CZenvitecCommandTable = GetCommandTable()
+      If Not tbl.Open() Then
+        Return False
+      End If
+
+      m_CommandTable = tbl
+      Return True
 
     Catch ex As Exception
       CTraceLog.TraceErrorException(ex)
@@ -478,8 +483,13 @@ Public MustInherit Class CZenvitecCommandDesc
         Return True
       End If
 
-      m_ParamTypeTable = New CZenvitecParamTypeTable()
-      Return m_ParamTypeTable.Open(m_Database)
+      Dim tbl As New CZenvitecParamTypeTable()
+      If Not tbl.Open(m_Database) Then
+        Return False
+      End If
+
+      m_ParamTypeTable = tbl
+      Return True
 
     Catch ex As Exception
       CTraceLog.TraceErrorException(ex)
@@ -800,6 +810,8 @@ Public MustInherit Class CZenvitecCommandDesc
         Return False
       End If
 
+      Try
+
       m_Address = Desk.Address
       m_Type = Desk.CommandType
       m_ReadPriority = Desk.ReadPriority
@@ -820,7 +832,9 @@ Public MustInherit Class CZenvitecCommandDesc
 
       End If
 
-      Desk.Close()
+      Finally
+        Desk.Close()
+      End Try
 
       Return True
 
@@ -920,10 +934,10 @@ Public MustInherit Class CZenvitecCommandDesc
 
       If m_CmdServerKey <> String.Empty AndAlso
         anIndex = 0 Then
-        Return String.Empty
+        Return m_CmdServerKey
       End If
 
-      Return m_CmdServerKey
+      Return String.Empty
     End If
 
     Return m_CmdParamTable.GetItemString(anIndex, "ID")
