@@ -368,6 +368,7 @@ Public Class CDelegateAsyncCallQueue
                     WaitQueueFilled()
                     aDelegate = CType(m_DelegateQueue.Dequeue(), CQueuedDelegate)
                     If aDelegate Is CQueuedDelegate.Terminate Then
+                        If m_DelegateQueue.Count > 0 Then Continue Do
                         m_Thread = Nothing
                         Return ' To "finally" block
                     End If
@@ -376,7 +377,9 @@ Public Class CDelegateAsyncCallQueue
                 aDelegate.InvokeThisThread()
             Loop
         Finally
-            m_Thread = Nothing
+            SyncLock m_DelegateQueue
+                If m_Thread Is System.Threading.Thread.CurrentThread Then m_Thread = Nothing
+            End SyncLock
         End Try
     End Sub
 
@@ -389,14 +392,23 @@ Public Class CDelegateAsyncCallQueue
                     ' thread; only Terminate is removed by the worker.
                     If m_DelegateQueue.Peek() Is CQueuedDelegate.Terminate Then
                         m_DelegateQueue.Dequeue()
+                        If m_DelegateQueue.Count > 0 Then Continue Do
                         m_Thread = Nothing
                         Return ' To "finally" block
                     End If
                 End SyncLock
                 FlushSynchronized()
+                SyncLock m_DelegateQueue
+                    If TypeOf m_SynchronizeObject Is Control AndAlso CType(m_SynchronizeObject, Control).IsDisposed Then
+                        m_DelegateQueue.Clear()
+                        Return ' To "finally" block
+                    End If
+                End SyncLock
             Loop
         Finally
-            m_Thread = Nothing
+            SyncLock m_DelegateQueue
+                If m_Thread Is System.Threading.Thread.CurrentThread Then m_Thread = Nothing
+            End SyncLock
         End Try
     End Sub
 
