@@ -32,6 +32,7 @@ Public Class CDispatchTable
                 End If
             End If
         Next
+        Return True
     End Function
 
     Public Function GetDispatch(ByVal astrKey As String) As CDispatchFunction
