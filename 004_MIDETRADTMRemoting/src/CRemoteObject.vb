@@ -13,6 +13,7 @@ Public MustInherit Class CRemoteObject
         Dim aRemoteObject As CRemoteObject = CType(aInterface, CRemoteObject)
         If Array.IndexOf(aInterface.GetType.GetInterfaces, aRemoteType) = -1 Then Return Nothing
         Dim aSource As CRemoteObject = aRemoteObject.Adapter
+        If aSource Is Nothing Then Return Nothing
         Return aSource.DispatchInterface
     End Function
 #End Region ' Helper Functions for Adaptor and Dispatch Interface Access
