@@ -48,6 +48,7 @@ Public Class CRemoteService
 
                 Dim properties1 As New Hashtable()
                 properties1.Add("port", 0)
+                properties1.Add("bindTo", "127.0.0.1") ' Only processes of this machine reach the full type filter
                 properties1.Add("priority", "1234")
                 properties1.Add("name", "DTMMaster Channel BCE8EB83-B9B5-4363-8591-FB193A95440B")
                 Dim aChnl As New System.Runtime.Remoting.Channels.Tcp.TcpChannel(properties1, clientSinkProvider, serverSinkProvider)
