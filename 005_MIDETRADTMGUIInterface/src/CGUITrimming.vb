@@ -200,6 +200,7 @@ Public Class CGUITrimming
         Dim nLabelStringFormat As StringFormat = GetStringFormatAlignment(aLabel, New StringFormat())
 
         ReqiuredMeasuredSize = ReqiuredMeasuredSize(aGraphics, aLabel.Text, aLabel.Font, aLabel.ClientRectangle, nLabelStringFormat)
+        nLabelStringFormat.Dispose()
 
     End Function
 
@@ -208,6 +209,7 @@ Public Class CGUITrimming
         Dim nTextBoxStringFormat As StringFormat = GetStringFormatAlignment(aText, New StringFormat())
 
         ReqiuredMeasuredSize = ReqiuredMeasuredSize(aGraphics, aText.Text, aText.Font, aText.ClientRectangle, nTextBoxStringFormat)
+        nTextBoxStringFormat.Dispose()
 
     End Function
 
