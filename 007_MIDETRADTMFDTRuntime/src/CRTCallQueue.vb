@@ -43,7 +43,8 @@ Public Class CRTCallQueue
     End Sub
     ''' <summary>
     ''' Worker loop for AsyncInvoke. It moves one call at a time into the normal queue and runs it.
-    ''' It ends on the Nothing marker, on an abort or on any exception.
+    ''' It ends on the Nothing marker, on an abort or on any exception outside a call. An exception
+    ''' from a call is traced and the loop goes on with the next call.
     ''' </summary>
     Private Sub RunAsyncQueue()
         Try
@@ -73,6 +74,9 @@ Public Class CRTCallQueue
                     ' AsyncInvoke or AsyncClear while it runs. A call marshalled to the UI thread
                     ' could otherwise deadlock if that thread touches the async queue.
                     UnlockQueue()
+                Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
+                    ' The failed call is dropped and the loop goes on with the next one.
+                    System.Diagnostics.Trace.WriteLine(ex.ToString())
                 Finally
                     Threading.Interlocked.Decrement(m_ThreadCtlInvoking)
                 End Try
@@ -84,7 +88,11 @@ Public Class CRTCallQueue
         Catch ex As Exception
             'Thread disappears silently...
         Finally
-            m_AsyncQueueThread = Nothing
+            SyncLock m_AsyncQueue
+                If m_AsyncQueueThread Is Threading.Thread.CurrentThread Then
+                    m_AsyncQueueThread = Nothing
+                End If
+            End SyncLock
         End Try
     End Sub
     ''' <summary>
@@ -405,8 +413,7 @@ Public Class CRTCallQueue
             ' or Dispose stops it.
             If m_AsyncQueueThread Is Nothing Then
                 m_AsyncQueueThread = New Threading.Thread(AddressOf RunAsyncQueue)
-                m_nAsyncQueueThreads += 1
-                m_AsyncQueueThread.Name = THREAD_NAME_PREFIX & CStr(m_nAsyncQueueThreads)
+                m_AsyncQueueThread.Name = THREAD_NAME_PREFIX & CStr(Threading.Interlocked.Increment(m_nAsyncQueueThreads))
                 m_AsyncQueueThread.IsBackground = True
                 m_AsyncQueueThread.Start()
             End If
