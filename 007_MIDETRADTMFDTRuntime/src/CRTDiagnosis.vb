@@ -119,11 +119,15 @@ Public Class CRTDiagnosis
             m_RTContext.LogErrorMessage( _
                 m_RTContext.GetRuntimeDictionaryMessage( _
                 "compare_devtype_invalid"))
+            m_RTContext.FDTContainer.ReleaseDtmForSystemTag(systemTag)
             Return False
         End If
 
         ' The fields are assigned only after all checks pass, so a failed InitCompare never
         ' leaves a half-set compare target.
+        If (m_compareDTMSystemTag <> String.Empty) Then
+            m_RTContext.FDTContainer.ReleaseDtmForSystemTag(m_compareDTMSystemTag)
+        End If
         m_compareDTMSystemTag = systemTag
         m_compareDTM = compareDTM
 
@@ -137,14 +141,14 @@ Public Class CRTDiagnosis
     ''' <returns>True if compare successful (attention: differences can be
     ''' found nevertheless), false if no compare could be executed.</returns>
     Public Function Compare() As Boolean
+        ' Compare needs a successful InitCompare beforehand. Both fields are set together
+        ' there and cleared together in ReleaseCompare.
+        If (m_compareDTM Is Nothing = True _
+            Or m_compareDTMSystemTag = String.Empty _
+            Or m_bIsCompareInProgress = True) Then
+            Return False
+        End If
         Try
-            ' Compare needs a successful InitCompare beforehand. Both fields are set together
-            ' there and cleared together in ReleaseCompare.
-            If (m_compareDTM Is Nothing = True _
-                Or m_compareDTMSystemTag = String.Empty _
-                Or m_bIsCompareInProgress = True) Then
-                Return False
-            End If
 
             m_bIsCompareInProgress = True
 
@@ -205,12 +209,12 @@ Public Class CRTDiagnosis
     Public Function OnlineCompare() As String
         Dim strOnlineResult As String = String.Empty
         Dim bOpenConnection As Boolean = False
+        'Disable online compare to avoid general exception about null object
+        'or process the online compare but terminate when result is shut down
+        If m_bIsOnlineCompareInProgress Then
+            Return String.Empty
+        End If
         Try
-            'Disable online compare to avoid general exception about null object
-            'or process the online compare but terminate when result is shut down
-            If m_bIsOnlineCompareInProgress Then
-                Return String.Empty
-            End If
 
             m_OnlineCompareCommError = String.Empty
             m_bIsOnlineCompareInProgress = True
@@ -343,13 +347,13 @@ Public Class CRTDiagnosis
         ' known values. Unlike OnlineCompare, no CommunicationError element is produced.
         Dim deviceStatus As String = "invalid"
         Dim bOpenConnection As Boolean = False
+        ' Disable this function to avoid reentrant call of the
+        ' device status function.
+        If (m_bIsDeviceStatusInProgress = True) Then
+            Return String.Empty
+        End If
         Try
             Try
-                ' Disable this function to avoid reentrant call of the
-                ' device status function.
-                If (m_bIsDeviceStatusInProgress = True) Then
-                    Return String.Empty
-                End If
                 m_DeviceStatusCommError = String.Empty
                 m_bIsDeviceStatusInProgress = True
 
