@@ -426,8 +426,10 @@ Public Class CRTDtmDataState
 						If m_RTContext.DtmInterface.FdtState = CRTDtmInterface.RTDtmFdtState.dfsConfigured Or m_RTContext.DtmInterface.FdtState = CRTDtmInterface.RTDtmFdtState.dfsGoingOnline Or m_RTContext.DtmInterface.FdtState = CRTDtmInterface.RTDtmFdtState.dfsOnline Or m_RTContext.DtmInterface.FdtState = CRTDtmInterface.RTDtmFdtState.dfsGoingOffline Or m_RTContext.DtmInterface.FdtState = CRTDtmInterface.RTDtmFdtState.dfsCommunicationSet Then
 							If Not LockData() Then
 								m_RTContext.LogErrorMessage(m_RTContext.GetRuntimeDictionaryMessage("cannot_lock_data_set"))
+								m_bDataPersistLockRequired = True
+							Else
+								m_bDataPersistLockRequired = False
 							End If
-							m_bDataPersistLockRequired = False
 						Else
 							' Outside these FDT states the lock is deferred rather than taken.
 							m_bDataPersistLockRequired = True
