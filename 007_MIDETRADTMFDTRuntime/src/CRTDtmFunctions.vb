@@ -205,7 +205,7 @@ Imports System.Runtime.InteropServices
                                 ' The comparison is textual against the decimal ID:
                                 ' DefaultFunctionID "7" matches functionId="07" because CInt gives
                                 ' 7, but a DefaultFunctionID of "07" never matches.
-                                If StatusNode.GetAttribute("enabled") = "1" Then
+                                If StatusNode.GetAttribute("enabled") = "1" AndAlso FunctionNode.ParentNode IsNot Nothing Then
                                     SetDefaultFunction(DocumentXml, m_DefaultFunctionId)
                                 End If ' StatusNode.GetAttribute("enabled") = "1"
                             End If ' UseFdt121Xml AndAlso m_DefaultFunctionId matches
