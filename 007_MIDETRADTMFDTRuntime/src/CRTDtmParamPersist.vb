@@ -482,11 +482,12 @@ Public Class CRTDtmParamPersist
                 End If
 
                 '*** Save this string into an XML file.
-                Dim StringWriter As New StreamWriter(aDefaultPath)
-                ' This constructor overwrites an existing file instead of appending.
-                StringWriter.Write(XmlString)
-                StringWriter.Flush()
-                StringWriter.Close()
+                Using StringWriter As New StreamWriter(aDefaultPath)
+                    ' This constructor overwrites an existing file instead of appending.
+                    StringWriter.Write(XmlString)
+                    StringWriter.Flush()
+                    StringWriter.Close()
+                End Using
 
                 '*** Succeeded - return true
                 RetVal = True
