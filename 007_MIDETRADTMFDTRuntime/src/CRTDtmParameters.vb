@@ -743,6 +743,7 @@ Public Class CRTDtmParameters
                 If (DeviceMatch <> CRTDtmInit.DtmDeviceMatch.ddmOK) Then
                     RTContext.LogErrorMessage(RTContext.GetRuntimeDictionaryMessage("compare_devtype_invalid"))
                     CompareXML = False
+                    Exit Try
                 End If
             End If
 
