@@ -489,9 +489,16 @@ Imports MIDETRA.DTM.FDT.Runtime.Comm
             Return False
         End If
 
+        ' A request that is not the current one is still queued. Removing its id is enough,
+        ' its Internal* method then does nothing.
+        If aInvokeId <> m_curInvokeId Then
+            m_DeviceAccessRequests.Remove(aInvokeId)
+            Return True
+        End If
+
         ' Cancellation targets the in-flight data model operation held in
-        ' m_curReadWriteInvokeId. aInvokeId only has to be registered. If the data model
-        ' refuses, nothing changes and the request runs to completion.
+        ' m_curReadWriteInvokeId. If the data model refuses, nothing changes and the
+        ' request runs to completion.
         If m_RTContext.DataModel.CancelReadWrite(m_curReadWriteInvokeId, m_curParameterList) = True Then
             m_DeviceAccessRequests.Remove(aInvokeId)
             m_curReadWriteInvokeId = String.Empty
@@ -621,8 +628,10 @@ Imports MIDETRA.DTM.FDT.Runtime.Comm
         m_curParameterList = m_RTContext.DataModel.GetParameterList(aSingleDataNames, m_DeviceDatasetId)
         If m_DeviceItems IsNot Nothing AndAlso m_DeviceItems.Count > 0 Then
             For iCnt As Integer = 0 To aItemIds.Length - 1
-                Dim aParameter As IRTParameter2 = CType(m_curParameterList.Lookup(CStr(m_DeviceItems(aItemIds(iCnt)))), IRTParameter2)
-                aParameter.Value = aItemValues(iCnt)
+                If m_DeviceItems.ContainsKey(aItemIds(iCnt)) Then
+                    Dim aParameter As IRTParameter2 = CType(m_curParameterList.Lookup(CStr(m_DeviceItems(aItemIds(iCnt)))), IRTParameter2)
+                    aParameter.Value = aItemValues(iCnt)
+                End If
             Next
         End If
         CreateXMLListItems(lstElement, aItemIds, True, m_curParameterList, m_DeviceItems, m_curDataErrors, RTSingleDataError.sderNone)
