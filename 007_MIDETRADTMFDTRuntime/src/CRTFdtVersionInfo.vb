@@ -231,7 +231,7 @@ Imports FDT121 = Jigfdt.fdt100
 
                 bResult = True
             End With
-        Catch exc As ApplicationException
+        Catch exc As Exception When TypeOf exc Is ApplicationException OrElse TypeOf exc Is FormatException OrElse TypeOf exc Is OverflowException
             bResult = False
             RTContext.LogErrorMessage(Me.GetType.FullName & ": " & RTContext.GetRuntimeDictionaryMessage("xml_read_error") & Environment.NewLine & Environment.NewLine & exc.Message)
         End Try
