@@ -258,10 +258,14 @@ Public Class CDependAction
     End Function
 
     ''' <summary>
-    ''' Needs a resolved function: there is no empty default here, and abCalled is always True on
-    ''' return.
+    ''' If empty, returns an empty string with abCalled False. Otherwise needs a resolved function,
+    ''' and abCalled is True on return.
     ''' </summary>
     Public Function ExecuteConversion(ByVal abRawToDisplay As Boolean, ByVal aValue As CProcessValue, ByRef abCalled As Boolean) As String
+        abCalled = False
+        If m_bIsEmpty Then
+            Return String.Empty 'default
+        End If
         Dim res As CProcessValue = m_FuncDepend.ExecuteConversion(abRawToDisplay, aValue)
         abCalled = True
         Return res.ToString()
