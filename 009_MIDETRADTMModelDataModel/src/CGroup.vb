@@ -160,8 +160,10 @@ Public MustInherit Class CGroup
         ' download.
         If (astrPropName = String.Empty) Then Return False
         'get expressione
-        Dim lDepend As CProcessDepend
-        lDepend = m_Dependences.GetDepend(astrPropName)
+        Dim lDepend As CProcessDepend = CNullDepend.Exemplar
+        If Not (m_Dependences Is Nothing) Then
+            lDepend = m_Dependences.GetDepend(astrPropName)
+        End If
 
         Dim lAction As CDependAction
         lAction = New CDependAction(lDepend, astrPropName, aAction, astrClient, Me.Name)
@@ -661,8 +663,10 @@ Public MustInherit Class CGroup
 
     Protected ReadOnly Property IsControl(Optional ByVal aName As String = "View") As Boolean
         Get
-            Dim lDepend As CProcessDepend
-            lDepend = m_Dependences.GetDepend(aName)
+            Dim lDepend As CProcessDepend = CNullDepend.Exemplar
+            If Not (m_Dependences Is Nothing) Then
+                lDepend = m_Dependences.GetDepend(aName)
+            End If
             lDepend = lDepend.Resolve(Nothing)
             Dim lFuncDepend As CFunctionDepend = CFunctionDepend.TryCast(lDepend)
             ' Only a function dependence can be a control. Any other kind counts as False.
@@ -673,8 +677,10 @@ Public MustInherit Class CGroup
 
     Protected Function GetExternalControlDepend(Optional ByVal aName As String = "View") As CFunctionDepend
         Dim lAction As CDependAction
-        Dim lDepend As CProcessDepend
-        lDepend = m_Dependences.GetDepend(aName)
+        Dim lDepend As CProcessDepend = CNullDepend.Exemplar
+        If Not (m_Dependences Is Nothing) Then
+            lDepend = m_Dependences.GetDepend(aName)
+        End If
         lAction = New CDependAction(lDepend, aName, CCallContext.eAction.aaGetExtControl, String.Empty, Me.Name)
         ' Nothing is returned if the dependence cannot run as an object action.
         If Not lAction.IsExecutable(TypeCode.Object) Then Return Nothing
@@ -879,8 +885,10 @@ Public MustInherit Class CGroup
                 m_DirProperties.Create()
                 aViewProperties.Add(lsItemId, m_DirProperties)
             End If
+            lbResult = True
 
         Catch exc As Exception
+            CTraceLog.TraceErrorExceptionCC(EventLog, exc)
             lbResult = False
         End Try
         Return lbResult
