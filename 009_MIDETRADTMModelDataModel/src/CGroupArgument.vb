@@ -56,11 +56,13 @@ Public Class CGroupArgument : Inherits CValueArgument
         End Get
         Set(ByVal Value As MIDETRA.DTM.PrivateFunctions.TDirectoryFlags)
             ' Only a value that differs from the group's flags is stored. Setting back the group's
-            ' value does not clear an earlier local change.
+            ' value clears an earlier local change.
             Dim ap As CArgProperties = New CArgProperties()
             m_Group.GetArgProperties(ap, Nothing, m_nUserLevel)
             If ap.DirectoryFlags <> Value Then
                 m_DirectoryFlags = New CArgProperties(Value)
+            Else
+                m_DirectoryFlags = New CArgProperties()
             End If
         End Set
     End Property
@@ -102,6 +104,8 @@ Public Class CGroupArgument : Inherits CValueArgument
             m_Group.GetArgProperties(Nothing, _argProperties, m_nUserLevel)
             If _argProperties.TreeItemFlags <> Value Then
                 m_TreeItemFlags = New CArgProperties(Value)
+            Else
+                m_TreeItemFlags = New CArgProperties()
             End If
         End Set
     End Property
