@@ -72,6 +72,9 @@ Public Class CMainDependTable
 
   Public ReadOnly Property PrimProtocol() As String
     Get
+      If (m_nPrimProtocol = -1) Then
+        Return (String.Empty)
+      End If
       Dim pdepend As CProcessDepend = GetDepend(m_nPrimProtocol, m_nValueCol)
       Return (pdepend.Value.ToString())
     End Get
