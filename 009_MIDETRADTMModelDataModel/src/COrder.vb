@@ -339,9 +339,23 @@ Public MustInherit Class COrder
       m_Values(i) = m_Values(i + 1)
     Next
 
+    ShiftIndexes(m_Diagnostics, nIndex)
+    ShiftIndexes(m_Optionals, nIndex)
     m_nCount -= 1
     Return True
   End Function
+
+  Private Shared Sub ShiftIndexes(ByVal aList As ArrayList, ByVal anIndex As Integer)
+    If (aList Is Nothing) Then Return
+    For i As Integer = aList.Count - 1 To 0 Step -1
+      Dim n As Integer = DirectCast(aList.Item(i), Integer)
+      If (n = anIndex) Then
+        aList.RemoveAt(i)
+      ElseIf (n > anIndex) Then
+        aList.Item(i) = n - 1
+      End If
+    Next
+  End Sub
 
   Public Overrides Sub SuspendTag(ByVal aTag As CProcessTag, ByVal abSuspend As Boolean)
     Dim nIndex As Integer = Find(aTag)
