@@ -201,6 +201,8 @@ Public Class CParamArgument : Inherits CValueArgument
             ' Only a value that differs from the parameter's flags is buffered.
             If _argProperties.ParameterFlags <> Value Then
                 m_ParameterFlags = New CArgProperties(Value)
+            Else
+                m_ParameterFlags = New CArgProperties()
             End If
         End Set
     End Property
