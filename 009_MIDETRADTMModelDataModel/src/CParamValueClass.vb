@@ -22,7 +22,7 @@ Public Class CParamValueClass
   End Sub
   ''' <summary>
   ''' Raw to display multiplies by the factor and display to raw divides. Raw 250 with factor 0.1
-  ''' shows 25, and 25 parses back to 250. The result keeps aValue's data type.
+  ''' shows 25, and 25 parses back to 250. Display results are Double; raw results keep aValue's data type.
   ''' </summary>
   Protected Function DoScaling(ByVal aValue As CProcessValue, ByVal aConvFactor As CProcessValue, ByVal abRawToDisplay As Boolean) As CProcessValue
     Dim srcVal As Double = 0
@@ -47,6 +47,7 @@ Public Class CParamValueClass
       End If
       srcVal = srcVal / srcFactor
     End If
+    If abRawToDisplay Then Return New CProcessValue(srcVal, TypeCode.Double)
     Return New CProcessValue(srcVal, aValue.DataType)
   End Function
 
