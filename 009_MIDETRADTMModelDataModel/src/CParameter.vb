@@ -140,6 +140,10 @@ Public Class CParameter
       Return False
     End If
 
+    If m_Dependences Is Nothing Then
+      Return False
+    End If
+
     ' ensure, that the property is defined and referenced by function depend 
     lDepend = m_Dependences.GetDepend(astrPropName)
     lLocalDepend = New CDependAction(lDepend, astrPropName, aAction, astrClient, Name)
