@@ -209,11 +209,15 @@ Public Class CParameterClass
      ByRef aRawValues() As CProcessValue, ByRef aDisplayValues() As String) As Boolean
         aRawValues = New CProcessValue() {m_ProcessTag.Value}
         aDisplayValues = New String() {Value.ToString}
+        Return (True)
     End Function
 
     Public Overridable ReadOnly Property IsControl() As Boolean
         Get
             ' convert depend must be function 
+            If (m_EditDepend Is Nothing) Then
+                Return (False)
+            End If
             Dim Depend As CProcessDepend = m_EditDepend.Resolve(Nothing)
             Dim FuncDepend As CFunctionDepend = CFunctionDepend.[TryCast](Depend)
             If (FuncDepend Is Nothing) Then
