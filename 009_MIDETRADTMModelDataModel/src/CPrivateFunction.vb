@@ -110,10 +110,11 @@ Public Class CPrivateFunction
     If Not mExists Then Return CProcessValue.Empty
     Dim FuncArguments() As IFunctionArgumentEx = AttachArgs(aFuncArgs, aEnvironment)
     Dim value As CProcessValue = Execute(FuncArguments, aEnvironment, aReturnTypes)
+    Dim nNotifyEvent As IFunctionNotify.ftEvent = DetachArgs(astrClient, FuncArguments)
     ' anNotifyEvent is set only after a result came back. It is overwritten, not OR-ed as in
     ' Update.
     If value Is CProcessValue.Empty Then Return CProcessValue.Empty
-    anNotifyEvent = DetachArgs(astrClient, FuncArguments)
+    anNotifyEvent = nNotifyEvent
     Return value
   End Function
 
@@ -178,10 +179,12 @@ Public Class CPrivateFunction
   End Function
 
   ''' <summary>
-  ''' The flags of all detached arguments are OR-ed together. aFuncArgs must not be Nothing.
+  ''' The flags of all detached arguments are OR-ed together. Nothing (AttachArgs found an
+  ''' argument without FuncArgument) detaches nothing.
   ''' </summary>
   Public Shared Function DetachArgs(ByVal astrClient As String, ByVal aFuncArgs() As IFunctionArgumentEx) As IFunctionNotify.ftEvent
     Dim NotifyEvent As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.ftNothing
+    If aFuncArgs Is Nothing Then Return NotifyEvent
     For i As Integer = 0 To aFuncArgs.Length - 1
       NotifyEvent = NotifyEvent Or aFuncArgs(i).Detach(astrClient)
     Next
