@@ -300,13 +300,13 @@ Public Class CRemoteLoader
 				' Nothing.
 				aobjRes = aMethod2invoke.Invoke(aMethod2invoke, aobjParameters)
 			Else
-				' If every argument is Nothing, Invoke gets Nothing instead of the array.
-				aobjRes = aMethod2invoke.Invoke(aMethod2invoke, Nothing)
+				' If every argument is Nothing, Invoke still gets the array.
+				aobjRes = aMethod2invoke.Invoke(aMethod2invoke, aobjParameters)
 			End If
 			Return (True)
 		Catch expException As Exception
-			' Invoke wraps the method's own exception, so the inner exception is the one logged.
-			CTraceLog.TraceErrorExceptionCC(m_EventLog, expException.InnerException)
+			' Invoke wraps the method's own exception, so the inner exception is logged when present.
+			CTraceLog.TraceErrorExceptionCC(m_EventLog, If(expException.InnerException, expException))
 
 		End Try
 
