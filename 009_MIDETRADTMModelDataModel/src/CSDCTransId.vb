@@ -22,7 +22,7 @@ Public Class CSDCTransId
         ' The shared counter advances on every call, including calls that return the invalid id.
         m_MaxMirrorId = m_MaxMirrorId + 1
         Dim aTransId As New CSDCTransId(m_MaxMirrorId)
-        If (aTransId.IsValid) Then
+        If (aTransId.IsBaseValid) Then
             Return aTransId
         End If
 
@@ -46,6 +46,12 @@ Public Class CSDCTransId
         Set(ByVal Value As String)
             m_strServerKey = Value
         End Set
+	End Property
+
+	Private ReadOnly Property IsBaseValid() As Boolean
+		Get
+			Return MyBase.IsValid
+		End Get
 	End Property
 
 	Public Overrides ReadOnly Property IsValid() As Boolean
