@@ -213,9 +213,10 @@ Public Class CSeparatorArgument
 	Public Overrides Function Detach(ByVal astrClient As String) As IFunctionNotify.ftEvent
 		Dim fetState As IFunctionNotify.ftEvent = IFunctionNotify.ftEvent.ftNothing
 		If m_SeparatorFlags.IsNull = False Then
-			' m_SeparatorFlags is kept after the write, so each later Detach writes and
-			' reports again.
+			' m_SeparatorFlags is reset after the write, so a later Detach writes and
+			' reports only new changes.
 			m_Separator.ArgProperties = m_SeparatorFlags
+			m_SeparatorFlags = New CArgProperties
 
 			fetState = IFunctionNotify.ftEvent.ftArgState
 		End If
@@ -261,9 +262,11 @@ Public Class CSeparatorArgument
 		Set(ByVal Value As TSeparatorFlags)
 			Dim props As CArgProperties = m_Separator.ArgProperties()
 			' A value is stored only when it differs from the separator's flags. Setting the
-			' separator's own value again leaves an earlier pending value in place.
+			' separator's own value again drops an earlier pending value.
 			If props.SeparatorFlags <> Value Then
 				m_SeparatorFlags = New CArgProperties(Value)
+			Else
+				m_SeparatorFlags = New CArgProperties
 			End If
 		End Set
 	End Property
