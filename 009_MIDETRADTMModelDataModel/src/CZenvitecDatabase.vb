@@ -364,7 +364,7 @@ Public Class CZenvitecDatabase
         Catch ex As Exception
             CTraceLog.TraceErrorException(ex)
         End Try
-        Return True
+        Return False
     End Function
 
     Public Overrides Function GetTableDescriptor(ByVal astrTableName As String) As Object
