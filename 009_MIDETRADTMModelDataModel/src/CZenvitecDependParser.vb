@@ -417,12 +417,15 @@ Public Class CZenvitecDependParser
 			End If
 			' On failure the table leaves the cache and Nothing is returned, unless abIgnoreError
 			' is set. In that case the partly parsed table stays cached and is returned. An
-			' exception is swallowed and also leaves the table cached.
+			' exception is traced, removes the table from the cache and returns Nothing.
 			If Not bParsed AndAlso Not abIgnoreError Then
 				m_Dependences.RemoveTable(aTable.TableName)
 				depTable = Nothing
 			End If
 		Catch ex As Exception
+			m_Context.TraceException(ex)
+			m_Dependences.RemoveTable(aTable.TableName)
+			depTable = Nothing
 		End Try
 		m_Context.SubParseCompleted(aTable.TableName)
 		Return depTable
@@ -466,9 +469,10 @@ Public Class CZenvitecDependParser
 			System.Array.Copy(items, allItems, items.Length)
 			System.Array.Copy(newItems, 0, allItems, items.Length, cNew)
 
-			' Only the m_gMapTables copy receives the new array, while the m_g*Table fields keep
-			' the old one. Example: 8 existing items plus 2 new keys give an array of 10.
+			' The m_gMapTables copy receives the new array and the m_g*Table fields are refreshed
+			' from it. Example: 8 existing items plus 2 new keys give an array of 10.
 			m_gMapTables(iTable).m_Items = allItems
+			m_gBasicTable = m_gMapTables(0) : m_gPropTable = m_gMapTables(1) : m_gClassTable = m_gMapTables(2) : m_gVariantTable = m_gMapTables(3)
 			Return True
 		Catch e As Exception
 		End Try
@@ -599,7 +603,7 @@ Public Class CZenvitecDependParser
 		' gives type "Double" and relation "=max(&A,&B)". The cache key was taken before
 		' stripping, so each type gets its own entry.
 		If astrRelation.EndsWith("]") Then
-			Dim iType As Integer = astrRelation.IndexOf("[")
+			Dim iType As Integer = astrRelation.LastIndexOf("[")
 			Dim [cType] As Integer = astrRelation.Length - iType
 			strType = astrRelation.Substring(iType + 1, [cType] - 2)
 			astrRelation = astrRelation.Substring(0, iType)
@@ -784,7 +788,7 @@ Public Class CZenvitecDependParser
 	Protected Overridable Function ParseControlClass(ByVal aParam As CParameter, ByVal astrProperty As String, ByVal astrDependence As String) As CProcessDepend
 		Dim depend As CProcessDepend = ParseProperty(astrProperty, astrDependence)
 		If depend Is CInvalidDepend.Exemplar Then Return CInvalidDepend.Exemplar
-		If depend.IsIndepend AndAlso Not TypeOf depend Is CFunctionDepend Then
+		If Not TypeOf depend Is CFunctionDepend Then
 			Dim strMessage As String = String.Format("No function defined in edit column")
 			m_Context.TraceError(aParam, astrProperty, strMessage)
 			Return CInvalidDepend.Exemplar
@@ -1194,7 +1198,12 @@ Public Class CZenvitecDependParser
 				m_Parameter = m_Block.Tags(irow)
 				For icol As Integer = 0 To tblDepend.ColCount - 1
 					m_Context.PushSource(m_ParamTable, properties(icol), m_Parameter)
-					Dim procdep As CProcessDepend = ParseParamProp(m_Parameter, properties(icol))
+					Dim procdep As CProcessDepend = CInvalidDepend.Exemplar
+					Try
+						procdep = ParseParamProp(m_Parameter, properties(icol))
+					Catch exCell As Exception
+						m_Context.TraceException(exCell)
+					End Try
 					tblDepend.SetDepend(irow, icol, procdep)
 					' This is overwritten per cell, so it reflects only the cell just parsed.
 					m_Context.Failed = (procdep Is CInvalidDepend.Exemplar)
@@ -1202,6 +1211,7 @@ Public Class CZenvitecDependParser
 				Next
 			Next
 		Catch ex As Exception
+			m_Context.TraceException(ex)
 		End Try
 		m_Block = Nothing
 		m_Context.SubParseCompleted(aBlock.Name)
