@@ -117,9 +117,8 @@ Public Class CZenvitecDictionary
 
     Public Overrides ReadOnly Property LanguageId() As String
         Get
-            ' Empty unless both tables exist, although only the model table's id is returned.
-            If m_ModelLangTable Is Nothing OrElse _
-                m_AppLangTable Is Nothing Then Return String.Empty
+            ' Empty unless the model table exists, whose id is returned.
+            If m_ModelLangTable Is Nothing Then Return String.Empty
             Return m_ModelLangTable.LanguageID
         End Get
     End Property
