@@ -367,9 +367,9 @@ Public Class CZenvitecTable
             Dim strValue As String = String.Empty
             GetString(i, nKey, strKey)
             GetString(i, nValue, strValue)
-            ' Hashtable.Add throws on a duplicate key, and nothing here catches it. Rows whose key
-            ' cannot be read add an empty-string key, so two such rows also throw.
-            collection.Add(strKey, strValue)
+            ' A key that occurs in several rows keeps the value of its first row. Rows whose key
+            ' cannot be read share the empty-string key.
+            If Not collection.ContainsKey(strKey) Then collection.Add(strKey, strValue)
         Next i
         Return collection
     End Function
