@@ -78,8 +78,11 @@ Public Class CParamListClass
     Protected Function JitParse(ByVal astrTableName As String) As CZenvitecDependTable
         If m_ParseProvider Is Nothing Then Return Nothing
         Dim parser As CZenvitecDependParser = m_ParseProvider.Create()
-        JitParse = parser.ParseTable(astrTableName, String.Empty, True)
-        m_ParseProvider.Completed(parser)
+        Try
+            JitParse = parser.ParseTable(astrTableName, String.Empty, True)
+        Finally
+            m_ParseProvider.Completed(parser)
+        End Try
     End Function
 
     ''' <summary>
@@ -116,7 +119,8 @@ Public Class CParamListClass
         ' m_DependTable stays Nothing and every call parses again.
         If m_DependTable Is Nothing AndAlso Not m_ParseProvider Is Nothing Then
             Dim strTableName As String = m_EditDepend.ValueIfString
-            Me.Attach(JitParse(strTableName))
+            Dim parsedTable As CZenvitecDependTable = JitParse(strTableName)
+            If Not parsedTable Is Nothing Then Me.Attach(parsedTable)
         End If
 
         If m_DependTable Is Nothing Then Return CInvalidDepend.Exemplar
@@ -321,7 +325,7 @@ Public Class CParamListDependClass
         End If
 
         If dependTable Is Nothing Then Return False
-        If bLoadTable Then AttachTable(dependTable, sep(0), sep(1))
+        If bLoadTable AndAlso Not AttachTable(dependTable, sep(0), sep(1)) Then Return False
         Return True
     End Function
 
