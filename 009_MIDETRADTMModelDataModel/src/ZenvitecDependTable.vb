@@ -457,7 +457,12 @@ Public Class CZenvitecDependTable
 					ByVal astrSrcColumn As String, _
 					ByVal astrDstColumn As String) As CZenvitecDependTable
 
-		Return Join(aTable, astrSrcColumn, astrDstColumn, aTable.m_strColNames)
+		Dim aColumns As New ArrayList
+		For Each strColumn As String In aTable.m_strColNames
+			If strColumn <> astrSrcColumn AndAlso strColumn <> astrDstColumn Then aColumns.Add(strColumn)
+		Next
+
+		Return Join(aTable, astrSrcColumn, astrDstColumn, CType(aColumns.ToArray(GetType(String)), String()))
 
 	End Function
 
