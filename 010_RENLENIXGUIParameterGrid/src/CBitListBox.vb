@@ -192,10 +192,10 @@ Public Class CBitListBox
         If m_EntryArray.Length <> MaxBits Then
             m_EntryArray = New String(MaxBits - 1) {}
         End If
-        ' A shorter or equal array is stored as the caller's own array, not a copy. A longer one
+        ' A shorter or equal array is stored as a copy of the caller's array. A longer one
         ' is truncated to 64 names.
         If aEntryArray.Length <= m_EntryArray.Length Then
-            m_EntryArray = aEntryArray
+            m_EntryArray = CType(aEntryArray.Clone(), String())
         Else
             Array.Copy(aEntryArray, m_EntryArray, m_EntryArray.Length)
         End If
