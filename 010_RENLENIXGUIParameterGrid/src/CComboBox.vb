@@ -91,6 +91,7 @@ Partial Public Class CComboBox
         Dim lButtonRect As New Rectangle(lTotalImage.Width - 2 - lButtonWidth, 2, lButtonWidth, lButtonHeight)
         Dim lImage As Image
         lImage = GetRectImage(lTotalImage, lButtonRect)
+        lTotalImage.Dispose()
         ' doch nicht anzeigen, nur halbe Groesse vom Grid hindert beim gehen;-(
         Me.Visible = lOldVisible
         Return lImage
