@@ -155,6 +155,7 @@ Partial Public Class CExternControlFrame
                     Me.Panel1.Controls.Remove(Me.m_ExternControl)
                     Me.m_ExternControl = Nothing
                 End If
+                Me.m_ExternGUIControl = Nothing
                 Me.m_ExternControlInitialSize = New Size
                 Return
             End If
@@ -193,6 +194,7 @@ Partial Public Class CExternControlFrame
                 ' Weil min Value 1, keine Meldung
                 ' "Parameter müssen grösser als 0 sein", erst anzeigen, wenn wirklich alles erledigt.
                 Dim lFormVisible As Boolean = Me.Visible
+                Dim lOldLeft As Integer = Me.Left
                 ' A hidden frame is shown off screen to the left (Left = -Left - Width), so sizing
                 ' works on a visible control without it appearing in view.
                 If Not lFormVisible Then
@@ -210,8 +212,10 @@ Partial Public Class CExternControlFrame
                                               lNonClientSize.Height + MyBase.Size.Height - MyBase.ClientSize.Height)
                 Me.Size = lFormNonClientSize
                 Me.ResumeLayout()
-                If lFormVisible <> lFormVisible Then
+                If Not lFormVisible Then
                     Me.Visible = lFormVisible
+                    ' A frame that holds a control stays visible (VisibleChanged), so it stays off screen.
+                    If Not Me.Visible Then Me.Left = lOldLeft
                 End If
             End If
         End Set
