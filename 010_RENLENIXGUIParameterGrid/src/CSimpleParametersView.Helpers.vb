@@ -624,6 +624,7 @@ Partial Public Class CSimpleParametersView
                     l_ToolTipTextEx.Remove(l_CellTextKey)
                 End If
             End If
+            l_StrFormat.Dispose()
 
         Else
             Exit Sub
