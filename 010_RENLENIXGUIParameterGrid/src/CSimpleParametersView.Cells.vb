@@ -184,7 +184,7 @@ Partial Public Class CSimpleParametersView
                 For i As Integer = 0 To .Cols.Count - 1
                     Dim colWidthStr As String
                     colWidthStr = GetColumnWidthString(aGrid, i)
-                    If (colWidthStr.IndexOf(perc) < 0) Then
+                    If (colWidthStr.IndexOf(perc) < 0) And (.Cols(i).Visible = True) Then
                         totColWidthValues += GetColumnWidthValue(colWidthStr)
                     End If
                 Next i
@@ -363,6 +363,8 @@ Partial Public Class CSimpleParametersView
         imgAttr = GetImgAttOfRemapColorTable(imgAttr)
 
         disabledCeilBitListImage = DrawImageAttributes(aBitListImage, imgAttr)
+
+        imgAttr.Dispose()
 
         Return disabledCeilBitListImage
 
