@@ -333,8 +333,8 @@ Partial Public Class CSimpleParametersView
                 CType(lGridRow, C1.Win.C1FlexGrid.RowCol).Visible = lVisible
 
                 ' Kontrolle schließen, wenn Zeile unsichtbar
-                If Not CType(lGridRow, C1.Win.C1FlexGrid.RowCol).Visible And Me.IsVisibleAnyExternControlRow() Then
-                    ' A control row that ends up hidden closes any control that is still open.
+                If Not CType(lGridRow, C1.Win.C1FlexGrid.RowCol).Visible AndAlso Not Me.m_CellExternControlRow Is Nothing AndAlso Me.m_CellExternControlRow.Index = aRowIndex AndAlso Me.IsVisibleAnyExternControlRow() Then
+                    ' The open control row that ends up hidden closes its control.
                     Me.CloseExternControl()
                 End If
             End If
@@ -724,7 +724,9 @@ Partial Public Class CSimpleParametersView
                     gridParamView.Editor.Top = aGrid.Rows(aEditorGridBounds.Row).Top
                 End If
             Else
-                Debugger.Break()
+                If Debugger.IsAttached Then
+                    Debugger.Break()
+                End If
                 ' The saved cell no longer exists, so editing is ended.
                 gridParamView.FinishEditing()
             End If
