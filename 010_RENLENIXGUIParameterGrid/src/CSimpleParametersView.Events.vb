@@ -174,6 +174,7 @@ Partial Public Class CSimpleParametersView
 
         ' Draw the string
         aGraphics.DrawString(aText, aTextFont, aTextBrush, aTextRectF, aTextFormat)
+        aTextBrush.Dispose()
 
     End Function
 
@@ -608,6 +609,8 @@ Partial Public Class CSimpleParametersView
             Dim aIsTrimmed As Boolean = DrawStringTrimming(aGraphics, aCellDrawingText, Me.Font, _
                 SystemColors.WindowText, SystemColors.Control, False, New Rectangle(aCellDrawingTextRect.X + 1, aCellDrawingTextRect.Y + 1, aCellDrawingTextRect.Width, aCellDrawingTextRect.Height), aCellStringFormat)
         End If
+
+        aCellStringFormat.Dispose()
 
     End Sub
 
