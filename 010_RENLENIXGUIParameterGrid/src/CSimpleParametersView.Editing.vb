@@ -124,9 +124,12 @@ Partial Public Class CSimpleParametersView
                             e.Text = ""
                             e.DrawCell()
                             e.Text = aText
-                            Dim aUpdate As New Region(aBorderBounds)
-                            aUpdate.Exclude(Bounds)
-                            g.FillRegion(New SolidBrush(Me.BackColor), aUpdate)
+                            Using aUpdate As New Region(aBorderBounds)
+                                aUpdate.Exclude(Bounds)
+                                Using aBrush As New SolidBrush(Me.BackColor)
+                                    g.FillRegion(aBrush, aUpdate)
+                                End Using
+                            End Using
                         Else
                             aText = aParameter.Label
                             ' ButtonEdit shows the parameter label rather than the cell text, and
