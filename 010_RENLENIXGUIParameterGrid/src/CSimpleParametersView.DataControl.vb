@@ -82,6 +82,7 @@ Partial Public Class CSimpleParametersView
     Private Sub SetButtonExternControl(ByVal aExternControlOpened As Boolean, ByVal aRow As Integer, ByVal aCol As Integer)
         ' The open state shows the same image flipped vertically. A new Bitmap copy is flipped, so
         ' m_ButtonExternControlImage stays unflipped for the closed state.
+        Dim lOldImage As Image = gridParamView.GetCellImage(aRow, aCol)
         If aExternControlOpened Then
             Dim lImage As Bitmap = New Bitmap(m_ButtonExternControlImage)
             lImage.RotateFlip(RotateFlipType.RotateNoneFlipY)
@@ -90,6 +91,9 @@ Partial Public Class CSimpleParametersView
         Else
             gridParamView.SetCellImage(aRow, aCol, m_ButtonExternControlImage)
             gridParamView(aRow, aCol) = m_LanguageTexts.ParBtnOpen
+        End If
+        If lOldImage IsNot Nothing AndAlso lOldImage IsNot m_ButtonExternControlImage AndAlso lOldImage IsNot m_ComboButtonImage Then
+            lOldImage.Dispose()
         End If
     End Sub
 
