@@ -7,15 +7,12 @@ Public Class CUpdateBounds
     Private m_TitleBottom As Integer
 
     Private Function GetTitleBottom(ByVal fg As C1FlexGrid) As Integer
-        ' The row index is max(Fixed-1, 0) + max(Frozen-1, 0), so Fixed = 1 and Frozen = 2
-        ' give row 1.
+        ' The row index is Fixed + Frozen - 1, so Fixed = 1 and Frozen = 2
+        ' give row 2. Without fixed and frozen rows the title bottom is 0.
         Dim nRowTitle As Integer = fg.Rows.Fixed - 1
-        Dim nRowFrozen As Integer = fg.Rows.Frozen - 1
-        If nRowTitle < 0 Then
-            nRowTitle = 0
-        End If
-        If nRowFrozen < 0 Then
-            nRowFrozen = 0
+        Dim nRowFrozen As Integer = fg.Rows.Frozen
+        If nRowTitle + nRowFrozen < 0 Then
+            Return 0
         End If
         Return fg.Rows(nRowTitle + nRowFrozen).Bottom
     End Function
