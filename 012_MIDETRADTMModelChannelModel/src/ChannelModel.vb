@@ -474,6 +474,7 @@ Public MustInherit Class CZenvitecChannelModule
 
       bOK = True
     Catch exc As Exception
+      CTraceLog.TraceErrorExceptionCC(m_EventLog, exc)
       bOK = False
     End Try
     Return bOK
