@@ -199,7 +199,7 @@ Partial Public Class CApplPanel
                     m_ContainedControl.Dispose()
                 End If
                 ' show error in user control too because of unknown exceptions 
-                If Not m_MessageLabel Is Nothing Then
+                If Not m_MessageLabel Is Nothing AndAlso Not m_MessageLabel.IsDisposed Then
                     m_MessageLabel.ShowErrorMessage(ex.Message)
                 End If
             End Try
@@ -215,7 +215,7 @@ Partial Public Class CApplPanel
                         m_ContainedControl.Dispose()
                     End If
                     ' show error in user control too because of unknown exceptions 
-                    If Not m_MessageLabel Is Nothing Then
+                    If Not m_MessageLabel Is Nothing AndAlso Not m_MessageLabel.IsDisposed Then
                         m_MessageLabel.ShowErrorMessage(ex.Message)
                     End If
                 End Try
