@@ -1005,6 +1005,15 @@ Namespace ApplicationArea
 			Return New Drawing.Icon(aPath)
 		End Function
 
+		Private Sub DisposeIcons(ByVal aImageList As Hashtable)
+			For Each lEntry As Object In aImageList.Values
+				Dim lIcon As Drawing.Icon = TryCast(lEntry, Drawing.Icon)
+				If lIcon IsNot Nothing Then
+					lIcon.Dispose()
+				End If
+			Next
+		End Sub
+
 		''''''''''
 		'''   Read the Configurations out of the Data Server
 		'''
@@ -1263,9 +1272,11 @@ Namespace ApplicationArea
 					Me.m_bOnlineMode = lApplAreaEventData.OnlineMode()
 
 					If Me.m_ValueImageList IsNot Nothing Then
+						Me.DisposeIcons(Me.m_ValueImageList)
 						Me.m_ValueImageList.Clear()
 					End If
 					If Me.m_ParameterImageList IsNot Nothing Then
+						Me.DisposeIcons(Me.m_ParameterImageList)
 						Me.m_ParameterImageList.Clear()
 					End If
 					' And initialize again
