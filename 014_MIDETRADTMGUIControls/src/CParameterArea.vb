@@ -77,6 +77,9 @@ Partial Public Class CParameterArea
 
     Private m_GuiImages As New CComponents()
 
+    ' True once the label fonts are the ones created in OnConnectedChanged
+    Private m_OwnLabelFonts As Boolean
+
     ' The Datasource where the parameter value comes from
     Private m_ParameterSource As TDataSource = TDataSource.dsParameterWithFilter
 
@@ -235,9 +238,18 @@ Partial Public Class CParameterArea
 
         ' Each assignment fires that label's FontChanged handler, which re-measures the text
         ' (bold measures wider) and raises its Changed event.
-        Me.lblLabel.Font = New Font(Me.lblLabel.Font, newFontStyle)
-        Me.lblValue.Font = New Font(Me.lblValue.Font, newFontStyle)
-        Me.lblUnit.Font = New Font(Me.lblUnit.Font, newFontStyle)
+        Dim oldLabelFont As Font = Me.lblLabel.Font
+        Dim oldValueFont As Font = Me.lblValue.Font
+        Dim oldUnitFont As Font = Me.lblUnit.Font
+        Me.lblLabel.Font = New Font(oldLabelFont, newFontStyle)
+        Me.lblValue.Font = New Font(oldValueFont, newFontStyle)
+        Me.lblUnit.Font = New Font(oldUnitFont, newFontStyle)
+        If m_OwnLabelFonts Then
+            oldLabelFont.Dispose()
+            oldValueFont.Dispose()
+            oldUnitFont.Dispose()
+        End If
+        m_OwnLabelFonts = True
 
         Me.UpdateControlsForeColor(m_RefreshTimer.Enabled)
         Me.UpdateToolTip()
