@@ -144,6 +144,9 @@ Public Class CParametersArea
             'Value of date
             m_ParameterArea(index).PromptValueFromDate = m_PromptValueFromDate
 
+            'ToolTip
+            m_ParameterArea(index).DisplayToolTip = m_DisplayToolTip
+
         Next
         ' Called after every new row is in place, so the widths are measured over the full
         ' set.
