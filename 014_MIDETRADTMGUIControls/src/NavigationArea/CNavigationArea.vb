@@ -98,7 +98,11 @@ Namespace NavigationArea
             If mBitmap Is Nothing Then Return False
             ' The TreeNodeStates value is used as the image index, so the image list must already
             ' hold an image at that index.
-            aTreeImageList.Images(aTreeNodeState) = mBitmap
+            Try
+                aTreeImageList.Images(aTreeNodeState) = mBitmap
+            Finally
+                mBitmap.Dispose()
+            End Try
             Return True
         End Function
         Private Sub SetNavigationHiddenIfNoChilds()
@@ -109,6 +113,7 @@ Namespace NavigationArea
             If m_NavigationRootNode Is Nothing Then Return
             Dim mRoot As CTreeNode
             mRoot = TreeView1.Nodes(m_NavigationRootNode.Key)
+            If mRoot Is Nothing Then Return
             If mRoot.Nodes.Count <> 0 Then Return
             If m_ConfigHiddenIfNoChilds Then
                 Me.Width = 0
@@ -264,6 +269,7 @@ Namespace NavigationArea
             ' data.
             aNodeData.UpdateNodeState()
             TreeView1.Nodes.Clear()
+            m_InvisibleNodes.Clear()
             Dim mCreated As Boolean
             mTNode = New CTreeNode(aNodeData.Key, 0)
             TreeView1.Nodes.Add(mTNode)
@@ -421,6 +427,7 @@ Namespace NavigationArea
                     ' already selected no event fires, and the previous result is reused.
                     TreeView1.SelectedNode = TreeView1.Nodes(lEventData.NavigationNode.Key)
                     If (TreeView1.SelectedNode Is Nothing) Then Return CGUIEventData.eResult.failed
+                    If TreeView1.SelectedNode.Key <> lEventData.NavigationNode.Key Then Return CGUIEventData.eResult.failed
                     If Not m_SuccessAfterSelected Then Return CGUIEventData.eResult.failed
                 Case CGUIEvents.NavigationGetTreeNode
                     lEventData = aEventData
