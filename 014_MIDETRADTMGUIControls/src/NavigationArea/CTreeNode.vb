@@ -168,6 +168,7 @@ Public Class CTreeNode
         If IsExpanded Then Me.Collapse()
         ' The selection moves away when it is this node or lies below it; both tests compare by
         ' Key.
+        If TreeView Is Nothing Then Exit Sub
         Dim SelectedNode As CTreeNode = TreeView.SelectedNode
         If Not (SelectedNode Is Nothing ) Then
             'Select the near node when the selected node has been locked
@@ -188,7 +189,7 @@ Public Class CTreeNode
             If Not (aTreeNode.PrevNode.Locked) Then
                 Return aTreeNode.PrevNode
             Else
-                Return GetNearUnlockedNode(aTreeNode.PrevNode)
+                Return GetNearUnlockedSiblingOrParent(aTreeNode)
             End If
 
             'Next sibling
@@ -196,7 +197,7 @@ Public Class CTreeNode
             If Not (aTreeNode.NextNode.Locked) Then
                 Return aTreeNode.NextNode
             Else
-                Return GetNearUnlockedNode(aTreeNode.NextNode)
+                Return GetNearUnlockedSiblingOrParent(aTreeNode)
             End If
 
             'Parent
@@ -210,6 +211,23 @@ Public Class CTreeNode
 
         'No unlocked sibling or parents
         Return Nothing
+    End Function
+
+    'Return the nearest unlocked previous sibling, then next sibling, then the nearest unlocked node from the parent
+    Private Function GetNearUnlockedSiblingOrParent(ByVal aTreeNode As CTreeNode) As CTreeNode
+        Dim Sibling As CTreeNode = aTreeNode.PrevNode
+        Do While Not (Sibling Is Nothing)
+            If Not (Sibling.Locked) Then Return Sibling
+            Sibling = Sibling.PrevNode
+        Loop
+        Sibling = aTreeNode.NextNode
+        Do While Not (Sibling Is Nothing)
+            If Not (Sibling.Locked) Then Return Sibling
+            Sibling = Sibling.NextNode
+        Loop
+        If aTreeNode.Parent Is Nothing Then Return Nothing
+        If Not (aTreeNode.Parent.Locked) Then Return aTreeNode.Parent
+        Return GetNearUnlockedNode(aTreeNode.Parent)
     End Function
 
     'Updates the state images of the tree node considering its content state.
