@@ -32,7 +32,7 @@ Public Class CTreeNodeCollection
         Set(ByVal Value As CTreeNode)
             For Each TreeNode As CTreeNode In m_Nodes
                 If TreeNode.Key = aKey Then
-                    TreeNode = Value
+                    m_Nodes(TreeNode.Index) = Value
                     Exit Property
                 End If
             Next TreeNode
