@@ -87,6 +87,8 @@ Public Class CTreeView
             Dim uploadImage, downloadImage As Image
             uploadImage = New System.Drawing.Bitmap(comp.ImageListToolBar.Images(2))
             downloadImage = New System.Drawing.Bitmap(comp.ImageListToolBar.Images(3))
+            uploadImage.Dispose()
+            downloadImage.Dispose()
 
             mi = New CMenuItem(prefix & "Complete Upload from device", handler)
             miIndex = .MenuItems.Add(mi)
