@@ -122,18 +122,14 @@ Namespace StatusBar
       Dim vNativeRet As Integer
       Dim vColorRef As Integer
 
-      ' The colour is sent as a Win32 colour value, so alpha is not passed on. The return value
-      ' decides whether BackColor keeps the new value.
+      ' The colour is sent as a Win32 colour value, so alpha is not passed on. The message returns
+      ' the previous colour, so its return value does not signal failure.
       vColorRef = ColorTranslator.ToWin32(aColor)
       vNativeRet = CGUIHelpers.SendMessage(Me.Handle, _
                             8193, _
                             0, _
                             vColorRef)
-      If Convert.ToBoolean(vNativeRet) Then
-        Return True
-      Else
-        Return False
-      End If
+      Return True
     End Function
 
     Private Sub UpdateBorderStyle()
@@ -305,12 +301,14 @@ Namespace StatusBar
           ByVal sbdevent As StatusBarDrawItemEventArgs _
         )
       Dim vIcon As Icon
+      Dim vIconBitmap As Bitmap
       Dim vIconLocation As Point
       Dim vBounds As Rectangle
       Dim vIconSize As Integer
       Dim vIconRectangle As Rectangle
       Dim vVerticalIconIndent As Integer
       Dim vTextFormat As StringFormat
+      Dim vTextBrush As SolidBrush
       Dim vTextRectangle As Rectangle
       Dim vTextLayoutRectangle As RectangleF
       Dim vVerticalTextFontIndent As Integer
@@ -346,9 +344,11 @@ Namespace StatusBar
         ' start after the icon.
         vIconRectangle.Width = vIcon.Width
         vIconRectangle.X += 1 + Me.m_PanelContentIndent
+        vIconBitmap = vIcon.ToBitmap
         sbdevent.Graphics.DrawImageUnscaled( _
-                vIcon.ToBitmap, _
+                vIconBitmap, _
                 vIconRectangle)
+        vIconBitmap.Dispose()
       End If
 
       If Not (sbdevent.Panel.Text = String.Empty) Then
@@ -379,12 +379,15 @@ Namespace StatusBar
         ' Text that does not fit ends in an ellipsis instead of being cut off.
         vTextFormat.Trimming = StringTrimming.EllipsisCharacter
 
+        vTextBrush = New SolidBrush(Me.ForeColor)
         sbdevent.Graphics.DrawString( _
             sbdevent.Panel.Text, _
             Me.Font, _
-            New SolidBrush(Me.ForeColor), _
+            vTextBrush, _
             vTextLayoutRectangle, _
             vTextFormat)
+        vTextBrush.Dispose()
+        vTextFormat.Dispose()
       End If
     End Sub
 
@@ -545,7 +548,7 @@ Namespace StatusBar
 #Region "Public overridable properties"
 
     <Browsable(True), _
-      DefaultValue(GetType(Color), "White"), _
+      DefaultValue(GetType(Color), "Control"), _
       AmbientValue(GetType(Color), "Empty")> _
     Public Shadows Property BackColor() As Color
       Get
@@ -553,7 +556,6 @@ Namespace StatusBar
       End Get
       Set(ByVal Value As Color)
         If Not (Me.m_BackColor.ToArgb = Value.ToArgb) Then
-          ' A colour that the native control rejects leaves the previous value in place.
           If Me.SetStatusbarBackcolor(Value) Then
             Me.m_BackColor = Value
             Me.UpdatePanelOwnerDraw()
@@ -603,6 +605,7 @@ Namespace StatusBar
           vGradientBrush.Blend = vBlend
 
           e.Graphics.FillRectangle(vGradientBrush, e.ClipRectangle)
+          vGradientBrush.Dispose()
         End If
       ElseIf Me.m_PanelOwnerDraw Then
         ' Excludes each panel's client area so that Clear does not paint over the panel fills from
@@ -621,6 +624,7 @@ Namespace StatusBar
       Dim vPanelRect As Rectangle
       Dim vPanelInflatedRect As Rectangle
       Dim vNewSbdievent As StatusBarDrawItemEventArgs
+      Dim vPanelBrush As SolidBrush
 
       ' With visual styles the base draws the panel unchanged.
       If Me.m_VisualStyles Then
@@ -636,7 +640,9 @@ Namespace StatusBar
         vPanelRect = Me.GetPanelClientRectangle(sbdievent.Panel)
 
         If Not vGraph Is Nothing Then
-          vGraph.FillRectangle(New SolidBrush(Me.m_PanelBackColor), vPanelRect)
+          vPanelBrush = New SolidBrush(Me.m_PanelBackColor)
+          vGraph.FillRectangle(vPanelBrush, vPanelRect)
+          vPanelBrush.Dispose()
           If Not (Me.m_PanelBorderStyle = StatusBarPanelBorderStyle.None) Then
             vPanelInflatedRect = Rectangle.Inflate(vPanelRect, 1, 1)
             ControlPaint.DrawBorder3D(vGraph, vPanelInflatedRect, Border3DStyle.SunkenOuter)
