@@ -40,6 +40,7 @@ Namespace StatusBar
             End Get
             Set(ByVal Value As CPanel)
                 List.Item(aIndex) = Value
+                Value.Index = aIndex
             End Set
         End Property
 
@@ -48,7 +49,7 @@ Namespace StatusBar
 #Region " Public methods "
 
         Friend Shadows Function Add(ByVal aPanel As CPanel) As Integer
-            ' Index is set only here, from the list position at the time of adding.
+            ' Index is set here from the list position; the setter and Remove keep it in step.
             aPanel.Index = List.Add(aPanel)
             m_curItem = aPanel
             Return aPanel.Index
@@ -57,6 +58,9 @@ Namespace StatusBar
         Friend Shadows Sub Remove(ByVal aValue As CPanel)
             aValue.ConfiguredStates.Clear()
             List.Remove(aValue)
+            For i As Integer = 0 To List.Count - 1
+                CType(List.Item(i), CPanel).Index = i
+            Next
         End Sub
 
 #End Region ' Public methods
