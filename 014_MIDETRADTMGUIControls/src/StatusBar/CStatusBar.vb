@@ -331,7 +331,9 @@ Public Class CStatusBar
 			' the original handle is released with DestroyIcon right away. Without that call,
 			' every icon built here would leak a GDI handle. The copies are kept in the panel
 			' states, and Dispose releases them there.
-			Dim tmpIcon As System.Drawing.Icon = System.Drawing.Icon.FromHandle(New System.Drawing.Bitmap(sourceImage).GetHicon())
+			Dim tmpBitmap As New System.Drawing.Bitmap(sourceImage)
+			Dim tmpIcon As System.Drawing.Icon = System.Drawing.Icon.FromHandle(tmpBitmap.GetHicon())
+			tmpBitmap.Dispose()
 			If Not (tmpIcon Is Nothing) Then
 				resultIcon = New System.Drawing.Icon(tmpIcon, tmpIcon.Size)
 				DestroyIcon(tmpIcon.Handle)
@@ -1102,7 +1104,9 @@ Public Class CStatusBar
 					End If
 				Else
 					' -> Communication no more set
-					curPanel.SetState(ConnectionStates.Disconnected)
+					If curPanel.State = ConnectionStates.CommunicationSet Then
+						curPanel.SetState(ConnectionStates.Disconnected)
+					End If
 				End If
 
 			Case CGUIEventData.eId.NewCommunicationInProgressState
