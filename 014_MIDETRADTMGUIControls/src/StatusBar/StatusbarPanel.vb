@@ -263,6 +263,7 @@ Namespace StatusBar
                         DestroyIcon(myMaskIcon.Handle)
                     End If
                     myCanvas.Dispose()
+                    myBitmap.Dispose()
                 Else
                     ' Alternates against the icon shown now, so repeated calls toggle between the
                     ' two.
