@@ -815,7 +815,7 @@ Partial Public Class CToolBar
                                 Next sDuration
                                 ' Without a marked default, the first valid entry is checked and
                                 ' becomes the default.
-                                If defaultSet = False Then
+                                If defaultSet = False AndAlso cmBtnDropDown.MenuItems.Count > 0 Then
                                     cmBtnDropDown.MenuItems.Item(0).Checked = True
                                     m_CyclicRefreshSecDefault = firstDuration
                                 End If
@@ -964,12 +964,16 @@ Partial Public Class CToolBar
             Return Nothing
         End If
 
-        img = New Bitmap(aImgPath)
+        Using fileImg As New Bitmap(aImgPath)
+            img = New Bitmap(fileImg)
+        End Using
         img.MakeTransparent()
         ' Images larger than 16 pixels in either dimension are scaled to exactly 16 × 16, without
         ' keeping the aspect ratio. Smaller images keep their size.
         If img.Width > 16 Or img.Height > 16 Then
-            Return New Bitmap(img, 16, 16)
+            Dim scaledImg As New Bitmap(img, 16, 16)
+            img.Dispose()
+            Return scaledImg
         End If
         Return img
 
