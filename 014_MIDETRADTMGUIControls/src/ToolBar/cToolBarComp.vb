@@ -320,8 +320,8 @@ Public Class CToolBarButtonCollection
     ''' <param name="aButtonIndex">The index, where the button has to be inserted</param>
     ''' <param name="aButton">The button which has to be incerted</param>
     Public Sub Insert(ByVal aButtonIndex As Integer, ByVal aButton As CToolBarButton)
-        aButton.Index = aButtonIndex
         Me.List.Insert(aButtonIndex, aButton)
+        aButton.Index = aButtonIndex
         Dim i As Integer
         Dim aButton1 As CToolBarButton
         ' Later buttons are renumbered after the insertion, so each new Index already equals the
@@ -355,16 +355,18 @@ Public Class CToolBarButtonCollection
             ' The button is inserted at its new position before the old entry is removed. When it
             ' moves toward the front, the old entry has shifted one place back, hence oldIdx + 1.
             ' Example: moving D from 3 to 1 in A,B,C,D gives A,D,B,C,D, and removing position 4
-            ' then leaves A,D,B,C.
+            ' then leaves A,D,B,C. When it moves toward the end, it is inserted one place further,
+            ' because removing the earlier entry shifts it back by one.
             If newIdx <> oldIdx Then
                 ' Index is changed
                 ' Insert button at new position
-                Me.List.Insert(newIdx, button)
                 ' Remove button from original position
                 If newIdx > oldIdx Then
+                    Me.List.Insert(newIdx + 1, button)
                     Me.List.RemoveAt(oldIdx)
                 Else
                     ' newIdx < oldIdx
+                    Me.List.Insert(newIdx, button)
                     Me.List.RemoveAt(oldIdx + 1)
                 End If
                 ' Update the index entry of the button for all toolbar buttons
