@@ -226,7 +226,7 @@ Public Class CDtmActiveXInterface
 
 	''' <summary>
 	''' Returns rsConnected when the root is a transparent proxy (remote DTM) and rsInProcess when it is
-	''' in-process. An exception leaves retVal at the enum's default value.
+	''' in-process. An exception is traced and leaves retVal at the enum's default value, rsError.
 	''' </summary>
 	Protected Overridable Function StartRemoteService(ByVal remoteService As MIDETRA.DTM.Remoting.CRemoteService, ByVal remoteRoot As MIDETRA.DTM.DeviceDTM.Business.Remoting.CDtmRemotingRoot) As MIDETRA.DTM.Remoting.CRemoteService.rsState
 		Dim retVal As MIDETRA.DTM.Remoting.CRemoteService.rsState = Nothing
@@ -240,7 +240,7 @@ Public Class CDtmActiveXInterface
 				retVal = MIDETRA.DTM.Remoting.CRemoteService.rsState.rsInProcess
 			End If
 		Catch ex As System.Exception
-
+			TracerReportException(ex, Reflection.MethodBase.GetCurrentMethod)
 		End Try
 
 		Return retVal
