@@ -52,11 +52,11 @@ Namespace DeviceDTM.Business
                 ' this lock when it calls in here, and that does not deadlock.
                 SyncLock (m_ParamValues)
                     aParameter.OnResolveDepend = New CParameter.OnResolveDependDelegate(AddressOf OnResolveDepend)
-                    ' Hashtable.Add throws on a key that is already present, so each address may
-                    ' be registered only once per buffer lifetime. InitDependencyBuffer clears the
+                    ' Hashtable.Add throws on a key that is already present, so an address that
+                    ' is already registered is skipped. InitDependencyBuffer clears the
                     ' buffer before registering again. Assigning OnResolveDepend replaces any
                     ' delegate the parameter already had.
-                    m_ParamValues.Add(aParameter.Address, aParameter.Value.ToString())
+                    If Not m_ParamValues.ContainsKey(aParameter.Address) Then m_ParamValues.Add(aParameter.Address, aParameter.Value.ToString())
                 End SyncLock
             End If
         End Sub
