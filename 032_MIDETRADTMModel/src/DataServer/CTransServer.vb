@@ -271,7 +271,7 @@ Namespace DataServer
       For nIndex = 0 To astrServerKeys.Length - 1
         nRKIndex = Array.IndexOf(astrRequestKeys, astrServerKeys(nIndex))
         If nRKIndex <> -1 Then
-          aServerValues(nRKIndex) = aRequestValues(nIndex)
+          aServerValues(nIndex) = aRequestValues(nRKIndex)
         End If
       Next nIndex
       Return aServerValues
@@ -665,8 +665,8 @@ Namespace DataServer
         Return False
       End If
 
-      CreateCommunicationModule = True
-      If aCommunicationModule.Create(aCommunicationBase) Then
+      CreateCommunicationModule = aCommunicationModule.Create(aCommunicationBase)
+      If CreateCommunicationModule Then
         Dim aSubServers() As CProcessTransServer = GetSubServers()
 
         For nIndex = 0 To aSubServers.Length - 1
@@ -806,6 +806,7 @@ Namespace DataServer
         Dim aComBase As CCommunicationBase
         aComBase = aMirror.CreateCommunicationBase(aModelBase)
         If aComBase Is Nothing Then
+          aModelBase.Close()
           Return False
         End If
       End If
@@ -814,6 +815,7 @@ Namespace DataServer
 
         aChannelBase = aMirror.CreateChannelBase(aModelBase)
         If aChannelBase Is Nothing Then
+          aModelBase.Close()
           Return False
         End If
       End If
@@ -872,7 +874,7 @@ Namespace DataServer
       End If
       ' Only an object of exactly type CSDCParameterTable in the second argument is used. A
       ' subclass or any other type returns the id unchanged.
-      If aServerArgs Is Nothing OrElse aServerArgs(0) Is Nothing OrElse aServerArgs(1).GetType.Equals(GetType(CSDCParameterTable)) = False Then Return aTransId
+      If aServerArgs Is Nothing OrElse aServerArgs.Length < 2 OrElse aServerArgs(0) Is Nothing OrElse aServerArgs(1) Is Nothing OrElse aServerArgs(1).GetType.Equals(GetType(CSDCParameterTable)) = False Then Return aTransId
       Dim aParamTable As CSDCParameterTable = CType(aServerArgs(1), CSDCParameterTable)
       Dim aServerKeys() As String = Nothing
       Dim aServerKey As String = aParamTable.GetServerKey(astrBlockName, astrTagAdress, aServerKeys)
