@@ -123,15 +123,15 @@ Public Class CCommandOrder
         aValues = aStatement.Values
         j = 0
 
-        For i = 0 To astrKeys.Length - 1
-            If j >= Me.Count Then
-                Return False
+        For i = 0 To Me.Count - 1
+            If j >= astrKeys.Length Then
+                Exit For
 
             ElseIf Me.GetTransId(i).ServerKey = astrKeys(j) Then
                 aValue = aValues(j)
 
                 If Not aValue Is Nothing Then
-                    SetProcessValue(j, aValue)
+                    SetProcessValue(i, aValue)
                 End If
 
                 j += 1
@@ -170,7 +170,7 @@ Public Class CCommandOrder
 
         ' An invalid order reports all items as errors.
         If Not abIsValid Then
-            nErrCount = nLen
+            nErrCount = nLen - nFirstParam
         End If
 
         If IsRead Then
@@ -572,7 +572,7 @@ Public Class CAsyncCommandList
 
     Public ReadOnly Property ClientInvokeId() As String
         Get
-            If m_Order Is Nothing Then
+            If m_Order Is Nothing OrElse m_Order.Progress Is Nothing Then
                 Return String.Empty
 
             Else
