@@ -98,7 +98,7 @@ Public MustInherit Class CRemoteStub
     End Property
     Public Overrides Function ProcessStream(ByVal aMessageStream As CMessageStream) As CMessageStream
         Dim aFormatter As CRemoteFormatter = CreateFormatterFromStream(aMessageStream)
-        If Not aFormatter.Parse(Me, aMessageStream) Then Return Nothing
+        If aFormatter Is Nothing OrElse Not aFormatter.Parse(Me, aMessageStream) Then Return Nothing
         aFormatter.ProcessRequest(Me)
         aFormatter.ProcessResponse(Me)
         Return aFormatter.Format(Me)
