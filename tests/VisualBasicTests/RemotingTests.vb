@@ -12,4 +12,21 @@ Public Class RemotingTests
         Assert.Equal(1, nCount)
     End Sub
 
+    <Fact>
+    Public Sub AsyncCallQueueRunsCallsQueuedAfterClear()
+        Dim oBusy As New System.Threading.ManualResetEvent(False), oRelease As New System.Threading.ManualResetEvent(False)
+        Dim oDone As New System.Threading.ManualResetEvent(False)
+        Dim oQueue As New CDelegateAsyncCallQueue(Nothing)
+        oQueue.QueueSubDelegate(New Action(Sub()
+                                               oBusy.Set()
+                                               oRelease.WaitOne()
+                                           End Sub), Nothing)
+        Assert.True(oBusy.WaitOne(5000))
+        ' Clear while the worker runs a call, then queue a new one before the worker ends.
+        oQueue.Clear()
+        oQueue.QueueSubDelegate(New Action(Sub() oDone.Set()), Nothing)
+        oRelease.Set()
+        Assert.True(oDone.WaitOne(5000))
+    End Sub
+
 End Class
