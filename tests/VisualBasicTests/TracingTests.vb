@@ -31,13 +31,16 @@ Public Class TracingTests
                                                                            s.TraceMessage("hello", ITracer.RTSeverity.Information, "test")
                                                                            m_Tracer = New CMethodTracer(s)
                                                                            Traced(21)
+                                                                           m_Tracer.ReportException(New InvalidOperationException("boom"), Nothing)
                                                                        End Sub)
         Assert.Equal("", asLines(0))
         Assert.Equal(New String() {"test", "INFORMATION", "hello"}, asLines(1).Split(ControlChars.Tab).Skip(1).ToArray())
         Assert.EndsWith(vbTab & "DEBUG" & vbTab & "entering method TracingTests.Traced(aValue=21)", asLines(2))
         ' the leave line shares the enter line's indent
         Assert.EndsWith(vbTab & "DEBUG" & vbTab & "<<< leaving method TracingTests.Traced, return-value=42", asLines(3))
-        Assert.Equal(4, asLines.Length)
+        ' an exception without a method names the calling assembly as its source
+        Assert.StartsWith("VisualBasicTests (Thread ", asLines(4).Split(ControlChars.Tab)(1))
+        Assert.Equal(5, asLines.Length)
     End Sub
 
     <Fact>
