@@ -366,4 +366,21 @@ Public Class HartCommunicationTests
         Assert.Equal(100.0, CDbl(InstanceValue(Dtm, "PV_URV")))
     End Sub
 
+    <Fact>
+    Public Sub ReadWithARequestParameterAmongItsItemsIsAnsweredByAnEvent()
+        Dim Dtm As COnlineDtm = OnlineDtm(NewDevice())
+        Dim Communication As MIDETRA.DTM.PrivateFunctions.ICommunication = CType(Dtm.Context.DataModel, CDtmDataModel).GetDataServer(CProcessTransServer.MainServerId)
+        Dim Answers As New System.Collections.Concurrent.ConcurrentQueue(Of String)
+        AddHandler Communication.ReadAsyncEvent, Sub(e) Answers.Enqueue(e.Item)
+        AddHandler Communication.ErrorAsyncEvent, Sub(e) Answers.Enqueue(e.Item)
+        ' A private function's read whose request parameter is also its second item: the call
+        ' returns and the read is answered through the events.
+        Communication.readAsyncGroup(New String() {"PV_UNIT"}, New String() {"12"}, New String() {"PV_LRV", "PV_UNIT"})
+        Dim Until As Date = Date.Now.AddSeconds(20)
+        While Answers.IsEmpty AndAlso Date.Now < Until
+            Thread.Sleep(10)
+        End While
+        Assert.NotEmpty(Answers)
+    End Sub
+
 End Class
