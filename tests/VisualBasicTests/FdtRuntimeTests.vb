@@ -298,6 +298,19 @@ Public Class FdtRuntimeTests
         End Sub
     End Class
 
+    ''' <summary>Work queued on the DTM's in-queue: a call that fails once the next is queued, and one that ends.</summary>
+    Private Class CQueuedWork
+        Public ReadOnly Queued As New Threading.ManualResetEvent(False)
+        Public ReadOnly Done As New Threading.ManualResetEvent(False)
+        Public Sub Fail()
+            Queued.WaitOne(5000)
+            Throw New InvalidOperationException("The client has gone.")
+        End Sub
+        Public Sub Finish()
+            Done.Set()
+        End Sub
+    End Class
+
 #End Region
 
 
@@ -549,6 +562,18 @@ Public Class FdtRuntimeTests
         Assert.Equal(New String() {"connect", "CMD1", "disconnect"}, Channel.Requests.ToArray())
         Assert.Equal("{2}=False", Container.Uploads(1))
         Assert.Equal(CRTTransactionGroup.RTTransactionGroupStatus.tgsError, Ctx.OnlineParameters.LastResultStatus)
+    End Sub
+
+    <Fact>
+    Public Sub AsyncCallsQueuedBehindAFailingOneStillRun()
+        Dim Ctx As CRTContext = Nothing, Model As CTestDataModel = Nothing
+        Dim Dtm As CRTDtmInterface = NewDtm(Ctx, Model)
+        Dim Work As New CQueuedWork
+        Dtm.InQueue.AsyncInvoke(Work, "Fail")
+        Dtm.InQueue.AsyncInvoke(Work, "Finish")
+        Work.Queued.Set()
+        Assert.True(Work.Done.WaitOne(5000))
+        Dtm.InQueue.Clear()
     End Sub
 
 End Class
