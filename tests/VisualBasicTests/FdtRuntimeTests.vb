@@ -489,6 +489,8 @@ Public Class FdtRuntimeTests
         Dim Dtm3 As IDtm = NewDtm(Ctx3, Model3)
         Assert.True(Dtm3.InitNew(DEVICE_TYPE.Replace("manufacturerId=""38""", "manufacturerId=""39""")))
         Assert.False(CType(Dtm3, IDtmParameter).SetParameters("", Xml))
+        ' Nor do they compare as equal, even with the same values.
+        Assert.False(Ctx3.DtmParameters.CompareXML(Xml, Ctx3, Model.Parameters, Ctx3.DtmDeviceInfo))
     End Sub
 
     <Fact>
