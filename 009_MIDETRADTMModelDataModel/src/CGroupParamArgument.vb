@@ -72,9 +72,11 @@ Public Class CGroupParamArgument : Inherits CParamArgument
             Dim _argProperties As CArgProperties = New CArgProperties
             m_GroupItem.GetArgProperties(_argProperties, m_nUserLevel)
             ' Stores only a value that differs from the group item. A later reset to that value
-            ' keeps the earlier change.
+            ' clears the earlier change.
             If _argProperties.TreeItemFlags <> Value Then
                 m_TreeItemFlags = New CArgProperties(Value)
+            Else
+                m_TreeItemFlags = New CArgProperties()
             End If
         End Set
     End Property
