@@ -59,10 +59,12 @@ Public Class CGroupSeparatorArgument : inherits CSeparatorArgument
         Set(ByVal Value As MIDETRA.DTM.PrivateFunctions.TTreeItemFlags)
             Dim _argProperties As CArgProperties = New CArgProperties
             m_GroupItem.GetArgProperties(_argProperties, m_nUserLevel)
-            ' Stores only a value that differs from the group item's flags. Setting it back does
-            ' not undo an earlier change.
+            ' Stores only a value that differs from the group item's flags. Setting it back
+            ' undoes an earlier change.
             If _argProperties.TreeItemFlags <> Value Then
                 m_TreeItemFlags = New CArgProperties(Value)
+            Else
+                m_TreeItemFlags = New CArgProperties()
             End If
         End Set
     End Property
