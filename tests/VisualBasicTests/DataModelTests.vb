@@ -144,6 +144,20 @@ Public Class DataModelTests
     End Sub
 
     <Fact>
+    Public Sub ParameterArgumentFlagsSetBackBeforeDetachLeaveTheParameterUnchanged()
+        Dim oParam As New CTestParameter("FLOW", TypeCode.Double, New CTestGlobalData(New CTestEnvironment(DataDir)))
+        Dim eFlags As TParameterFlags = oParam.ArgProperties.ParameterFlags
+        ' a private function changes the flags of its argument and sets them back
+        Dim oArg As New CParamArgument(oParam)
+        oArg.Attach(0)
+        oArg.ParameterFlags = eFlags Xor TParameterFlags.pfLocked
+        oArg.ParameterFlags = eFlags
+        Assert.Equal(eFlags, oArg.ParameterFlags)
+        oArg.Detach(CPrivateFunction.GLOBALCLIENT)
+        Assert.Equal(eFlags, oParam.ArgProperties.ParameterFlags)
+    End Sub
+
+    <Fact>
     Public Sub DatabaseOfAnotherDeviceVersionDoesNotOpen()
         Dim oLog As New CListEventLog
         Assert.True(New CZenvitecDatabase(Path.Combine(DataDir, "Device.xml"), New CVersionDesc("1.0", 17, 42, ""), oLog).Open())
