@@ -216,6 +216,10 @@ Public Class DataModelTests
         Assert.Equal("123.40", oClass.Format(oParam))
         ' and a displayed 50 back to raw
         Assert.Equal("500", oClass.Parse("50", oParam).ToString())
+        ' an integer parameter keeps the fraction of its scaled display value
+        Dim oCount As New CTestParameter("COUNT", TypeCode.Int32, oGlobal)
+        Assert.True(oCount.SetValue(New CProcessValue(1234, TypeCode.Int32), False))
+        Assert.Equal("123.40", New CParamValueClass(oCount, "PARAMCLASS", New CConstDepend(strFormat), New CConstDepend(0.1)).Format(oCount))
     End Sub
 
     <Fact>
