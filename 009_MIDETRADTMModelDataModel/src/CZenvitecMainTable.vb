@@ -65,7 +65,6 @@ Public Class CZenvitecMainTable
 
     Public ReadOnly Property GlobalValidateRow() As Integer
         Get
-            ' A result of -1 means there is no such row, which PrepareParse relies on.
             Return Find(TYPE, GLOBALVALIDATE, 0)
         End Get
     End Property
@@ -78,6 +77,7 @@ Public Class CZenvitecMainTable
 
     Public ReadOnly Property DeviceDiagnosisRow() As Integer
         Get
+            ' A result of -1 means there is no such row, which PrepareParse relies on.
             Return Find(TYPE, DEVICE_DIAGNOSIS, 0)
         End Get
     End Property
