@@ -132,6 +132,8 @@ Public Class DataModelTests
         ' 12, 3, 7, 7 sort as numbers; the second 7 is reported and kept
         Assert.Equal(New String() {"3", "7", "7", "12"}, Enumerable.Range(0, oValues.RowCount).Select(Function(i) oValues.GetID(i)).ToArray())
         Assert.Equal(New String() {"Double defined ID 7 in table VALUES of database Device"}, oLog.Messages.ToArray())
+        ' as a collection the doubled ID keeps its first row
+        Assert.Equal("Pressure", oValues.ToCollection("ID", "Name")("7"))
 
         Dim oUnits As New CZenvitecTable
         Assert.True(oUnits.Open(oDatabase, "UNITS"))
