@@ -203,6 +203,11 @@ Public Class DataModelTests
         Assert.True(oModel.OpenLanguage("deu"))
         Assert.Equal("Temperatur", oTexts.GetText("TEMP"))
         Assert.Equal("Annehmen", oTexts.GetTextFromFirst("OK"))
+
+        ' device texts without application texts still tell their language
+        Dim oDevice As New CZenvitecModelDatabase(DataDir, "Device.xml", Nothing, New CDictionaryDesc("Device", "eng"), oLog)
+        Assert.True(oDevice.Open())
+        Assert.Equal("eng", oDevice.LanguageId)
     End Sub
 
     <Fact>
