@@ -281,4 +281,16 @@ Public Class DataModelTests
         Assert.True(oLost.Execute(New IFunctionArgument() {}, oEnvironment).IsEmpty)
     End Sub
 
+    <Fact>
+    Public Sub SeparatorArgumentSetBackToTheSeparatorsFlagsLeavesTheSeparatorOnDetach()
+        Dim oSeparator As New CSeparator("S1")
+        Dim oArg As New CSeparatorArgument(oSeparator)
+        Dim nFlags As MIDETRA.DTM.PrivateFunctions.TSeparatorFlags = oArg.SeparatorFlags
+        ' a private function hides the separator and then shows it again
+        oArg.SeparatorFlags = CType(nFlags Xor TTreeItemFlags.tiVisible, MIDETRA.DTM.PrivateFunctions.TSeparatorFlags)
+        oArg.SeparatorFlags = nFlags
+        Assert.Equal(IFunctionNotify.ftEvent.ftNothing, oArg.Detach("client"))
+        Assert.True(oSeparator.IsVisible)
+    End Sub
+
 End Class
