@@ -418,4 +418,22 @@ Public Class GuiTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AButtonInsertedIntoTheToolBarTakesItsPlace()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Bar As CToolBar = Gui.Find(Of CToolBar)()
+            Dim Added As New CToolBarButton(Bar.Buttons)
+            Bar.Buttons.Insert(1, Added)
+            Added.Key = "Added"
+            Dim SystemButtons As ToolBar.ToolBarButtonCollection = Bar.Buttons.Item(0).SystemToolBarButton.Parent.Buttons
+            For Position As Integer = 0 To Bar.Buttons.Count - 1
+                Dim Button As CToolBarButton = Bar.Buttons.Item(Position)
+                Assert.Equal(Position, Button.Index)
+                ' A click finds its button by the position of the system button.
+                Assert.Equal(Position, SystemButtons.IndexOf(Button.SystemToolBarButton))
+            Next
+            Assert.Same(Added, Bar.Buttons.Item(1))
+        End Using
+    End Sub
+
 End Class
