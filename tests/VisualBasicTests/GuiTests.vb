@@ -436,4 +436,19 @@ Public Class GuiTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LockingTheSelectedNodeMovesTheSelectionPastALockedNeighbour()
+        Using Gui As New COpenGui(ONLINE_PARAMETER)
+            Dim Tree As TreeView = Gui.Find(Of TreeView)()
+            Dim Groups As TreeNodeCollection = Tree.Nodes(0).Nodes
+            Tree.SelectedNode = Groups(1)
+            Application.DoEvents()
+            ' As a user level does it: the group before the selected one is locked, then the selected one.
+            CType(Groups(0), MIDETRA.DTM.GUI.Controls.NavigationArea.CTreeNode).Locked = True
+            CType(Groups(1), MIDETRA.DTM.GUI.Controls.NavigationArea.CTreeNode).Locked = True
+            Application.DoEvents()
+            Assert.Equal("Range and output", Tree.SelectedNode.Text)
+        End Using
+    End Sub
+
 End Class
