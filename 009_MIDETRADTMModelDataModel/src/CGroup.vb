@@ -160,10 +160,7 @@ Public MustInherit Class CGroup
         ' download.
         If (astrPropName = String.Empty) Then Return False
         'get expressione
-        Dim lDepend As CProcessDepend = CNullDepend.Exemplar
-        If Not (m_Dependences Is Nothing) Then
-            lDepend = m_Dependences.GetDepend(astrPropName)
-        End If
+        Dim lDepend As CProcessDepend = GetPropertyDepend(astrPropName)
 
         Dim lAction As CDependAction
         lAction = New CDependAction(lDepend, astrPropName, aAction, astrClient, Me.Name)
@@ -663,10 +660,7 @@ Public MustInherit Class CGroup
 
     Protected ReadOnly Property IsControl(Optional ByVal aName As String = "View") As Boolean
         Get
-            Dim lDepend As CProcessDepend = CNullDepend.Exemplar
-            If Not (m_Dependences Is Nothing) Then
-                lDepend = m_Dependences.GetDepend(aName)
-            End If
+            Dim lDepend As CProcessDepend = GetPropertyDepend(aName)
             lDepend = lDepend.Resolve(Nothing)
             Dim lFuncDepend As CFunctionDepend = CFunctionDepend.TryCast(lDepend)
             ' Only a function dependence can be a control. Any other kind counts as False.
@@ -677,10 +671,7 @@ Public MustInherit Class CGroup
 
     Protected Function GetExternalControlDepend(Optional ByVal aName As String = "View") As CFunctionDepend
         Dim lAction As CDependAction
-        Dim lDepend As CProcessDepend = CNullDepend.Exemplar
-        If Not (m_Dependences Is Nothing) Then
-            lDepend = m_Dependences.GetDepend(aName)
-        End If
+        Dim lDepend As CProcessDepend = GetPropertyDepend(aName)
         lAction = New CDependAction(lDepend, aName, CCallContext.eAction.aaGetExtControl, String.Empty, Me.Name)
         ' Nothing is returned if the dependence cannot run as an object action.
         If Not lAction.IsExecutable(TypeCode.Object) Then Return Nothing
@@ -920,11 +911,13 @@ Public MustInherit Class CGroup
         Return Nothing
     End Function
 
+    Private Function GetPropertyDepend(ByVal astrPropName As String) As CProcessDepend
+        If m_Dependences Is Nothing Then Return CNullDepend.Exemplar
+        Return m_Dependences.GetDepend(astrPropName)
+    End Function
+
     Public Function GetPropertyValue(ByVal astrPropName As String) As CProcessValue
-        Dim lDepend As CProcessDepend = CNullDepend.Exemplar
-        If Not (m_Dependences Is Nothing) Then
-            lDepend = m_Dependences.GetDepend(astrPropName)
-        End If
+        Dim lDepend As CProcessDepend = GetPropertyDepend(astrPropName)
         lDepend = lDepend.Resolve(Nothing)
         Return lDepend.Value
     End Function
