@@ -282,27 +282,10 @@ Public Class CRemoteLoader
 	End Function
 
 	Public Function InvokeFunction(ByVal aMethod2invoke As MethodInfo, ByVal aobjParameters() As Object, ByRef aobjRes As Object) As Boolean
-		Dim nValueIsSet As Integer
-		Dim nIndex As Integer
-
 		Try
-			nValueIsSet = 0
-			If Not aobjParameters Is Nothing Then
-				For nIndex = 0 To aobjParameters.Length - 1
-					If Not aobjParameters(nIndex) Is Nothing Then
-						nValueIsSet = nValueIsSet + 1
-					End If
-				Next
-			End If
-
-			If nValueIsSet > 0 Then
-				' The target is ignored for static methods. For void methods aobjRes becomes
-				' Nothing.
-				aobjRes = aMethod2invoke.Invoke(aMethod2invoke, aobjParameters)
-			Else
-				' If every argument is Nothing, Invoke still gets the array.
-				aobjRes = aMethod2invoke.Invoke(aMethod2invoke, aobjParameters)
-			End If
+			' The target is ignored for static methods. For void methods aobjRes becomes
+			' Nothing. Arguments that are all Nothing are handed on as they are.
+			aobjRes = aMethod2invoke.Invoke(aMethod2invoke, aobjParameters)
 			Return (True)
 		Catch expException As Exception
 			' Invoke wraps the method's own exception, so the inner exception is logged when present.
