@@ -237,8 +237,12 @@ Public Class CMethodTracer
 
     Public Sub ReportException(ByVal aEx As System.Exception)
         'Trace an exception
+        PrintException(aEx, Assembly.GetCallingAssembly)
+    End Sub
+
+    Private Sub PrintException(ByVal aEx As System.Exception, ByVal aAssembly As Assembly)
         Dim sMessage As String = String.Format("ERROR: Exception of type {0} in {1}. Message: {2}", aEx.GetType.Name, aEx.Source, GetStringRepresentation(aEx.Message))
-        PrintOutput(GetAssemblyTitle(Assembly.GetCallingAssembly), sMessage, ITracer.RTSeverity.Critical)
+        PrintOutput(GetAssemblyTitle(aAssembly), sMessage, ITracer.RTSeverity.Critical)
     End Sub
 
     Public Sub ReportException(ByVal aEx As System.Exception, ByVal aMethod As MethodBase)
@@ -248,8 +252,7 @@ Public Class CMethodTracer
             Dim sMessage As String = String.Format("{0} ERROR: Exception of type {1} in {2}. Message: {3}", sCommand, aEx.GetType.Name, aEx.Source, GetStringRepresentation(aEx.Message))
             PrintOutput(GetAssemblyTitle(aMethod.DeclaringType.Assembly), sMessage, ITracer.RTSeverity.Critical)
         Else
-            Dim sMessage As String = String.Format("ERROR: Exception of type {0} in {1}. Message: {2}", aEx.GetType.Name, aEx.Source, GetStringRepresentation(aEx.Message))
-            PrintOutput(GetAssemblyTitle(Assembly.GetCallingAssembly), sMessage, ITracer.RTSeverity.Critical)
+            PrintException(aEx, Assembly.GetCallingAssembly)
         End If
     End Sub
 
