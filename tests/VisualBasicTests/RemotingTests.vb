@@ -27,6 +27,8 @@ Public Class RemotingTests
         oQueue.QueueSubDelegate(New Action(Sub() oDone.Set()), Nothing)
         oRelease.Set()
         Assert.True(oDone.WaitOne(5000))
+        ' The worker goes on after the first stop marker; a second Clear ends it.
+        oQueue.Clear()
     End Sub
 
 End Class
