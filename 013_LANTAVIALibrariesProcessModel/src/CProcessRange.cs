@@ -312,7 +312,7 @@ namespace LANTAVIA.Libraries.ProcessModel
 	        CProcessValue max = CProcessValue.Empty;
 	        if (sepItem == -1)
 	        {
-		    item.Trim();
+		    item = item.Trim();
 		    if (type != System.TypeCode.String || item.Length == 1)
 		    {
 		        min = pParse(item,  type);
@@ -681,7 +681,8 @@ namespace LANTAVIA.Libraries.ProcessModel
 		    if(i != j)
 		    {
 			string strBuild = string.Empty;
-		    	if (IsBetween(j, GetMin(i), CValueInterval.Empty, ref strBuild))
+		    	// of two ranges with the same minimum, the later merges into the earlier
+		    	if (IsBetween(j, GetMin(i), CValueInterval.Empty, ref strBuild) && (j < i || GetMin(j) != GetMin(i)))
 		    	{
 			    arrMergedValues[i] = j;
 		    	}
@@ -729,8 +730,8 @@ namespace LANTAVIA.Libraries.ProcessModel
 		}
 	    }
 	    arrMergedValues = null;
-	    m_MinMax = null;
 	    int oldCount = Count - countDel;
+	    m_MinMax = null;
 	    m_MinMax = newArray;
 	    return oldCount;
 	}

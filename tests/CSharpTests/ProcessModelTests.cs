@@ -107,6 +107,19 @@ namespace CSharpTests
 
             Assert.True(CProcessRange.TryParse("1..x", TypeCode.Int32).IsEmpty);
             Assert.True(CProcessRange.Parse("..", TypeCode.Byte).IsTotal);
+
+            // a list of single characters, with a space after each comma
+            CProcessRange letters = CProcessRange.Parse("a, b", TypeCode.String);
+            Assert.Equal(2, letters.Count);
+            Assert.True(letters.IsBetween(new CProcessValue("b", TypeCode.String)));
+
+            // overlapping ranges merge into one, and the count of the merged ones is returned
+            CProcessRange overlapping = CProcessRange.Parse("0..10,5..20", TypeCode.Int32);
+            Assert.Equal(1, overlapping.Optimize());
+            Assert.Equal("0..20", overlapping.ToString());
+            CProcessRange sameMinimum = CProcessRange.Parse("0..10,0..5", TypeCode.Int32);
+            Assert.Equal(1, sameMinimum.Optimize());
+            Assert.Equal("0..10", sameMinimum.ToString());
         }
 
         [Fact]
