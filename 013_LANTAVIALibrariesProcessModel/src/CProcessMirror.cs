@@ -2004,6 +2004,8 @@ namespace LANTAVIA.Libraries.ProcessModel
 		public CProcessTag.eClass GetTagClass(CProcessKey blockKey, string tagName)
 		{
 			CProcessTag tag = m_Blocks.GetTag(blockKey, tagName);
+			if (tag == null)
+				return CProcessTag.eClass.tcUnknown;
 			return tag.Class;
 		}
 

@@ -327,6 +327,7 @@ namespace CSharpTests
             CProcessKey block = new CProcessKey("G", "B", string.Empty);
             Assert.True(mirror.GetValueWait(block, "Value") == new CProcessValue(1.0));
             Assert.False(mirror.ParamHistory.IsSaveable(CProcessHistoryTagProperty.eProperty.phRange));
+            Assert.Equal(CProcessTag.eClass.tcUnknown, mirror.GetTagClass(block, "Missing"));
 
             CProcessHistoryClient client = new CProcessHistoryClient("client");
             Assert.True(mirror.SetValueWait(block, "Value", new CProcessValue(42.0), client));
