@@ -319,7 +319,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 					CProcessValue procVal = null;
 					if ( CProcessOperation.ConvertValue( writeTags[i], tag.DataType, ref procVal ) == CVariantValue.eConvertValue.ConvertFailed )
 					{
-						continue;
+						return eOperationResult.Error;
 					}
 					tagList[i].Value = procVal;
 				}

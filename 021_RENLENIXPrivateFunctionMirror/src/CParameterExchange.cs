@@ -89,7 +89,7 @@ namespace RENLENIX.PrivateFunction.Mirror
 		{
 			get
 			{
-				return CProcessRange.Parse(m_Argument.Value, TypeCode.String);
+				return CProcessRange.Parse(m_Argument.Range, TypeCode.String);
 			}
 			set
 			{

@@ -240,6 +240,31 @@ namespace CSharpTests
             // a command argument with nothing after it stays an argument
             Assert.Single(new CCommandTable().ParseArguments(new IFunctionArgument[] { new TestArgument("", "command1:r") }, 0));
         }
+
+        [Fact]
+        public void MirrorOfTheMethodsTakesTheRangeOfItsArgumentAndFailsAWriteOfAValueItsTagCannotTake()
+        {
+            TestArgument level = DeviceValue("LEVEL", "LEVEL", "5", "mA");
+            level.Range = "0..9";
+            IFunctionArgument[] args = { level };
+            CTransServer server = new CTransServer(null);
+            Assert.True(server.Start(args));
+            try
+            {
+                // the private function hands its arguments to the mirror, as its control does
+                server.Exchange(args, false);
+                CMirror mirror = (CMirror)server.Mirror;
+                Assert.Equal("0..9", mirror.FunctionBlock.Tags.GetTag("LEVEL").Range.ToString());
+
+                CProcessOperationTag text = new CProcessOperationTag(CModelBase.cFunctionKey, "LEVEL");
+                text.Value = new CProcessValue("high", TypeCode.String);
+                Assert.Equal(eOperationResult.Error, ((IProcessOperationProvider)mirror).WriteTags(new IProcessOperationTag[] { text }));
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
         #endregion
 
         #region 018 step wizard

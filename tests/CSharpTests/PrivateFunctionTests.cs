@@ -51,7 +51,7 @@ namespace CSharpTests
             public int IntValue { get { return (int)DoubleValue; } set { m_Value = value.ToString(CultureInfo.InvariantCulture); } }
             public string Name { get; private set; }
             public TParameterFlags ParameterFlags { get; set; }
-            public string Range { get { return string.Empty; } }
+            public string Range { get; set; } = string.Empty;
             public TSeparatorFlags SeparatorFlags { get; set; }
             public string ShortName { get { return Name; } }
             public TTreeItemFlags TreeItemFlags { get; set; }
