@@ -30,6 +30,7 @@ namespace CSharpTests
         {
             public readonly List<string> Writes = new List<string>();
             public readonly Dictionary<string, string> Values = new Dictionary<string, string>();
+            public int WriteResponseCode;
             public event CommunicationResultEventHandler ErrorAsyncEvent;
             public event ReadResultEventHandler ReadAsyncEvent;
             public event CommunicationResultEventHandler WriteAsyncEvent;
@@ -58,7 +59,7 @@ namespace CSharpTests
                 invokeControl.BeginInvoke(new MethodInvoker(delegate
                 {
                     CommunicationResultEventHandler written = WriteAsyncEvent;
-                    if (written != null) written(new ReadItem(a_strItem, a_strValue, 0));
+                    if (written != null) written(new ReadItem(a_strItem, a_strValue, 0) { ResponseCode = new[] { WriteResponseCode } });
                 }));
             }
             public void writeAsyncGroup(string[] a_strItems, string[] a_strValues) { }
@@ -289,6 +290,29 @@ namespace CSharpTests
                 Assert.True(WaitFor(() => Prompt(control) == "Enter the value read on the meter.", 5000), Prompt(control));
                 Assert.Equal(new[] { "Cmd040_FixedPVCurrentLevel=4" }, device.Writes);
                 Assert.Equal(TTreeItemFlags.tiVisible, args[3].TreeItemFlags & (TTreeItemFlags.tiVisible | TTreeItemFlags.tiLocked));
+                Assert.Empty(env.Messages);
+            }
+            finally
+            {
+                form.Close();
+            }
+
+            // the device refuses the fixed current with response code 16: the method shows that code
+            device = new WriteCommunication();
+            device.WriteResponseCode = 16;
+            env.Communication = device;
+            wizard = CAsyncWizardEntry.InitMethodWizard(MethodArguments(3, "Cmd040_FixedPVCurrentLevel", "Cmd045_MeasuredCurrentLevelZero", "Cmd046_MeasuredCurrentLevelFullScale"), env);
+            form = Show(wizard.ExternControl);
+            device.invokeControl = form;
+            control = wizard.ExternControl;
+            try
+            {
+                Click(control, "cmdStart");
+                Click(control, "cmdNext");
+                Click(control, "cmdNext");
+                Click(control, "cmdNext");
+                Label output = Find<Label>(control, "lblOutputField");
+                Assert.True(WaitFor(() => output.Visible && output.Text.StartsWith("16 - "), 5000), output.Text);
                 Assert.Empty(env.Messages);
             }
             finally

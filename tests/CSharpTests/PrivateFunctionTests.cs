@@ -63,7 +63,7 @@ namespace CSharpTests
         {
             public ReadItem(string aItem, string aValue, int aStatus) { Item = aItem; Value = aValue; CommunicationStatus = aStatus; }
             public string Item { get; private set; }
-            public int[] ResponseCode { get { return new int[0]; } }
+            public int[] ResponseCode { get; set; } = new int[0];
             public TResponseCodeClass ResponseCodeClass { get { return TResponseCodeClass.Neutral; } }
             public string ResponseCodeText { get { return string.Empty; } }
             public int CommunicationStatus { get; private set; }

@@ -356,7 +356,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 					else
 					{
 						//Otherwise, abort
-						aMethodEnv.MethodNavigation.SetNextSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[0]);
+						aMethodEnv.MethodNavigation.GoSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[] { (byte)40, "Cmd040_FixedPVCurrentLevel" });
 
 
 					}
@@ -396,7 +396,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 					else
 					{
 						//Otherwise, error
-						aMethodEnv.MethodNavigation.SetNextSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[0]);
+						aMethodEnv.MethodNavigation.GoSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[] { (byte)45, "Cmd045_MeasuredCurrentLevelZero" });
 					}
 					break;
 				case 9:
@@ -426,7 +426,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 					aMethodEnv.HCFDDBuiltin.ext_send_command_asyncend("Cmd040_FixedPVCurrentLevel", ref cmd_status, ref more_data_status, ref more_data_info);
 					if (cmd_status[0] != 0)
 					{
-						aMethodEnv.MethodNavigation.SetNextSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[0]);
+						aMethodEnv.MethodNavigation.GoSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[] { (byte)40, "Cmd040_FixedPVCurrentLevel" });
 					}
 					else
 					{
@@ -468,7 +468,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 					{
 						//Otherwide it is an error
 						//Abort 
-						aMethodEnv.MethodNavigation.SetNextSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[0]);
+						aMethodEnv.MethodNavigation.GoSubFlow("SubFlow_DispRespCode_Delay_Abort", new object[] { (byte)46, "Cmd046_MeasuredCurrentLevelFullScale" });
 					}
 					break;
 				case 15:
@@ -651,6 +651,7 @@ namespace RENLENIX.PrivateFunction.MethodWizard.Customization
 			switch (aStep)
 			{
 				case 1:
+					aMethodEnv.HCFDDBuiltin.send_asyncend(parameterName, ref cmd_status);
 					aMethodEnv.HCFDDBuiltin.display_response_status_async(cmdNumber, cmd_status[0]);
 					break;
 				case 2:
