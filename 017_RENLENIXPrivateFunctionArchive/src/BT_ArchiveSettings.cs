@@ -389,8 +389,8 @@ namespace RENLENIX.PrivateFunction.Archive
                 list[(int)eSettingCSVData.eDateFormat] = "dd:MM:yyyy";
                 list[(int)eSettingCSVData.eDecimalSymbol] = ",";
                 list[(int)eSettingCSVData.eSeparator] = ";";
-                list[(int)eSettingCSVData.eTimeFormat] = "hh:mm:ss";
-                list[(int)eSettingCSVData.eUserDefinedFormats] = "true";
+                list[(int)eSettingCSVData.eTimeFormat] = "HH:mm:ss";
+                list[(int)eSettingCSVData.eUserDefinedFormats] = "True";
                 m_SettingList = list;
             }
             return m_SettingList;

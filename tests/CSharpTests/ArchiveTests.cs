@@ -29,11 +29,16 @@ namespace CSharpTests
         /// A copy of the shipped archive model in a folder of its own, its settings of Id 1 set as
         /// the settings dialog sets them: the archive type and that type's values.
         /// </summary>
-        private static string ArchiveAppPath(CArchive.eArchive aArchive, Action<string[]> aSetValues)
+        private static string ArchiveAppPath(CArchive.eArchive aArchive, Action<string[]> aSetValues, bool aWithoutCsvRows = false)
         {
             string appPath = Path.Combine(Path.GetTempPath(), "archive-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(Path.Combine(appPath, "XMLData"));
             File.Copy(Path.Combine(ShippedAppPath(), "XMLData", "DTMArchiveModel.xml"), Path.Combine(appPath, "XMLData", "DTMArchiveModel.xml"));
+            if (aWithoutCsvRows)    // the rows of the CSV settings are the ones with an ArchivePath
+            {
+                string model = Path.Combine(appPath, "XMLData", "DTMArchiveModel.xml");
+                File.WriteAllText(model, System.Text.RegularExpressions.Regex.Replace(File.ReadAllText(model), "<Row>.*\"ArchivePath\".*</Row>", string.Empty));
+            }
 
             CDatabase database = new CDatabase("DTMArchiveModel.xml", "1.0.0", appPath, null);
             database.OpenDatabase();
@@ -163,6 +168,21 @@ namespace CSharpTests
                 File.ReadAllLines(csv));
             Assert.Empty(errors);
             Assert.Empty(env.Messages);
+            File.Delete(csv);
+            Directory.Delete(appPath, true);
+
+            // no CSV settings stored yet: the archive's own formats keep an afternoon hour
+            appPath = ArchiveAppPath(CArchive.eArchive.eCVS, delegate(string[] values)
+            {
+                values[(int)CDBSettingCvs.eSettingCSVData.eArchivePath] = csv;
+            }, true);
+            using (ctl_Archive archive = StartArchive(appPath, new TestEnvironment(appPath), errors))
+            {
+                ClickAutoArchive(archive);
+                Assert.True(Record(archive, "2026-03-01 14:15:30", "42.5", "0"));
+            }
+            Assert.Equal("01:03:2026 14:15:30;42,5;0", File.ReadAllLines(csv)[1]);
+            Assert.Empty(errors);
             File.Delete(csv);
             Directory.Delete(appPath, true);
         }
