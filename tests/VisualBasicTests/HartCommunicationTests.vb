@@ -381,6 +381,26 @@ Public Class HartCommunicationTests
             Thread.Sleep(10)
         End While
         Assert.NotEmpty(Answers)
+
+        ' two rows of request values: the item is read once for each row
+        Dim Reads As New System.Collections.Concurrent.ConcurrentQueue(Of String)
+        AddHandler Communication.ReadAsyncEvent, Sub(e) If e.Item = "PV_URV" Then Reads.Enqueue(e.Item)
+        Communication.readAsyncGroup(New String() {"PV_UNIT"}, New String() {"12", "13"}, New String() {"PV_URV"})
+        Until = Date.Now.AddSeconds(20)
+        While Reads.Count < 2 AndAlso Date.Now < Until
+            Thread.Sleep(10)
+        End While
+        Assert.Equal(2, Reads.Count)
+
+        ' the flow of such a read steps through the rows and ends after the last one
+        Dim Flow As New MIDETRA.DTM.Model.DataServer.CCommandFlowClass
+        Assert.True(Flow.Create(MIDETRA.DTM.Model.CommunicationModel.CCommand.eType.ctRead, _
+            New MIDETRA.DTM.Model.DataServer.CMultiEnumeratedStatement(New String() {"PV_UNIT"}, New CProcessValue() {New CProcessValue("12"), New CProcessValue("13")}, _
+                New MIDETRA.DTM.Model.DataServer.CCommandStatement(New String() {"PV_URV"}, Nothing))))
+        Assert.Equal("12", Flow.CurrentStatement.Values(0).ToString())
+        Assert.True(Flow.MoveNextStatement())
+        Assert.Equal("13", Flow.CurrentStatement.Values(0).ToString())
+        Assert.False(Flow.MoveNextStatement())
     End Sub
 
 End Class

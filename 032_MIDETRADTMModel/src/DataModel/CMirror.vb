@@ -429,7 +429,11 @@ Namespace DataModel
             aOrder.Client = New CProcessOrderClient(Nothing, _
                 Sub(aDone As CProcessOrder, aClient As IProcessObject)
                     If apCallback IsNot Nothing Then apCallback.Invoke(Nothing, aDone)
-                    If aOrder.NextCommand() Then SubmitOrder(aOrder, abWrite)
+                    ' the done order goes out again, ready, with the next statement's values
+                    If aOrder.NextCommand() Then
+                        aOrder.SetReady()
+                        SubmitOrder(aOrder, abWrite)
+                    End If
                 End Sub)
 
             If Not SubmitOrder(aOrder, abWrite) Then Return CCommandOrder.eResponseCode.coCommError

@@ -284,6 +284,7 @@ Namespace DataServer
 
         Private m_nCount As Integer = 0
         Private m_Current() As CProcessValue = Nothing
+        Private m_Rows() As CProcessValue = Nothing
 
 #End Region
 
@@ -291,10 +292,15 @@ Namespace DataServer
 
         Public Sub New(ByVal astrServerKeys() As String, ByVal aValues() As CProcessValue _
             , ByVal aStatement As ICommandStatement)
-            MyBase.New(astrServerKeys, aValues, aStatement)
+            MyBase.New(astrServerKeys, Nothing, aStatement)
 
-            ' m_Statement is set only when keys and values have equal, non-zero length. Otherwise
-            ' Count stays 0.
+            ' The base takes one value per key, so the rows of values are kept here. m_Statement
+            ' is set only when keys and at least one row of values are given. Otherwise Count
+            ' stays 0.
+            If astrServerKeys Is Nothing OrElse aValues Is Nothing Then Exit Sub
+            If astrServerKeys.Length = 0 OrElse aValues.Length < astrServerKeys.Length Then Exit Sub
+            m_Statement = aStatement
+            m_Rows = aValues
             If m_Statement Is Nothing Then Exit Sub
 
             ' Values are read as rows of one value per key. Integer division drops an incomplete
@@ -321,8 +327,8 @@ Namespace DataServer
 
             ' m_Current is overwritten on every Item call. Earlier results keep their own values
             ' because the CCommandStatement constructor copies the row into a new array. Row n
-            ' starts at n * key count, so with 3 keys, index 1 copies Values(3) to Values(5).
-            Array.Copy(Me.Values, anIndex * ServerKeys.Length, m_Current, 0, ServerKeys.Length)
+            ' starts at n * key count, so with 3 keys, index 1 copies m_Rows(3) to m_Rows(5).
+            Array.Copy(m_Rows, anIndex * ServerKeys.Length, m_Current, 0, ServerKeys.Length)
             Return New CCommandStatement(ServerKeys, m_Current, m_Statement, Me)
         End Function
 
@@ -389,10 +395,9 @@ Namespace DataServer
             Implements System.Collections.IEnumerator.MoveNext
 
             ' Count is reached through the interface because the implementations declare it
-            ' Protected. The index starts at 0, so with Count = 2 MoveNext returns True twice
-            ' (index 1, then 2) and False from then on. At index 2, Current gets Nothing from
-            ' Item.
-            If m_Statement Is Nothing OrElse m_LoopIndex = m_Statement.Count Then Return False
+            ' Protected. The index starts at 0, so with Count = 2 MoveNext returns True once
+            ' (index 1) and False from then on.
+            If m_Statement Is Nothing OrElse m_LoopIndex >= m_Statement.Count - 1 Then Return False
             m_LoopIndex += 1
             Return True
         End Function
