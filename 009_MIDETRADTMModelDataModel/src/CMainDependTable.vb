@@ -100,9 +100,10 @@ Public Class CMainDependTable
       bIgnore = ((strKey = String.Empty) AndAlso (abIgnoreEmptyKeys) OrElse (CZenvitecMainTable.IsFunction(strKey)))
       If (Not bIgnore) Then
         Dim strValue As String = GetItem(nRowIndex, m_nValueCol)
-        ' Hashtable.Add throws ArgumentException when a key repeats, so duplicate "Type" entries
-        ' make this call fail.
-        AllItems.Add(strKey, strValue)
+        ' A repeated "Type" keeps its first row, as GetItem does.
+        If (Not AllItems.ContainsKey(strKey)) Then
+          AllItems.Add(strKey, strValue)
+        End If
       End If
     Next
     Return (AllItems)

@@ -171,14 +171,15 @@ Public Class CZenvitecDatabase
     ''' Saving the XML-data from dataset to database file. Only valid if database 
     ''' is opend before.
     ''' </summary>
+    ''' <returns>True if the file was written.</returns>
     ''' <remarks></remarks>
-    Public Sub Save()
-        ' Does nothing if the database was never opened. A failed write is only traced, and
-        ' the caller gets no result.
-        If m_DataSet Is Nothing Then Return
+    Public Function Save() As Boolean
+        ' Does nothing if the database was never opened. A failed write is traced and returned
+        ' as False.
+        If m_DataSet Is Nothing Then Return False
 
-        SaveDataSet(m_DataSet, m_strFilename)
-    End Sub
+        Return SaveDataSet(m_DataSet, m_strFilename)
+    End Function
 
     ''' <summary>
     ''' Opens a sibling file in the same directory, inheriting the extension only if none is

@@ -143,6 +143,35 @@ Public Class DataModelTests
         Assert.Equal(2, oJoined.RowCount)
         Assert.Equal("Flow|m3/h", oJoined.GetItemString(0, "Name") & "|" & oJoined.GetItemString(0, "Symbol"))
         Assert.Equal("Level|m3/h", oJoined.GetItemString(1, "Name") & "|" & oJoined.GetItemString(1, "Symbol"))
+
+        ' a database saved to a folder that is gone reports that it was not written
+        Dim strDir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(strDir)
+        File.Copy(Path.Combine(DataDir, "Device.xml"), Path.Combine(strDir, "Device.xml"))
+        Dim oCopy As New CZenvitecDatabase(Path.Combine(strDir, "Device.xml"), oLog)
+        Assert.True(oCopy.Open())
+        Assert.True(oCopy.Save())
+        Directory.Delete(strDir, True)
+        Assert.False(oCopy.Save())
+    End Sub
+
+    <Fact>
+    Public Sub MainTableEntriesKeepTheFirstRowOfATypeGivenTwice()
+        Dim oDatabase As New CZenvitecDatabase(Path.Combine(DataDir, "Device.xml"), New CVersionDesc("1.0", 17, 42, ""), New CListEventLog)
+        Assert.True(oDatabase.Open())
+        Dim oMainTable As New CZenvitecMainTable
+        Assert.True(oMainTable.Open(oDatabase))
+        ' the main table's dependences as the parser hands them on, one setting in two rows
+        Dim oDepends As New CZenvitecDependTable
+        oDepends.Create(3, New String() {"Type", "Name"})
+        Dim astrRows()() As String = {New String() {"PROTOCOL", "HART"}, New String() {"KEEP_CYCLING", "True"}, New String() {"KEEP_CYCLING", "False"}}
+        For nRow As Integer = 0 To astrRows.Length - 1
+            oDepends.SetDepend(nRow, 0, New CConstDepend(astrRows(nRow)(0)))
+            oDepends.SetDepend(nRow, 1, New CConstDepend(astrRows(nRow)(1)))
+        Next
+        Dim oEntries As Hashtable = CMainDependTable.Create(oDepends, oMainTable).GetAllItems(True)
+        Assert.Equal("HART", oEntries("PROTOCOL"))
+        Assert.Equal("True", oEntries("KEEP_CYCLING"))
     End Sub
 
     <Fact>
