@@ -165,7 +165,11 @@ Public Class CParameterClass
 
     Public Overridable Function Format(ByVal aValue As CProcessValue, _
      ByVal aParameter As CParameter) As String
-        ' Uses the edit depend's string value as the format, so m_EditDepend must be set here.
+        ' Uses the edit depend's string value as the format; without an edit depend the value is
+        ' shown unformatted.
+        If (m_EditDepend Is Nothing) Then
+            Return (Format(String.Empty, aValue))
+        End If
         Return (Format(m_EditDepend.ValueIfString, aValue))
     End Function
 

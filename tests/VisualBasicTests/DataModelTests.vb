@@ -256,6 +256,8 @@ Public Class DataModelTests
         Dim oCount As New CTestParameter("COUNT", TypeCode.Int32, oGlobal)
         Assert.True(oCount.SetValue(New CProcessValue(1234, TypeCode.Int32), False))
         Assert.Equal("123.40", New CParamValueClass(oCount, "PARAMCLASS", New CConstDepend(strFormat), New CConstDepend(0.1)).Format(oCount))
+        ' a class without an edit depend shows the scaled value unformatted
+        Assert.Equal((123.4).ToString(), New CParamValueClass(oParam, "PARAMCLASS", Nothing, New CConstDepend(0.1)).Format(oParam))
     End Sub
 
     <Fact>
