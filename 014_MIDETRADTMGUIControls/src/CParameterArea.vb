@@ -324,8 +324,16 @@ Partial Public Class CParameterArea
         End Get
         Set(ByVal value As TDataSource)
             m_ParameterSource = value
-            ' Set the ParameterSource icon in the listbox
-            Me.pictState.Image = Me.lblState.ImageList.Images(Me.lblState.ImageIndex)
+            ' Set the ParameterSource icon in the listbox: the source images of the identification
+            ' area, the data set's for a group value, the device's for a device value
+            Select Case value
+                Case TDataSource.parGroup
+                    Me.pictState.Image = m_GuiImages.GetSourceImage(MIDETRA.DTM.GUI.Interface.ParameterSource.Dataset)
+                Case TDataSource.parDevice
+                    Me.pictState.Image = m_GuiImages.GetSourceImage(MIDETRA.DTM.GUI.Interface.ParameterSource.Device)
+                Case Else
+                    Me.pictState.Image = m_GuiImages.GetSourceImage(MIDETRA.DTM.GUI.Interface.ParameterSource.None)
+            End Select
         End Set
     End Property
 
