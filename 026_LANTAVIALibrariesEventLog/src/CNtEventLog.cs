@@ -13,6 +13,8 @@ namespace LANTAVIA.Libraries.EventLog {
       };
 
     private System.Diagnostics.EventLog m_EventLog = null;
+    // the own log that Register opened; empty when it fell back to the application log
+    private String m_LogName = String.Empty;
 
     private System.Diagnostics.EventLogEntryType GetEntryType(EventLogLevel level) {
       int iLevel = (int)level;
@@ -56,6 +58,7 @@ namespace LANTAVIA.Libraries.EventLog {
       m_EventLog.MachineName = serverName;
       m_EventLog.Source = sourceName;
       m_EventLog.Log = logName;
+      m_LogName = logName;
       if (warning != String.Empty) {
         Report(new CEventMessage(EventLogLevel.lgWarning, warning, 0));
       }
@@ -83,7 +86,7 @@ namespace LANTAVIA.Libraries.EventLog {
     }
     public override void Remove() {
       try {
-        System.Diagnostics.EventLog.Delete(m_EventLog.Source, m_EventLog.MachineName);
+        System.Diagnostics.EventLog.Delete(m_LogName, m_EventLog.MachineName);
       } catch (Exception) { // Repass
       }
     }
